@@ -116,6 +116,64 @@ public static partial class SkeletalMeshReader
     }
 
     /// <summary>
+    /// A channel's local transform at a time in ticks, row-vector form. The keys either side of
+    /// the time are blended, positions and scales linearly and rotations spherically; a time
+    /// outside the keys holds the nearest one, and a part the channel has no keys for keeps the
+    /// fallback's.
+    /// </summary>
+    private static unsafe Matrix4x4 Sample(NodeAnim* channel, double time, Matrix4x4 fallback)
+    {
+        Matrix4x4.Decompose(fallback, out Vector3 scale, out Quaternion turn, out Vector3 place);
+
+        VectorKey* positions = channel->MPositionKeys;
+        if (channel->MNumPositionKeys > 0)
+        {
+            (uint from, uint to, float amount) = Between(channel->MNumPositionKeys, key => positions[key].MTime, time);
+            place = Vector3.Lerp(positions[from].MValue, positions[to].MValue, amount);
+        }
+
+        QuatKey* rotations = channel->MRotationKeys;
+        if (channel->MNumRotationKeys > 0)
+        {
+            (uint from, uint to, float amount) = Between(channel->MNumRotationKeys, key => rotations[key].MTime, time);
+            AssimpQuaternion a = rotations[from].MValue;
+            AssimpQuaternion b = rotations[to].MValue;
+            turn = Quaternion.Slerp(new Quaternion(a.X, a.Y, a.Z, a.W), new Quaternion(b.X, b.Y, b.Z, b.W), amount);
+        }
+
+        VectorKey* scalings = channel->MScalingKeys;
+        if (channel->MNumScalingKeys > 0)
+        {
+            (uint from, uint to, float amount) = Between(channel->MNumScalingKeys, key => scalings[key].MTime, time);
+            scale = Vector3.Lerp(scalings[from].MValue, scalings[to].MValue, amount);
+        }
+
+        return Matrix4x4.CreateScale(scale) * Matrix4x4.CreateFromQuaternion(turn) * Matrix4x4.CreateTranslation(place);
+    }
+
+    /// <summary>
+    /// The keys either side of a time and how far between them it lies; before the first key or
+    /// after the last, both are that key.
+    /// </summary>
+    private static (uint From, uint To, float Amount) Between(uint count, Func<uint, double> timeOf, double time)
+    {
+        uint to = 0;
+        while (to < count && timeOf(to) <= time)
+        {
+            to++;
+        }
+
+        if (to == 0 || to == count)
+        {
+            uint only = to == 0 ? 0 : count - 1;
+            return (only, only, 0f);
+        }
+
+        double start = timeOf(to - 1);
+        return (to - 1, to, (float)((time - start) / (timeOf(to) - start)));
+    }
+
+    /// <summary>
     /// Samples the scene's first clip at a fixed rate, keeping the world-space
     /// matrix of each joint in skeleton order. Yields nothing when the scene
     /// has no clip, no joints, or no channel that moves one of its nodes.

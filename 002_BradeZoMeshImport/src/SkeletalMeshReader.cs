@@ -243,6 +243,308 @@ public static partial class SkeletalMeshReader
         }
     }
 
+    /// <summary>
+    /// The texture types read into each of <see cref="ImportedMaterial.Textures"/>' slots, in
+    /// order: albedo, normal, roughness, metallic, occlusion, emissive. glTF's occlusion image
+    /// arrives as a lightmap.
+    /// </summary>
+    private static readonly TextureType[][] TextureSlots =
+    {
+        new[] { TextureType.BaseColor, TextureType.Diffuse },
+        new[] { TextureType.Normals, TextureType.NormalCamera },
+        new[] { TextureType.DiffuseRoughness },
+        new[] { TextureType.Metalness },
+        new[] { TextureType.AmbientOcclusion, TextureType.Lightmap },
+        new[] { TextureType.EmissionColor, TextureType.Emissive },
+    };
+
+    /// <summary>
+    /// Gathers every mesh the hierarchy places into one vertex list. The joints are the nodes the
+    /// meshes' bones name, in hierarchy order so each parent comes before its children. Each
+    /// vertex keeps up to <see cref="MaxInfluencesPerVertex"/> influences; a vertex no bone
+    /// weights, as in a mesh without bones, follows its node rigidly, carried by the nearest joint
+    /// above that node when there is one.
+    /// </summary>
+    private static unsafe ImportedSkeletalMesh Convert(Assimp assimp, Scene* scene, string path, float clipFramesPerSecond)
+    {
+        List<NodeInfo> nodes = Nodes(scene);
+        ImportedSkeletalMesh parts = new();
+
+        HashSet<string> boneNames = new();
+        for (uint index = 0; index < scene->MNumMeshes; index++)
+        {
+            Mesh* mesh = scene->MMeshes[index];
+            for (uint bone = 0; bone < mesh->MNumBones; bone++)
+            {
+                boneNames.Add(Text(mesh->MBones[bone]->MName));
+            }
+        }
+
+        Dictionary<int, int> jointOf = new();
+        Dictionary<string, int> jointNamed = new();
+        for (int node = 0; node < nodes.Count; node++)
+        {
+            if (!boneNames.Contains(nodes[node].Name) || !jointNamed.TryAdd(nodes[node].Name, parts.Joints.Count))
+            {
+                continue;
+            }
+
+            jointOf[node] = parts.Joints.Count;
+            parts.Joints.Add(new ImportedJoint
+            {
+                Name = nodes[node].Name,
+                Parent = JointAbove(nodes, jointOf, nodes[node].Parent),
+                RestWorld = nodes[node].Global,
+            });
+        }
+
+        List<Vector3> positions = new();
+        List<Vector3> normals = new();
+        List<Vector2> uvs = new();
+        List<int> influences = new();
+        List<float> weights = new();
+        List<int> triangles = new();
+        List<int> triangleMaterials = new();
+
+        for (int node = 0; node < nodes.Count; node++)
+        {
+            Node* owner = nodes[node].Node;
+            for (uint slot = 0; slot < owner->MNumMeshes; slot++)
+            {
+                Mesh* mesh = scene->MMeshes[owner->MMeshes[slot]];
+
+                // Points and lines have no surface; SortByPrimitiveType put them in meshes of their own.
+                if ((mesh->MPrimitiveTypes & 4u) == 0)
+                {
+                    continue;
+                }
+
+                int first = positions.Count;
+                Vector3* uv = (Vector3*)mesh->MTextureCoords[0];
+                for (uint vertex = 0; vertex < mesh->MNumVertices; vertex++)
+                {
+                    positions.Add(mesh->MVertices[vertex]);
+                    normals.Add(mesh->MNormals is null ? Vector3.UnitY : mesh->MNormals[vertex]);
+                    uvs.Add(uv is null ? Vector2.Zero : new Vector2(uv[vertex].X, uv[vertex].Y));
+                    for (int influence = 0; influence < MaxInfluencesPerVertex; influence++)
+                    {
+                        influences.Add(0);
+                        weights.Add(0f);
+                    }
+                }
+
+                int[] filled = new int[mesh->MNumVertices];
+                for (uint index = 0; index < mesh->MNumBones; index++)
+                {
+                    Bone* bone = mesh->MBones[index];
+                    int influence = parts.Influences.Count;
+                    parts.Influences.Add(new ImportedInfluence
+                    {
+                        Joint = jointNamed.GetValueOrDefault(Text(bone->MName), -1),
+                        Bind = Rows(bone->MOffsetMatrix),
+                    });
+
+                    for (uint weight = 0; weight < bone->MNumWeights; weight++)
+                    {
+                        VertexWeight bound = bone->MWeights[weight];
+                        if (bound.MWeight <= 0f || filled[bound.MVertexId] == MaxInfluencesPerVertex)
+                        {
+                            continue;
+                        }
+
+                        int at = MaxInfluencesPerVertex * (first + (int)bound.MVertexId) + filled[bound.MVertexId]++;
+                        influences[at] = influence;
+                        weights[at] = bound.MWeight;
+                    }
+                }
+
+                int rigid = -1;
+                for (int vertex = 0; vertex < filled.Length; vertex++)
+                {
+                    if (filled[vertex] > 0)
+                    {
+                        continue;
+                    }
+
+                    if (rigid < 0)
+                    {
+                        rigid = parts.Influences.Count;
+                        int joint = JointAbove(nodes, jointOf, node);
+                        Matrix4x4 bind = nodes[node].Global;
+                        if (joint >= 0 && Matrix4x4.Invert(parts.Joints[joint].RestWorld, out Matrix4x4 inverse))
+                        {
+                            bind *= inverse;
+                        }
+
+                        parts.Influences.Add(new ImportedInfluence { Joint = joint, Bind = bind });
+                    }
+
+                    influences[MaxInfluencesPerVertex * (first + vertex)] = rigid;
+                    weights[MaxInfluencesPerVertex * (first + vertex)] = 1f;
+                }
+
+                for (uint face = 0; face < mesh->MNumFaces; face++)
+                {
+                    Face corners = mesh->MFaces[face];
+                    if (corners.MNumIndices != 3)
+                    {
+                        continue;
+                    }
+
+                    for (int corner = 0; corner < 3; corner++)
+                    {
+                        triangles.Add(first + (int)corners.MIndices[corner]);
+                    }
+
+                    triangleMaterials.Add((int)mesh->MMaterialIndex);
+                }
+            }
+        }
+
+        Dictionary<string, int> textureOf = new();
+        for (uint index = 0; index < scene->MNumMaterials; index++)
+        {
+            parts.Materials.Add(ReadMaterial(assimp, scene, scene->MMaterials[index], path, textureOf, parts.Textures));
+        }
+
+        parts.Clip = ReadClip(scene, nodes, jointOf, clipFramesPerSecond);
+
+        return new ImportedSkeletalMesh
+        {
+            Positions = positions.ToArray(),
+            Normals = normals.ToArray(),
+            Uvs = uvs.ToArray(),
+            VertexInfluences = influences.ToArray(),
+            VertexWeights = weights.ToArray(),
+            Triangles = triangles.ToArray(),
+            TriangleMaterials = triangleMaterials.ToArray(),
+            Source = Path.GetFullPath(path),
+            UnitScale = UnitScale(scene, path),
+        }.With(parts);
+    }
+
+    /// <summary>The joint at or nearest above a node, or -1 when no joint is there.</summary>
+    private static int JointAbove(List<NodeInfo> nodes, Dictionary<int, int> jointOf, int node)
+    {
+        while (node >= 0 && !jointOf.ContainsKey(node))
+        {
+            node = nodes[node].Parent;
+        }
+
+        return node < 0 ? -1 : jointOf[node];
+    }
+
+    private static unsafe ImportedMaterial ReadMaterial(
+        Assimp assimp,
+        Scene* scene,
+        Material* source,
+        string path,
+        Dictionary<string, int> textureOf,
+        List<ImportedTexture> textures)
+    {
+        AssimpString text;
+        Vector4 color;
+        float value;
+        uint one = 1;
+
+        ImportedMaterial material = new()
+        {
+            Name = assimp.GetMaterialString(source, "?mat.name", 0, 0, &text) == Return.Success ? Text(text) : "",
+        };
+
+        if (assimp.GetMaterialColor(source, "$clr.base", 0, 0, &color) == Return.Success
+            || assimp.GetMaterialColor(source, "$clr.diffuse", 0, 0, &color) == Return.Success)
+        {
+            material.Color = new Vector3(color.X, color.Y, color.Z);
+        }
+
+        if (assimp.GetMaterialFloatArray(source, "$mat.metallicFactor", 0, 0, &value, &one) == Return.Success)
+        {
+            material.Metallic = value;
+        }
+
+        if (assimp.GetMaterialFloatArray(source, "$mat.roughnessFactor", 0, 0, &value, &one) == Return.Success)
+        {
+            material.Roughness = value;
+        }
+
+        if (assimp.GetMaterialColor(source, "$clr.emissive", 0, 0, &color) == Return.Success)
+        {
+            material.Emission = MathF.Max(color.X, MathF.Max(color.Y, color.Z));
+        }
+
+        for (int slot = 0; slot < TextureSlots.Length; slot++)
+        {
+            foreach (TextureType type in TextureSlots[slot])
+            {
+                if (assimp.GetMaterialTexture(source, type, 0, &text, null, null, null, null, null, null) == Return.Success)
+                {
+                    material.Textures[slot] = TextureIndex(scene, Text(text), path, textureOf, textures);
+                    break;
+                }
+            }
+        }
+
+        return material;
+    }
+
+    /// <summary>
+    /// Index of an image the model refers to, read once per name. "*2" names the scene's third
+    /// embedded image, as does the file name an embedded image carries; any other name is a file
+    /// beside the model.
+    /// </summary>
+    private static unsafe int TextureIndex(
+        Scene* scene,
+        string file,
+        string path,
+        Dictionary<string, int> textureOf,
+        List<ImportedTexture> textures)
+    {
+        if (textureOf.TryGetValue(file, out int known))
+        {
+            return known;
+        }
+
+        int embedded = file.StartsWith('*') && int.TryParse(file.AsSpan(1), out int number) ? number : -1;
+        for (uint index = 0; embedded < 0 && index < scene->MNumTextures; index++)
+        {
+            if (Path.GetFileName(Text(scene->MTextures[index]->MFilename)) == Path.GetFileName(file))
+            {
+                embedded = (int)index;
+            }
+        }
+
+        ImportedTexture texture;
+        if (embedded >= 0 && embedded < scene->MNumTextures)
+        {
+            Texture* image = scene->MTextures[embedded];
+            string hint = new((sbyte*)image->AchFormatHint);
+            texture = image->MHeight == 0
+                ? new ImportedTexture
+                {
+                    Encoded = new ReadOnlySpan<byte>(image->PcData, (int)image->MWidth).ToArray(),
+                    Extension = hint.Length > 0 ? hint : "png",
+                }
+                : new ImportedTexture
+                {
+                    Width = (int)image->MWidth,
+                    Height = (int)image->MHeight,
+                    Bgra = new ReadOnlySpan<byte>(image->PcData, (int)(image->MWidth * image->MHeight * 4)).ToArray(),
+                };
+        }
+        else
+        {
+            texture = new ImportedTexture
+            {
+                File = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(Path.GetFullPath(path))!, file)),
+            };
+        }
+
+        textureOf[file] = textures.Count;
+        textures.Add(texture);
+        return textures.Count - 1;
+    }
+
     private static unsafe string Text(AssimpString value)
     {
         int characters = (int)Math.Min(value.Length, 1024u);
