@@ -449,7 +449,7 @@ Namespace ViewModels
             ' Iterates a copy of the commands. A CanExecuteChanged handler that reads a command
             ' property not yet created makes GetCommand add to the dictionary. That would break
             ' enumeration of the live collection.
-            For Each command In _commands.Values.ToArray()
+            For Each command As RelayCommand In _commands.Values.ToArray()
                 command.RaiseCanExecuteChanged()
             Next
         End Sub

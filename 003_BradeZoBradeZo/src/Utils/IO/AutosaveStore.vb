@@ -80,7 +80,7 @@ Public NotInheritable Class AutosaveStore
                 Where(Function(p) p.EndsWith(".pmesh", StringComparison.OrdinalIgnoreCase) OrElse p.EndsWith(".pmesh.bak", StringComparison.OrdinalIgnoreCase)).
                 Select(Function(p) If(p.EndsWith(".bak", StringComparison.OrdinalIgnoreCase), p.Substring(0, p.Length - 4), p)).
                 Distinct(StringComparer.OrdinalIgnoreCase).
-                OrderByDescending(Function(p) Math.Max(System.IO.File.GetLastWriteTimeUtc(p).Ticks, System.IO.File.GetLastWriteTimeUtc(p & ".bak").Ticks)).
+                OrderByDescending(Function(p) System.Math.Max(System.IO.File.GetLastWriteTimeUtc(p).Ticks, System.IO.File.GetLastWriteTimeUtc(p & ".bak").Ticks)).
                 Take(100)
 
             Dim snapshotId As Guid

@@ -435,7 +435,7 @@ Namespace Utils.IO
                 ' becomes a Group.
                 Select Case node.Name
                     Case "Union", "SmoothUnion", "Subtract", "Intersect"
-                        node.Kind = SceneNode.SceneNodeKind.CsgContainer
+                        node.Kind = SceneNode.SceneNodeKind.Csg
                         If node.Name = "Subtract" Then node.CsgOperation = SceneNode.BooleanMode.Subtract
                         If node.Name = "Intersect" Then node.CsgOperation = SceneNode.BooleanMode.Intersect
                         ' SmoothUnion keeps its Union operation and carries its smoothing radius

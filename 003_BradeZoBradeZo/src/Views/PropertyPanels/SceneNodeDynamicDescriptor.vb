@@ -120,5 +120,23 @@ Public Class SceneNodeDynamicDescriptor
         ' argument and uses the node it captured.
         Return Me
     End Function
+
+    Public Function GetConverterFromRegisteredType() As TypeConverter Implements ICustomTypeDescriptor.GetConverterFromRegisteredType
+        Return GetConverter()
+    End Function
+
+    Public Function GetEventsFromRegisteredType() As EventDescriptorCollection Implements ICustomTypeDescriptor.GetEventsFromRegisteredType
+        Return GetEvents()
+    End Function
+
+    Public Function GetPropertiesFromRegisteredType() As PropertyDescriptorCollection Implements ICustomTypeDescriptor.GetPropertiesFromRegisteredType
+        Return GetProperties()
+    End Function
+
+    Public ReadOnly Property RequireRegisteredTypes As Boolean? Implements ICustomTypeDescriptor.RequireRegisteredTypes
+        Get
+            Return Nothing
+        End Get
+    End Property
 End Class
 End Namespace

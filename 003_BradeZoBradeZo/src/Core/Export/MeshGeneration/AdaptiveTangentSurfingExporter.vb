@@ -72,6 +72,63 @@ Partial Public NotInheritable Class AdaptiveTangentSurfingExporter
         Return Generate(scene, New MeshExportSettings With {.MaxEdge = maxEdge})
     End Function
 
+    ''' <summary>
+    ''' Meshes the scene's field in the native engine, inside the fitted export bounds, and
+    ''' returns the mesh with its corner normals repaired.
+    ''' </summary>
+    Public Shared Function Generate(scene As CompiledScene, settings As MeshExportSettings) As GeneratedMesh
+        If scene Is Nothing Then Throw New ArgumentNullException(NameOf(scene))
+        If settings Is Nothing Then Throw New ArgumentNullException(NameOf(settings))
+        settings.Validate()
+
+        Dim bounds = FitBounds(scene, ExportBounds(scene))
+        ' The finest edge is the grid cell (the largest side over the resolution, or MaxEdge when
+        ' that is finer) divided by the feature detail.
+        Dim cell = MathF.Max(bounds.Size.X, MathF.Max(bounds.Size.Y, bounds.Size.Z)) / settings.Resolution
+        If settings.MaxEdge > 0 Then cell = MathF.Min(cell, settings.MaxEdge)
+        Dim native As New NativeSettings With {
+            .MinX = bounds.Min.X, .MinY = bounds.Min.Y, .MinZ = bounds.Min.Z,
+            .MaxX = bounds.Max.X, .MaxY = bounds.Max.Y, .MaxZ = bounds.Max.Z,
+            .MaxEdge = settings.MaxEdge,
+            .MinEdge = cell / settings.FeatureDetail,
+            .AngleTolerance = settings.AngleToleranceDegrees,
+            .SeamRelaxation = settings.SeamRelaxation,
+            .GridResolution = settings.Resolution,
+            .SeedsPerChunk = settings.SeedsPerChunk,
+            .Threads = settings.Threads,
+            .MaxHoleEdges = settings.MaxHoleEdges,
+            .SeedCell = settings.SeedCell,
+            .RemeshThin = If(settings.RemeshThin, 1, 0),
+            .Method = CInt(settings.Method)}
+
+        ' The native side samples the field through this callback; the delegate is kept alive
+        ' until the call returns.
+        Dim callback As FieldCallback = Function(x As Single, y As Single, z As Single, context As IntPtr) scene.GetDistance(New Vector3(x, y, z))
+        Dim errorText As New StringBuilder(1024)
+        Dim handle = IntPtr.Zero
+        Try
+            If NativeGenerate(callback, IntPtr.Zero, native, handle, errorText, CUInt(errorText.Capacity)) <> 0 Then
+                Throw New InvalidOperationException(If(errorText.Length > 0, errorText.ToString(), "Mesh generation failed."))
+            End If
+
+            Dim vertexCount As UInteger
+            Dim indexCount As UInteger
+            If NativeCounts(handle, vertexCount, indexCount) <> 0 Then Throw New InvalidOperationException("Mesh generation failed.")
+
+            Dim vertices = New Single(CInt(vertexCount) * 8 - 1) {}
+            Dim indices = New UInteger(CInt(indexCount) - 1) {}
+            If NativeCopyVertices(handle, vertices, CUInt(vertices.Length)) <> 0 OrElse
+               NativeCopyIndices(handle, indices, indexCount) <> 0 Then
+                Throw New InvalidOperationException("Mesh generation failed.")
+            End If
+
+            Return RepairCornerNormals(vertices, indices)
+        Finally
+            If handle <> IntPtr.Zero Then NativeRelease(handle)
+            GC.KeepAlive(callback)
+        End Try
+    End Function
+
     Public Shared Function Export(scene As CompiledScene, path As String, Optional ByVal maxEdge As Single = 0) As GeneratedMesh
         Return Export(scene, path, New MeshExportSettings With {.MaxEdge = maxEdge})
     End Function

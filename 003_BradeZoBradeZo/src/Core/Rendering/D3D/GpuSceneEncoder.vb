@@ -93,13 +93,13 @@ Namespace Core.Rendering.D3D
                     ' Detail operations, and blends that are not round, also make distances
                     ' inexact.
                     If FieldMath.IsDetail(instruction.Operation) OrElse
-                       (instruction.BlendRadius > 0.0F AndAlso instruction.BlendShape <> SDF.BlendShape.Round) Then
+                       (instruction.BlendRadius > 0.0F AndAlso instruction.BlendShape <> SceneNode.BlendShape.Round) Then
                         layout.TrueDistances = False
                     End If
                     ' An owner width exists only for material-blended operations that are not
                     ' symmetric differences, and that are either non-detail or Paint. It falls
                     ' back to the blend radius when MaterialWidth is not positive.
-                    Dim ownerWidth As Single = If(instruction.MaterialBlend <> MaterialBlendMode.None AndAlso
+                    Dim ownerWidth As Single = If(instruction.MaterialBlend <> SceneNode.MaterialBlend.Hard AndAlso
                                                   instruction.Operation <> Scene.SceneGraph.SceneNode.BooleanMode.SymmetricDifference AndAlso
                                                   (Not FieldMath.IsDetail(instruction.Operation) OrElse
                                                    instruction.Operation = Scene.SceneGraph.SceneNode.BooleanMode.Paint),
@@ -465,7 +465,7 @@ Namespace Core.Rendering.D3D
                     row(4) = slot.Metallic
                     row(5) = slot.Roughness
                     row(6) = slot.NormalStrength
-                    row(7) = CSng(ProjectionMode.Custom)
+                    row(7) = CSng(TextureMapping.UV)
                     row(8) = slot.Tiling
                     row(9) = -1
                     row(10) = 0

@@ -19,8 +19,8 @@ Namespace Core.Rendering.Output
         ''' with selected(i).
         ''' </summary>
         Private Shared ReadOnly Outputs As (Maps As BakeMaps, Suffix As String, Plane As Integer, Channel As Integer)() =
-            {(BakeMaps.Colour, "basecolor", 0, -1), (BakeMaps.Normal, "normal", 1, -1),
-             (BakeMaps.OcclusionRoughnessMetallic, "orm", 2, -1), (BakeMaps.Height, "height", 3, -1),
+            {(BakeMaps.BaseColor, "basecolor", 0, -1), (BakeMaps.Normal, "normal", 1, -1),
+             (BakeMaps.Orm, "orm", 2, -1), (BakeMaps.Height, "height", 3, -1),
              (BakeMaps.Emission, "emission", 4, -1), (BakeMaps.Sprite, "sprite", 5, -1),
              (BakeMaps.Occlusion, "ao", 2, 0), (BakeMaps.Roughness, "roughness", 2, 1),
              (BakeMaps.Metallic, "metallic", 2, 2)}
@@ -116,7 +116,7 @@ Namespace Core.Rendering.Output
             Try
                 cancellation.ThrowIfCancellationRequested()
                 If planes Is Nothing OrElse planes.Length <> 6 Then Throw New ArgumentException("The bake needs six image slots.")
-                For Each output In selected
+                For Each output As (Maps As BakeMaps, Suffix As String, Plane As Integer, Channel As Integer) In selected
                     Dim pixels = planes(output.Plane)
                     Dim step_ = settings.Width * (If(output.Plane = 3, 8, 4))
                     If pixels Is Nothing OrElse pixels.Length <> step_ * settings.Height Then _

@@ -364,7 +364,7 @@ Namespace Core.Rendering.Output
         Private Function Materials(scene As CompiledScene) As Dictionary(Of Integer, FieldInstruction)
             Dim owners As New Dictionary(Of Integer, FieldInstruction)()
             For Each instruction In scene.Instructions
-                If instruction.IsOperation OrElse instruction.Domain <> FieldDomain.Primitives OrElse
+                If instruction.IsOperation OrElse instruction.Domain <> DomainKind.None OrElse
                         instruction.PrimitiveId < 0 OrElse owners.ContainsKey(instruction.PrimitiveId) Then Continue For
 
                 owners.Add(instruction.PrimitiveId, instruction)

@@ -267,7 +267,7 @@ Namespace Core.SDF.Evaluation
             PrimitiveNodeIds = Array.AsReadOnly(ids.ToArray())
             Dim tools(PrimitiveNodeIds.Count - 1) As Integer
             For Each instruction As FieldInstruction In _instructions
-                If Not instruction.IsOperation AndAlso instruction.Domain = DomainKind.Body AndAlso instruction.PrimitiveId >= 0 AndAlso
+                If Not instruction.IsOperation AndAlso instruction.Domain = DomainKind.None AndAlso instruction.PrimitiveId >= 0 AndAlso
                    instruction.PrimitiveId < tools.Length Then tools(instruction.PrimitiveId) = instruction.Tool
                 ' Height maps load only for a positive HeightReach. The probe measures the
                 ' undisplaced geometry through GeometryDistance.
@@ -283,7 +283,7 @@ Namespace Core.SDF.Evaluation
             ' Validation pass: bodies add 1 to depth and operations subtract 1, which nets pop two
             ' and push one. For "A B op", depth goes 1, 2, 1 and RequiredStackDepth is 2.
             For Each instruction As FieldInstruction In _instructions
-                If instruction.Domain <> DomainKind.Body Then
+                If instruction.Domain <> DomainKind.None Then
                     groups += If(instruction.Domain = DomainKind.Begin, 1, -1)
                     ' An End needs at least one value on the stack to carry out of its group.
                     If groups < 0 OrElse (instruction.Domain = DomainKind.End AndAlso depth < 1) Then Throw New ArgumentException("Invalid field stack program.")
@@ -355,7 +355,7 @@ Namespace Core.SDF.Evaluation
             Next
             For index As Integer = 0 To _instructions.Length - 1
                 Dim instruction As FieldInstruction = _instructions(index)
-                If Not instruction.IsOperation AndAlso instruction.Domain = DomainKind.Body Then
+                If Not instruction.IsOperation AndAlso instruction.Domain = DomainKind.None Then
                     ' Stored in the body's own units: reach 0.5 at scale 2 gives 0.25. A
                     ' non-positive scale or a non-finite reach stores 0.
                     instruction.OutlineReach = If(instruction.DistanceScale > 0.0F AndAlso Single.IsFinite(reach(index)),

@@ -143,7 +143,7 @@ Public NotInheritable Class HeightMap
             ' result is 0.
             blend = pn * pn * pn * pn
             blend /= Math.Max(blend.X + blend.Y + blend.Z, 1.0E-20!)
-        ElseIf mapping = TextureMapping.Plane Then
+        ElseIf mapping = TextureMapping.Planar Then
             ' On a tie, the later axis wins.
             blend = If(pn.X > pn.Y AndAlso pn.X > pn.Z, Numerics.Vector3.UnitX, If(pn.Y > pn.Z, Numerics.Vector3.UnitY, Numerics.Vector3.UnitZ))
         End If
@@ -230,15 +230,15 @@ Module ProfileMath
         End If
         ' Clearing the lowest bit sends kinds that differ only in bit 0 to the same profile.
         Select Case CInt(kind) And Not 1
-            Case PrimitiveCatalog.Circle
+            Case SceneNode.PrimitiveType.ExtrudedCircle
                 Return point.Length() - p(0)
-            Case PrimitiveCatalog.Box
+            Case SceneNode.PrimitiveType.ExtrudedBox
                 Return Box2D(point, New Vector2(p(0), p(1)))
-            Case PrimitiveCatalog.RoundBox
+            Case SceneNode.PrimitiveType.ExtrudedRoundBox
                 ' Shrinking the box by the radius and then subtracting the radius keeps the outer
                 ' extents at p(0), p(1) while rounding the corners by p(2).
                 Return Box2D(point, New Vector2(p(0), p(1)) - New Vector2(p(2))) - p(2)
-            Case PrimitiveCatalog.Triangle
+            Case SceneNode.PrimitiveType.ExtrudedTriangle
                 Dim root3 = MathF.Sqrt(3.0!)
                 ' Vector2 is a structure passed ByVal, so the cases below reshape point only
                 ' locally.
@@ -247,13 +247,13 @@ Module ProfileMath
                 If point.X + root3 * point.Y > 0.0! Then point = New Vector2(point.X - root3 * point.Y, -root3 * point.X - point.Y) * 0.5!
                 point.X -= Math.Clamp(point.X, -2.0! * p(0), 0.0!)
                 Return -point.Length() * MathF.Sign(point.Y)
-            Case PrimitiveCatalog.Hexagon
+            Case SceneNode.PrimitiveType.ExtrudedHexagon
                 Dim edge = New Vector2(-0.8660254!, 0.5!)
                 point = Vector2.Abs(point)
                 point -= 2.0! * MathF.Min(Vector2.Dot(edge, point), 0.0!) * edge
                 point -= New Vector2(Math.Clamp(point.X, -0.57735026! * p(0), 0.57735026! * p(0)), p(0))
                 Return point.Length() * MathF.Sign(point.Y)
-            Case PrimitiveCatalog.Trapezoid
+            Case SceneNode.PrimitiveType.ExtrudedTrapezoid
                 Dim lowerHalfWidth = p(0), upperHalfWidth = p(1), trapHeight = p(2)
                 point.X = MathF.Abs(point.X)
                 Dim ca = New Vector2(upperHalfWidth, trapHeight)
@@ -261,14 +261,14 @@ Module ProfileMath
                 Dim cc = New Vector2(point.X - MathF.Min(point.X, If(point.Y < 0.0!, lowerHalfWidth, upperHalfWidth)), MathF.Abs(point.Y) - trapHeight)
                 Dim cd = point - ca + cb * Math.Clamp(Vector2.Dot(ca - point, cb) / Vector2.Dot(cb, cb), 0.0!, 1.0!)
                 Return If(cd.X < 0.0! AndAlso cc.Y < 0.0!, -1.0!, 1.0!) * MathF.Sqrt(MathF.Min(Vector2.Dot(cc, cc), Vector2.Dot(cd, cd)))
-            Case PrimitiveCatalog.ChamferBox
+            Case SceneNode.PrimitiveType.ExtrudedChamferBox
                 point = Vector2.Abs(point) - New Vector2(p(0), p(1))
                 If point.Y > point.X Then point = New Vector2(point.Y, point.X)
                 point.Y += p(2)
                 If point.Y < 0.0! AndAlso point.Y + point.X * (-0.41421354!) < 0.0! Then Return point.X
                 If point.X < point.Y Then Return (point.X + point.Y) * 0.70710677! ' sqrt(0.5)
                 Return point.Length()
-            Case PrimitiveCatalog.IsoscelesTriangle
+            Case SceneNode.PrimitiveType.ExtrudedIsoscelesTriangle
                 point.X = MathF.Abs(point.X)
                 Dim par = New Vector2(p(0), p(1))
                 Dim parA = point - par * Math.Clamp(Vector2.Dot(point, par) / Vector2.Dot(par, par), 0.0!, 1.0!)
@@ -278,7 +278,7 @@ Module ProfileMath
                 Dim parD = New Vector2(MathF.Min(Vector2.Dot(parA, parA), Vector2.Dot(parB, parB)),
                                        MathF.Min(parS * (point.X * par.Y - point.Y * par.X), parS * (point.Y - par.Y)))
                 Return -MathF.Sqrt(parD.X) * MathF.Sign(parD.Y)
-            Case PrimitiveCatalog.Pentagon
+            Case SceneNode.PrimitiveType.ExtrudedPentagon
                 Dim e0 = New Vector2(-0.809017!, 0.58778524!)
                 Dim e1 = New Vector2(0.809017!, 0.58778524!)
                 point.X = MathF.Abs(point.X)
@@ -286,7 +286,7 @@ Module ProfileMath
                 point -= 2.0! * MathF.Min(Vector2.Dot(e1, point), 0.0!) * e1
                 point -= New Vector2(Math.Clamp(point.X, -p(0) * 0.72654253!, p(0) * 0.72654253!), p(0))
                 Return point.Length() * MathF.Sign(point.Y)
-            Case PrimitiveCatalog.Octagon
+            Case SceneNode.PrimitiveType.ExtrudedOctagon
                 Dim k1 = New Vector2(-0.9238795!, 0.38268343!)
                 Dim k2 = New Vector2(0.9238795!, 0.38268343!)
                 point = Vector2.Abs(point)
@@ -294,14 +294,14 @@ Module ProfileMath
                 point -= 2.0! * MathF.Min(Vector2.Dot(k2, point), 0.0!) * k2
                 point -= New Vector2(Math.Clamp(point.X, -0.41421357! * p(0), 0.41421357! * p(0)), p(0))
                 Return point.Length() * MathF.Sign(point.Y)
-            Case PrimitiveCatalog.Pie
+            Case SceneNode.PrimitiveType.ExtrudedPie
                 point.X = MathF.Abs(point.X)
                 Dim pw = New Vector2(MathF.Sin(p(0)), MathF.Cos(p(0)))
                 Dim hexA = point.Length() - p(1)
                 Dim hexB = point - pw * Math.Clamp(Vector2.Dot(point, pw), 0.0!, p(1))
                 Dim hexC = hexB.Length() * MathF.Sign(pw.Y * point.X - pw.X * point.Y)
                 Return MathF.Max(hexA, hexC)
-            Case PrimitiveCatalog.CutDisk
+            Case SceneNode.PrimitiveType.ExtrudedCutDisk
                 ' Needs |p(1)| <= p(0); otherwise the square root is NaN.
                 Dim ph = p(0), pr1 = p(1), pw = MathF.Sqrt(ph * ph - pr1 * pr1)
                 point.X = MathF.Abs(point.X)
@@ -309,15 +309,15 @@ Module ProfileMath
                 If k < 0.0! Then Return point.Length() - ph
                 If point.X < pw Then Return pr1 - point.Y
                 Return (point - New Vector2(pw, pr1)).Length()
-            Case PrimitiveCatalog.Arc
+            Case SceneNode.PrimitiveType.ExtrudedArc
                 point.X = MathF.Abs(point.X)
                 Dim c = New Vector2(MathF.Sin(p(0)), MathF.Cos(p(0)))
                 Return If(c.Y * point.X > c.X * point.Y, (point - c * p(1)).Length(), MathF.Abs(point.Length() - p(1))) - p(2)
-            Case PrimitiveCatalog.RoundedCross
+            Case SceneNode.PrimitiveType.ExtrudedRoundedX
                 point = Vector2.Abs(point)
                 Dim reach = MathF.Min(point.X + point.Y, p(0)) * 0.5!
                 Return (point - New Vector2(reach)).Length() - p(1)
-            Case PrimitiveCatalog.Heart
+            Case SceneNode.PrimitiveType.ExtrudedHeart
                 ' This profile reads no parameters; its size is fixed in point units.
                 point.X = MathF.Abs(point.X)
                 If point.Y + point.X > 1.0! Then Return (point - New Vector2(0.25!, 0.75!)).Length() - 0.35355338!
@@ -325,13 +325,13 @@ Module ProfileMath
                 Dim toDiagonal = point - New Vector2(0.5! * MathF.Max(point.X + point.Y, 0.0!))
                 Dim diagonalSquared = Vector2.Dot(toDiagonal, toDiagonal)
                 Return MathF.Sqrt(MathF.Min(toTop, diagonalSquared)) * MathF.Sign(point.X - point.Y)
-            Case PrimitiveCatalog.Rhombus
+            Case SceneNode.PrimitiveType.ExtrudedRhombus
                 point = Vector2.Abs(point)
                 Dim rh = New Vector2(p(0), -p(1))
                 Dim rhT = Math.Clamp((Vector2.Dot(rh, point) + rh.Y * rh.Y) / Vector2.Dot(rh, rh), 0.0!, 1.0!)
                 point -= New Vector2(rh.X * rhT, rh.Y * (rhT - 1.0!))
                 Return point.Length() * MathF.Sign(point.X)
-            Case PrimitiveCatalog.Hexagram
+            Case SceneNode.PrimitiveType.ExtrudedHexagram
                 point = Vector2.Abs(point)
                 Dim k1 = New Vector2(-0.5!, 0.8660254!)
                 Dim k2 = New Vector2(0.8660254!, -0.5!)
@@ -339,13 +339,13 @@ Module ProfileMath
                 point -= 2.0! * MathF.Min(Vector2.Dot(k2, point), 0.0!) * k2
                 point -= New Vector2(Math.Clamp(point.X, p(0) * 0.57735026!, p(0) * 1.7320508!), p(0))
                 Return point.Length() * MathF.Sign(point.Y)
-            Case PrimitiveCatalog.Vesica
+            Case SceneNode.PrimitiveType.ExtrudedVesica
                 point = Vector2.Abs(point)
                 ' p(1) must be nonzero.
                 Dim vd = 0.5! * (p(0) * p(0) - p(1) * p(1)) / p(1)
                 If p(0) * point.Y < vd * (point.X - p(0)) Then Return (point - New Vector2(p(0), 0.0!)).Length()
                 Return (point - New Vector2(0.0!, -vd)).Length() - vd - p(1)
-            Case PrimitiveCatalog.Moon
+            Case SceneNode.PrimitiveType.ExtrudedMoon
                 point.Y = MathF.Abs(point.Y)
                 Dim md = p(0), ra = p(1), rb = p(2)
                 ' md must be nonzero.
@@ -353,7 +353,7 @@ Module ProfileMath
                 Dim mb = MathF.Sqrt(MathF.Max(ra * ra - ma * ma, 0.0!))
                 If md * (point.X * mb - point.Y * ma) > md * md * MathF.Max(mb - point.Y, 0.0!) Then Return (point - New Vector2(ma, mb)).Length()
                 Return MathF.Max(point.Length() - ra, rb - (point - New Vector2(md, 0.0!)).Length())
-            Case PrimitiveCatalog.Parallelogram
+            Case SceneNode.PrimitiveType.ExtrudedParallelogram
                 Dim skew = New Vector2(p(2), p(1))
                 If point.Y < 0.0! Then point = -point
                 Dim w = point - skew
@@ -368,7 +368,7 @@ Module ProfileMath
                 Dim nearestBoth = MathF.Min(nearest, v.LengthSquared())
                 inside = MathF.Min(inside, p(0) * p(1) - MathF.Abs(side))
                 Return MathF.Sqrt(nearestBoth) * MathF.Sign(-inside)
-            Case PrimitiveCatalog.UnevenCapsule
+            Case SceneNode.PrimitiveType.ExtrudedUnevenCapsule
                 point.X = MathF.Abs(point.X)
                 ' p(2) must be nonzero. Slopes steeper than 1 give rise 0.
                 Dim slope = (p(0) - p(1)) / p(2)
@@ -377,7 +377,7 @@ Module ProfileMath
                 If k < 0.0! Then Return point.Length() - p(0)
                 If k > rise * p(2) Then Return (point - New Vector2(0.0!, p(2))).Length() - p(1)
                 Return Vector2.Dot(point, New Vector2(rise, slope)) - p(0)
-            Case PrimitiveCatalog.Pentagram
+            Case SceneNode.PrimitiveType.ExtrudedPentagram
                 Dim v1 = New Vector2(0.809017!, -0.58778524!)
                 Dim v2 = New Vector2(-0.809017!, -0.58778524!)
                 Dim v3 = New Vector2(0.309017!, -0.95105654!)
@@ -388,7 +388,7 @@ Module ProfileMath
                 point.Y -= p(0)
                 Dim offset = point - v3 * Math.Clamp(Vector2.Dot(point, v3), 0.0!, 0.72654253! * p(0))
                 Return offset.Length() * MathF.Sign(point.Y * v3.X - point.X * v3.Y)
-            Case PrimitiveCatalog.Tunnel
+            Case SceneNode.PrimitiveType.ExtrudedTunnel
                 point = New Vector2(MathF.Abs(point.X), -point.Y)
                 Dim q = point - New Vector2(p(0), p(1))
                 Dim d1 = New Vector2(MathF.Max(q.X, 0.0!), q.Y).LengthSquared()

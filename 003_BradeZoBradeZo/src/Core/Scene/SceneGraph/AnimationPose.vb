@@ -4,6 +4,9 @@ Imports BradeZo.BradeZo.Utils.Math
 
 Namespace Core.Scene.SceneGraph
 
+    ''' <summary>The local matrix of a node at a time.</summary>
+    Public Delegate Function LocationHandler(Of T, TResult)(value As T) As TResult
+
     ''' <summary>
     ''' Resolves animation into the live scene: clips, dolly paths, IK,
     ''' constraints, joint limits, mesh clips and skin bases.

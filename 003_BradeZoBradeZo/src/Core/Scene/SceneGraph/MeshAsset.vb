@@ -121,7 +121,7 @@ Public NotInheritable Class MeshAsset
 
         Dim vertexInfluences = Imported.VertexInfluences
         Dim vertexWeights = Imported.VertexWeights
-        For vertex = 0 To vertices - 1
+        For vertex As Integer = 0 To vertices - 1
             Dim point = Imported.Positions(vertex)
             Dim normal = Imported.Normals(vertex)
             Dim p = Vector3.Zero
@@ -168,7 +168,7 @@ Public NotInheritable Class MeshAsset
 
             Dim lookup = New Dictionary(Of (Int64, Int64, Int64), Integer)()
             Dim place = New Integer(vertices - 1) {}
-            For vertex = 0 To vertices - 1
+            For vertex As Integer = 0 To vertices - 1
                 Dim point = RestPositions(vertex)
                 Dim key = (CLng(Math.Round(point.X / granularity)), CLng(Math.Round(point.Y / granularity)), CLng(Math.Round(point.Z / granularity)))
                 Dim place_index As Integer
@@ -228,7 +228,7 @@ Public NotInheritable Class MeshAsset
         ' -1, so every face passes.
         Dim cosLimit As Single = MathF.Cos(Math.Clamp(angle, 0.0F, 180.0F) * MathF.PI / 180.0F) - 0.0001F
         If normals Is Nothing OrElse normals.Length <> positions.Length Then normals = New Vector3(positions.Length - 1) {}
-        For vertex = 0 To positions.Length - 1
+        For vertex As Integer = 0 To positions.Length - 1
             Dim interest = Vector3.Zero
             ' The reference direction is the sum of the vertex's own face normals, before welding.
             For Each face_index In _vertexFaces(vertex)
@@ -286,7 +286,7 @@ Public NotInheritable Class MeshAsset
             Math.Clamp(material.Metallic, 0.0F, 1.0F),
             Math.Clamp(material.Roughness, 0.0F, 1.0F),
             Math.Clamp(material.Emission, 0.0F, 100.0F),
-            TextureMapping.UvMapping Or TextureMapping.MeshMapping,
+            TextureMapping.UV,
             1.0F, 1.0F,
             textures, 0.0F, 1.5F, 0.05F, 0.5F, Nothing, Nothing, 0.0F)
     End Function

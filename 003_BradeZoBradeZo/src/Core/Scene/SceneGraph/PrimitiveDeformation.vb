@@ -3,6 +3,9 @@ Imports BradeZo.BradeZo.Utils.Math
 
 Namespace Core.Scene.SceneGraph
 
+    ''' <summary>A test or mapping of one stored value.</summary>
+    Public Delegate Function VectorTransform(Of T, TResult)(value As T) As TResult
+
     ''' <summary>
     ''' A non destructive local shaping applied to a primitive: a twist, a bend and a taper about
     ''' the X, Y and Z axes and a surface noise, together with a repetition of copies of the

@@ -227,9 +227,9 @@ Namespace Core.Scene.SceneGraph
                 ' Height reach is added only to finite boxes; an unbounded box stays unbounded.
                 If branchBounds.IsFinite Then branchBounds = branchBounds.Expanded(node.Material.HeightReach)
                 hasGeometry = True
-            ElseIf node.Primitive <> SceneNode.PrimitiveType.None Then
+            ElseIf node.Primitive <> SceneNode.PrimitiveType.Unknown Then
                 ' Only Primitive nodes may carry a primitive type, so any other kind must have
-                ' None.
+                ' Unknown.
                 Throw New SceneCompilationException(node, "A non-primitive node contains primitive geometry.")
             End If
             Dim targetDomain = -1

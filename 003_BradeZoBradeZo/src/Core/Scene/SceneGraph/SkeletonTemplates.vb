@@ -353,7 +353,7 @@ Namespace Core.Scene.SceneGraph
             ' The extent is the diagonal of the pose's bounding box. The human template at rest
             ' spans about (1.64, 1.9, 0.21), which gives about 2.52.
             Dim dimension = MathF.Max(span.Length(), 0.001F)
-            Dim material As New SurfaceMaterial(New Vector3(0.86F, 0.72F, 0.62F), 0, 0.55F, 0, TextureMapping.None, 1, 1, Nothing, 0, 1.5F, 0.05F, 0.5F, Nothing, Nothing, 0)
+            Dim material As New SurfaceMaterial(New Vector3(0.86F, 0.72F, 0.62F), 0, 0.55F, 0, TextureMapping.Triplanar, 1, 1, Nothing, 0, 1.5F, 0.05F, 0.5F, Nothing, Nothing, 0)
             For Each b In bones
                 Dim boneLen = MathF.Max(b.boneLength, 0.0001F)
                 Dim part As New SceneNode(b.name & " body") With {.Material = material}

@@ -2,6 +2,9 @@ Imports System.Numerics
 
 Namespace Core.Scene.SceneGraph
 
+    ''' <summary>A check of one material value.</summary>
+    Public Delegate Function ValueFunction(Of T, TResult)(value As T) As TResult
+
     ''' <summary>
     ''' The surface quality of a part or a paint sample: a base colour, metallic, roughness and
     ''' emission factors, the image each texture slot is put on, and the mapping, tiling and
