@@ -320,6 +320,11 @@ Public Class SceneViewModel
     End Function
 
     Public Function AddExtendedPrimitive(kind As SceneNode.PrimitiveType, Optional customParameters As Single() = Nothing) As SceneNode
+        Return ExecuteEdit(Function() AddPrimitive(GetDefaultParent(), kind, customParameters))
+    End Function
+
+    ''' <summary>Adds a primitive of the kind as the last child of <paramref name="parent"/> and selects it.</summary>
+    Public Function AddPrimitive(parent As SceneNode, kind As SceneNode.PrimitiveType, Optional customParameters As Single() = Nothing) As SceneNode
         Return ExecuteEdit(Function()
                                ' Custom parameters are cloned so the caller's array cannot later
                                ' change the stored node. Catalog defaults are used when none are
@@ -328,7 +333,6 @@ Public Class SceneViewModel
                                If parameters.Length = 0 Then Throw New ArgumentOutOfRangeException(NameOf(kind))
                                Dim validationError = PrimitiveCatalog.ValidationError(kind, parameters)
                                If validationError IsNot Nothing Then Throw New ArgumentException(validationError)
-                               Dim parent = GetDefaultParent()
                                Dim baseName = kind.ToString()
                                Dim index = 1
                                ' Picks the lowest free number among the parent's direct children
@@ -345,6 +349,80 @@ Public Class SceneViewModel
                                IsDirty = True
                                Return node
                            End Function)
+    End Function
+
+    ''' <summary>
+    ''' Gives <paramref name="node"/> the primitive kind and parameters in place, keeping its name,
+    ''' transform and material, and selects it.
+    ''' </summary>
+    Public Function ReplaceWithPrimitive(node As SceneNode, kind As SceneNode.PrimitiveType, parameters As Single()) As SceneNode
+        Return ExecuteEdit(Function()
+                               Dim values = DirectCast(parameters.Clone(), Single())
+                               Dim validationError = PrimitiveCatalog.ValidationError(kind, values)
+                               If validationError IsNot Nothing Then Throw New ArgumentException(validationError)
+                               node.Primitive = kind
+                               node.PrimitiveParameters = values
+                               SelectedNode = node
+                               Return node
+                           End Function)
+    End Function
+
+    ''' <summary>
+    ''' Keys the node's rotation, and its position when <paramref name="includePosition"/> is set,
+    ''' and its scale unless it is a bone (a bone carries its scale as length), at the time. A key
+    ''' already at that time keeps its easing.
+    ''' </summary>
+    Public Sub SetKey(node As SceneNode, time As Single, position As Vector3, rotation As Vector3, scale As Vector3, includePosition As Boolean)
+        ExecuteEdit(Function()
+                        Dim animation = node.Animation
+                        If includePosition Then animation = Keyed(animation, AnimationChannel.Position, time, position)
+                        animation = Keyed(animation, AnimationChannel.Rotation, time, rotation)
+                        If node.Kind <> SceneNode.SceneNodeKind.Bone Then animation = Keyed(animation, AnimationChannel.Scale, time, scale)
+                        node.Animation = animation
+                        ReviseAnimation()
+                        Return True
+                    End Function)
+    End Sub
+
+    ''' <summary>Removes the node's keys at the time from every channel.</summary>
+    Public Sub DeleteKey(node As SceneNode, time As Single)
+        ExecuteEdit(Function()
+                        node.Animation = node.Animation.WithoutKey(time)
+                        Return True
+                    End Function)
+    End Sub
+
+    ''' <summary>Removes every key of the node.</summary>
+    Public Sub ClearKeys(node As SceneNode)
+        ExecuteEdit(Function()
+                        node.Animation = NodeAnimation.Empty
+                        Return True
+                    End Function)
+    End Sub
+
+    ''' <summary>
+    ''' Checks every node's keys after an animation edit. Run inside an edit, so keys beyond
+    ''' NodeAnimation's limits throw and the whole edit is rolled back.
+    ''' </summary>
+    Public Sub ReviseAnimation()
+        Dim pending As New Stack(Of SceneNode)(RootNodes)
+        While pending.Count > 0
+            Dim node = pending.Pop()
+            Dim problem = node.Animation.ValidationError()
+            If problem IsNot Nothing Then Throw New InvalidOperationException($"'{node.Name}': {problem}")
+            For Each child In node.Children
+                pending.Push(child)
+            Next
+        End While
+    End Sub
+
+    ''' <summary>Lays a key, keeping the easing of a key already within NodeAnimation.SameTime.</summary>
+    Private Shared Function Keyed(animation As NodeAnimation, channel As AnimationChannel, time As Single, value As Vector3) As NodeAnimation
+        Dim ease = KeyEase.Smooth
+        For Each existing In animation.Keys(channel)
+            If MathF.Abs(existing.Time - time) <= NodeAnimation.SameTime Then ease = existing.Ease
+        Next
+        Return animation.WithKey(channel, time, value, ease)
     End Function
     ''' <summary>
     ''' Calls the public overload, which runs inline inside the surrounding ExecuteEdit, so the

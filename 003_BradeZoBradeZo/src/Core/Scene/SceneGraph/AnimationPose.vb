@@ -31,6 +31,31 @@ Namespace Core.Scene.SceneGraph
             Return False
         End Function
 
+        ''' <summary>Is the bone posed: does it hold position or rotation keys (a bone's scale is never keyed)?</summary>
+        Public Function HasPose(bone As SceneNode) As Boolean
+            Return bone.Animation.HasKeys(AnimationChannel.Position) OrElse bone.Animation.HasKeys(AnimationChannel.Rotation)
+        End Function
+
+        ''' <summary>
+        ''' Keys <paramref name="root"/> and the bones below it back to the clip at the time: each
+        ''' bone with rotation keys gets a rotation key equal to its rest turn, so its own change
+        ''' from rest is none there and the clip's turn shows alone. A key already at that time
+        ''' keeps its easing. <paramref name="changeCount"/> is raised by one for each bone keyed.
+        ''' </summary>
+        Public Sub KeyRestTurn(root As SceneNode, time As Single, ByRef changeCount As Integer)
+            If root.Kind = SceneNode.SceneNodeKind.Bone AndAlso root.Animation.HasKeys(AnimationChannel.Rotation) Then
+                Dim ease = KeyEase.Smooth
+                For Each existing In root.Animation.Keys(AnimationChannel.Rotation)
+                    If MathF.Abs(existing.Time - time) <= NodeAnimation.SameTime Then ease = existing.Ease
+                Next
+                root.Animation = root.Animation.WithKey(AnimationChannel.Rotation, time, root.Transform.RotationEulerDegrees, ease)
+                changeCount += 1
+            End If
+            For Each child In root.Children
+                KeyRestTurn(child, time, changeCount)
+            Next
+        End Sub
+
         ''' <summary>Resolve the tree into this frame's pose.</summary>
         Public Function Apply(roots As List(Of SceneNode), time As Single) As List(Of SceneNode)
             Dim parents As Dictionary(Of SceneNode, SceneNode) = New Dictionary(Of SceneNode, SceneNode)()

@@ -100,6 +100,11 @@ Namespace Core.Scene.SceneGraph
             Return New SurfaceMaterial(Color, Metallic, Roughness, Emission, Mapping, Tiling, NormalStrength, paths, Transmission, RefractiveIndex, HeightAmount, HeightMid, UvScale, UvOffset, UvRotation)
         End Function
 
+        ''' <summary>A separate material with the same values.</summary>
+        Public Function Clone() As SurfaceMaterial
+            Return New SurfaceMaterial(Color, Metallic, Roughness, Emission, Mapping, Tiling, NormalStrength, _maps, Transmission, RefractiveIndex, HeightAmount, HeightMid, UvScale, UvOffset, UvRotation)
+        End Function
+
         ''' <summary>The texture matrix built from this material's scale, rotation and shift.</summary>
         Public ReadOnly Property Place As Matrix3x2
             Get
