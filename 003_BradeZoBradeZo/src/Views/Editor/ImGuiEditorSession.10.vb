@@ -50,7 +50,8 @@ Namespace Views.Editor
             ' paths.
             _sliceSettings = settings
             ' Each path's points are flattened to interleaved X,Y singles, so (1,2),(3,4) becomes
-            ' {1,2,3,4}, and the path kind is passed as its integer value.
+            ' {1,2,3,4}, and the path kind is passed as its integer value. Per-tool filament lengths
+            ' are narrowed from Double to Single in tool order.
             Dim editorResult As New EditorSliceResult(
                 result.Layers.Select(Function(layer As SliceLayer) _
                     layer.Paths.Select(Function(path As ToolPath) _
@@ -61,10 +62,9 @@ Namespace Views.Editor
                                                CInt(path.Kind), path.Closed) With {
                                                .Tool = path.Tool}).ToArray()).ToArray(),
                 result.Layers.Select(Function(layer As SliceLayer) layer.Z).ToArray(),
-                result.Size, CSng(result.FilamentLength), result.PrintSeconds, result.Warnings.ToArray())
-            ' Per-tool filament lengths are narrowed from Double to Single in tool order.
-            editorResult.FilamentByTool = result.FilamentByTool.Select(Function(length As Double) CSng(length)).ToArray(
-                                                                                                                      )
+                result.Size, CSng(result.FilamentLength), result.PrintSeconds, result.Warnings.ToArray()) With {
+                .FilamentByTool = result.FilamentByTool.Select(Function(length As Double) CSng(length)).ToArray(
+                                                                                                                      )}
             Return editorResult
         End Function
 
@@ -97,7 +97,7 @@ Namespace Views.Editor
         ''' </summary>
         Public Sub PickRenderOutput(video As Boolean, chosen As Action(Of String)) _
             Implements IEditorSession.PickRenderOutput
-            PickPath(Function() _viewModel.PickRenderOutputPath(video), chosen)
+            PickPath(Function() _viewModel.PickRenderPath(video), chosen)
         End Sub
 
         Public Sub PickRenderEnvironment(chosen As Action(Of String)) Implements IEditorSession.PickRenderEnvironment

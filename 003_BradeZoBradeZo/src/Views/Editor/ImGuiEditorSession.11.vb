@@ -10,6 +10,15 @@ Imports BradeZo.BradeZo.Utils.IO
 
 Namespace Views.Editor
 
+''' <summary>A value worked out for one node, such as its world matrix.</summary>
+Public Delegate Function NodeFunction(Of T, TResult)(node As T) As TResult
+
+''' <summary>A check of one id, such as whether it names a node of the scene.</summary>
+Public Delegate Function IdLookup(Of T, TResult)(id As T) As TResult
+
+''' <summary>Work run now or later on the dispatcher, taking nothing and giving nothing.</summary>
+Public Delegate Sub VoidAction()
+
 Partial Public NotInheritable Class ImGuiEditorSession
 
     Partial Friend NotInheritable Class ClipLoadContext
@@ -512,7 +521,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
                 node.Kind = SceneNode.SceneNodeKind.Light
                 ' Any kind other than "camera" makes a light. "light_spot" and "light_sun" pick
                 ' spot and directional lights, and everything else becomes a point light.
-                node.ObjectValues = SceneObjects.DefaultLight(If(Kind = "light_spot", LightKind.Spot, If(Kind = "light_sun", LightKind.Directional, LightKind.Point)))
+                node.ObjectValues = SceneObjects.DefaultLight(If(Kind = "light_spot", LightKind.Spot, If(Kind = "light_sun", LightKind.Sun, LightKind.Point)))
                 ' Only "light_point" gets the offset position; other lights sit straight above the
                 ' origin.
                 node.Transform.Position = If(Kind = "light_point", New Vector3(2, 4, -2), New Vector3(0, 4, 0))
@@ -540,6 +549,60 @@ Partial Public NotInheritable Class ImGuiEditorSession
                 Next
             Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
             End Try
+        End Sub
+    End Class
+
+    Friend NotInheritable Class InspectClosure
+        Public Asset As MeshAsset
+        Public EditorMaterials As EditorMaterial()
+
+        Friend Function CreateMeshSlot(slot As Integer) As EditorMeshSlot
+            ' A slot the draft gives a material shows that one as changed; any other shows the
+            ' model's own material.
+            Dim own = If(slot < EditorMaterials.Length, EditorMaterials(slot), Nothing)
+            Return New EditorMeshSlot(slot, Asset.Imported.Materials(slot).Name, If(own, ToEditorMaterial(Asset.Materials(slot))), own IsNot Nothing)
+        End Function
+
+        Friend Function LoadClip(clip As EditorClip) As EditorClip
+            ' Each clip is retargeted onto the model to measure it; one that cannot be read
+            ' carries the reason in place of a throw.
+            Try
+                Dim loaded = ClipPlayer.Load(Asset, clip.Source)
+                Return New EditorClip(clip.Name, clip.Source, loaded.Duration, loaded.Matched, "")
+            Catch ex As Exception When IsReadProblem(ex)
+                Return New EditorClip(clip.Name, clip.Source, 0F, 0, ex.Message)
+            End Try
+        End Function
+    End Class
+
+    Friend NotInheritable Class CharacterThumbnailRenderer
+        Public CharacterAsset As CharacterAsset
+
+        Friend Function RenderCharacter(size As Integer) As Byte()
+            Dim asset = MeshAsset.Load(CharacterAsset.Model)
+            Dim mesh As SceneNode = Nothing
+            ' The character stands in the opening pose of its first clip, framed to itself.
+            Dim group = Dressed(CharacterAsset, asset, mesh, If(CharacterAsset.Clips.Length > 0, 0, -1))
+            Dim posed = AnimationPose.Apply(New List(Of SceneNode) From {group}, 0.0F)
+            Return Core.Rendering.Output.PrefabThumbnail.Render(SceneCompiler.Compile(posed, Threading.CancellationToken.None), size)
+        End Function
+    End Class
+
+    Friend NotInheritable Class NodeInsertion
+        Public Owner As ImGuiEditorSession
+        Public SceneView As SceneViewModel
+        ' The parent the node goes under; Nothing means the default parent.
+        Public Node As SceneNode
+        ' The node inserted.
+        Public Parent As SceneNode
+        ' The mesh whose strips the timeline is fitted to.
+        Public Target As SceneNode
+
+        Friend Sub InsertAndFit()
+            ' As InsertAndFitNode, but under a chosen parent: the node is inserted before the
+            ' timeline is fitted, so the fit sees it.
+            SceneView.InsertNode(Parent, Node)
+            Owner.FitTimeline(Target)
         End Sub
     End Class
 

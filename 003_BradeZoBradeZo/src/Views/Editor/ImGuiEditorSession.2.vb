@@ -135,8 +135,8 @@ Namespace Views.Editor
         Private Shared Function ClipsOf(node As SceneNode) As EditorClip()
 
             If node Is Nothing OrElse node.Kind <> SceneNode.SceneNodeKind.Mesh OrElse node.MeshClips.Length = 0 Then Return Array.Empty(Of EditorClip)()
-            Dim asset = MeshAsset.TryLoad(node.MeshSource)
-            Return node.MeshClips.Select(Function(clip) New EditorClip(clip.Source, MeshImportRoute.FirstLabel(asset, clip.Source), clip.Name)).ToArray()
+            Dim loader As New ClipLoadContext With {.Asset = MeshAsset.TryLoad(node.MeshSource)}
+            Return node.MeshClips.Select(AddressOf loader.BuildEditorClip).ToArray()
 
         End Function
 
@@ -148,27 +148,18 @@ Namespace Views.Editor
 
         End Function
 
-        ' the cast list the picker shows - a mesh in the scene, in tree order
+        ' the cast list the picker shows - a mesh in the scene with clips, in tree order
         Private Function Characters() As EditorCharacter()
 
-            Dim found As New List(Of EditorCharacter)()
-            Dim visit As Action(Of SceneNode)
-            visit = Sub(node)
-
-                        ' Meshes under meshes are listed too, each before its children.
-                        If node.Kind = SceneNode.SceneNodeKind.Mesh Then found.Add(New EditorCharacter(node.NodeId, node.Name))
-
-                        For Each child In node.Children
-                            visit(child)
-                        Next
-
-                    End Sub
+            Dim found As New CharacterCollector(Nothing) With {.Characters2 = New List(Of EditorCharacter)()}
+            ' Meshes under meshes are listed too, each before its children.
+            found.VisitChild = AddressOf found.CollectCharacters
 
             For Each root In _viewModel.Scene.RootNodes
-                visit(root)
+                found.VisitChild(root)
             Next
 
-            Return found.ToArray()
+            Return found.Characters2.ToArray()
 
         End Function
 
@@ -274,6 +265,22 @@ Namespace Views.Editor
             Next
 
             Return steered
+
+        End Function
+
+        ' whether a clip moves this bone on the channel - a mesh whose strips play lists it among
+        ' its joints; a clip places and turns a joint but never scales it
+        Private Function CanMove(node As SceneNode, channel As AnimationChannel) As Boolean
+
+            If channel = AnimationChannel.Scale Then Return False
+            Dim scan As New BoneDriveScan(Nothing) With {.Target = node}
+            scan.VisitChild = AddressOf scan.SearchJoint
+
+            For Each root In _viewModel.Scene.RootNodes
+                scan.VisitChild(root)
+            Next
+
+            Return scan.Found
 
         End Function
 

@@ -37,7 +37,8 @@ Partial Public NotInheritable Class ImGuiEditorSession
         characterRoot.Children.Add(meshNode)
         Dim transform = meshNode.Transform.ToMatrix() * identity
 
-        Dim positions = joints.Select(Function(joint) JointWorldPosition(joint, transform)).ToArray()
+        Dim resolver As New JointPositionResolver(Nothing) With {.Transform = transform}
+        Dim positions = joints.Select(AddressOf resolver.JointWorldPosition).ToArray()
 
         ' The scale is the diagonal of the joints' bounding box, so the thresholds below follow
         ' the rig's size. For example, joints spanning (0,0,0) to (0,2,0) give a scale of 2 and a
@@ -197,7 +198,8 @@ Partial Public NotInheritable Class ImGuiEditorSession
         Dim startTime = If(target.MeshStrips.Length <> 0, target.MeshStrips.Max(Function(strip) strip.[End]), 0.0F)
         ' Loading and retargeting happen before the edit, so a clip that fails to load leaves the
         ' timeline unchanged.
-        _viewModel.Scene.ApplyEdit(Sub() AppendClip(target, clipLabel, clipSource, startTime, retargeted))
+        Dim appending As New AnimationImportState With {.Target = target, .ClipName2 = clipLabel, .ClipSource = clipSource, .StartTime = startTime, .Retargeted = retargeted, .Session = Me}
+        _viewModel.Scene.ApplyEdit(AddressOf appending.AppendClip)
         _viewModel.StatusText = String.Format("Added the animation '{0}' ({1:0.##} s) to '{2}', on the timeline at {3:0.##} s: ",
                                               clipLabel, retargeted.Duration, target.Name, startTime) &
                                 String.Format("{0} of its {1} joints matched by name.", retargeted.Matched, asset.Imported.Joints.Count)
@@ -268,7 +270,8 @@ Partial Public NotInheritable Class ImGuiEditorSession
         Dim label = If(kind = "camera", "Camera",
                    If(kind = "light_spot", "Spot light",
                    If(kind = "light_sun", "Sun light", "Point light")))
-        scene.ApplyEdit(Sub() CreateCameraOrLight(scene, parent, label, kind))
+        Dim creator As New LightOrCameraCreator With {.ViewModel = scene, .Parent = parent, .Name = label, .Kind = kind}
+        scene.ApplyEdit(AddressOf creator.CreateCameraOrLight)
         _viewModel.StatusText = "Created '" & label & "' inside '" &
                          parent.Name & "'. The still renderer (File > Render) uses it."
     End Sub
@@ -330,7 +333,8 @@ Partial Public NotInheritable Class ImGuiEditorSession
     Public Function ListAssets(userFolder As String) As EditorAssetList Implements IEditorSession.ListAssets
         Dim assets = New List(Of EditorAsset)()
         Dim projectFolder = ProjectAssetFolder()
-        Dim load = Sub(folder As String, isProject As Boolean) LoadAssets(assets, folder, isProject)
+        Dim listing As New AssetListingState(Nothing) With {.Assets = assets}
+        Dim load = Sub(folder As String, isProject As Boolean) listing.LoadAssets(folder, isProject)
         load(userFolder, False)
         If projectFolder.Length > 0 Then
             ' The project folder is listed only when it differs from the user folder, compared by
@@ -400,7 +404,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
             ' written. If compiling fails, the prefab stays saved and only the thumbnail is
             ' skipped.
             Dim scene = SceneCompiler.Compile(New SceneNode() {PrefabLibrary.Load(prefabFile)}, CancellationToken.None)
-            TraceThumbnail(prefabFile, Function(size As Integer) RenderThumbnail(scene, size))
+            TraceThumbnail(prefabFile, Function(size As Integer) Core.Rendering.Output.PrefabThumbnail.Render(scene, size))
         Catch ex As SceneCompilationException
             ' A prefab that does not compile gets no thumbnail.
             Return
@@ -411,6 +415,17 @@ Partial Public NotInheritable Class ImGuiEditorSession
         ' Each call replaces PendingThumbnail, so only the latest render is held. Exceptions stay
         ' inside that task.
         PendingThumbnail = Task.Run(Sub() WriteThumbnail(render, assetFile))
+    End Sub
+
+    ''' <summary>
+    ''' Renders the asset at the thumbnail size and writes it beside the asset as a PNG. A render
+    ''' with nothing to frame leaves the old thumbnail in place.
+    ''' </summary>
+    Private Shared Sub WriteThumbnail(render As Func(Of Integer, Byte()), assetFile As String)
+        Dim size = Core.Rendering.Output.PrefabThumbnail.DefaultSize
+        Dim pixels = render(size)
+        If pixels Is Nothing Then Return
+        PrefabLibrary.WriteThumbnail(assetFile, Core.Rendering.Output.PrefabThumbnail.EncodePng(pixels, size, size))
     End Sub
 
     Private Shared Function ToEditorMaterial(material As SurfaceMaterial) As EditorMaterial
@@ -458,7 +473,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
         ' The swatch renders the material read back from the saved file, not the live node
         ' material.
         Dim swatchMaterial = PrefabLibrary.LoadMaterial(materialFile)
-        TraceThumbnail(materialFile, Function(size As Integer) RenderSwatch(swatchMaterial, size))
+        TraceThumbnail(materialFile, Function(size As Integer) Core.Rendering.Output.PrefabThumbnail.MaterialSwatch(swatchMaterial, size))
     End Sub
 
 #End Region

@@ -62,6 +62,12 @@ Namespace Views.Editor
                 $"Applied material '{materialName}' to {targets.Count} primitives in '{node.Name}'.")
         End Sub
 
+        ''' <summary>Paints <paramref name="source"/> over a material in place: a material cannot
+        ''' change, so the target is given a copy of the source.</summary>
+        Private Shared Sub Paint(ByRef target As SurfaceMaterial, source As SurfaceMaterial)
+            target = source.Clone()
+        End Sub
+
         ' ------------------------------------------------------------------
         '  Mesh imports: every material slot of an imported mesh is its own
         '  surface. These read and edit the scene node's override for one
@@ -79,9 +85,9 @@ Namespace Views.Editor
                 Select(Function(slot)
                            Dim material As EditorMaterial = Nothing
                            ' Overrides may be missing or shorter than the slot ids. A slot with no
-                           ' override gets a Nothing material.
-                           If [overrides] IsNot Nothing AndAlso slot >= 0 AndAlso slot < [overrides].Length AndAlso [overrides](slot) IsNot Nothing Then material = ToUi([overrides](slot))
-                           Return New EditorMeshSlot(slot, asset.Imported.Materials(slot).Name, material)
+                           ' override shows the file's own material and is not marked changed.
+                           If [overrides] IsNot Nothing AndAlso slot >= 0 AndAlso slot < [overrides].Length AndAlso [overrides](slot) IsNot Nothing Then material = ToEditorMaterial([overrides](slot))
+                           Return New EditorMeshSlot(slot, asset.Imported.Materials(slot).Name, If(material, ToEditorMaterial(asset.Materials(slot))), material IsNot Nothing)
                        End Function).ToArray()
         End Function
 
@@ -238,10 +244,10 @@ Namespace Views.Editor
             Dim host = Application.Current
             If host Is Nothing Then
                 ' Without a WPF application, the picker runs on the calling thread.
-                PickPath(AddressOf OpenFile, Sub(path) chosen(path))
+                PickPath(AddressOf _viewModel.PickTexturePath, Sub(path) chosen(path))
             Else
                 ' BeginInvoke returns at once, and chosen is called later on the UI thread.
-                host.Dispatcher.BeginInvoke(CType(Sub() PickPath(AddressOf OpenFile, Sub(path) chosen(path)), Action))
+                host.Dispatcher.BeginInvoke(CType(Sub() PickPath(AddressOf _viewModel.PickTexturePath, Sub(path) chosen(path)), Action))
             End If
         End Sub
 
@@ -332,6 +338,15 @@ Namespace Views.Editor
             End If
             host.Dispatcher.BeginInvoke(CType(Sub() PickPath(Function() PickFolder(current), Sub(path) chosen(path)), Action))
         End Sub
+
+        ''' <summary>The folder dialog, opening at <paramref name="current"/> when it exists; a
+        ''' FolderPicker set on the session stands in for it. Nothing when cancelled.</summary>
+        Private Function PickFolder(current As String) As String
+            If FolderPicker IsNot Nothing Then Return FolderPicker(current)
+            Dim d As New Microsoft.Win32.OpenFolderDialog With {.Title = "Choose the assets folder"}
+            If Not String.IsNullOrWhiteSpace(current) AndAlso Directory.Exists(current) Then d.InitialDirectory = current
+            Return If(d.ShowDialog() = True, d.FolderName, Nothing)
+        End Function
 #End Region
 
 #Region " Bake "
@@ -363,7 +378,7 @@ Namespace Views.Editor
             ' the selection as its last entry, or stays empty if it is not found.
             capture = Function(node)
                           result.Add(node)
-                          If node.Id = selected.Id Then Return True
+                          If node.NodeId = selected.NodeId Then Return True
                           For Each child In node.Children
                               If capture(child) Then Return True
                           Next
@@ -431,7 +446,7 @@ Namespace Views.Editor
             Dim scene = Me.BakeSnapshot(checkedSettings.EntireScene)
             ' Either closing the session or the caller's token stops the bake.
             Dim bakeCancellation = CancellationTokenSource.CreateLinkedTokenSource(_bakeLifetime.Token, cancellation)
-            Return Task.Run(Function() DecalBaker.Bake(scene, checkedSettings, manifestPath, progress, bakeCancellation.Token))
+            Return Task.Run(Function() DecalBaker.Bake(SceneCompiler.Compile(scene, bakeCancellation.Token), checkedSettings, manifestPath, bakeCancellation.Token, progress))
         End Function
 #End Region
 

@@ -63,7 +63,7 @@ Namespace Views.Editor
             End Select
         End Function
 
-        Public Sub SetPreviewDiagnostic(message As String) Implements IEditorSession.SetPreviewDiagnostic
+        Public Sub SetPreviewDiagnostic(message As String)
             ' Nothing is stored as an empty string, so readers never see a null message.
             EnsureOpen() : _previewDiagnostic = If(message Is Nothing, "", message)
         End Sub
@@ -227,12 +227,12 @@ Namespace Views.Editor
             ' an active edit. Transform setters go through KeepChildren, while dimension, blend
             ' and material setters assign directly.
             Validate(value) : Dim node = CurrentNode()
-            KeepChildren(node, Sub() node.LocalPosition = value)
+            KeepChildren(node, Sub() node.Transform.Position = value)
         End Sub
 
         Public Sub SetRotation(value As Vector3) Implements IEditorSession.SetRotation
             Validate(value) : Dim node = CurrentNode()
-            KeepChildren(node, Sub() node.LocalRotation = value)
+            KeepChildren(node, Sub() node.Transform.RotationEulerDegrees = value)
         End Sub
 
         Public Sub SetScale(value As Vector3) Implements IEditorSession.SetScale
@@ -244,7 +244,7 @@ Namespace Views.Editor
                 _viewModel.StatusText = "Scale components must be nonzero" : Return
             End If
             Dim node = CurrentNode()
-            KeepChildren(node, Sub() node.LocalScale = value)
+            KeepChildren(node, Sub() node.Transform.Scale = value)
         End Sub
 
         Public Sub SetRadius(value As Single) Implements IEditorSession.SetRadius
@@ -260,12 +260,12 @@ Namespace Views.Editor
             Validate(value) : Dim node = CurrentNode()
             ' Zero shear is still accepted for bones, so an existing shear can be cleared.
             If node.Kind = SceneNode.SceneNodeKind.Bone AndAlso value <> Vector3.Zero Then Throw New InvalidOperationException("A bone cannot be sheared.")
-            KeepChildren(node, Sub() node.LocalShear = value)
+            KeepChildren(node, Sub() node.Transform.Shear = value)
         End Sub
 
         Public Sub SetPivot(value As Vector3) Implements IEditorSession.SetPivot
             Validate(value) : Dim node = CurrentNode()
-            KeepChildren(node, Sub() node.Pivot = value)
+            KeepChildren(node, Sub() node.Transform.Pivot = value)
         End Sub
 
         Public Sub SetPrimitiveParameter(index As Integer, value As Single) Implements IEditorSession.SetPrimitiveParameter

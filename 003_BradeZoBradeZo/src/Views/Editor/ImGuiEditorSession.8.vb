@@ -16,7 +16,11 @@ Partial Public NotInheritable Class ImGuiEditorSession
         FinishOwnedEditAndRequireIdle()
         Dim node = _viewModel.Scene.SelectedNode
         If node Is Nothing OrElse node.Kind <> SceneNode.SceneNodeKind.Primitive Then Throw New InvalidOperationException("Select a primitive to give its material a texture.")
-        Dim browse As VoidAction = Sub() UiInterop.EditorServices.BrowseTexture(slot < 3)
+        ' The chosen image goes on the slot of this node's material; a cancelled pick changes nothing.
+        Dim browse As VoidAction = Sub()
+                                       Dim path = _viewModel.PickTexturePath()
+                                       If Not String.IsNullOrWhiteSpace(path) Then _viewModel.Scene.ApplyEdit(Sub() node.Material = node.Material.WithMap(CType(slot, TextureSlot), path))
+                                   End Sub
         Dim app = Application.Current
         ' Without a WPF application there is no dispatcher, so the browse runs at once.
         If app Is Nothing Then
@@ -360,6 +364,17 @@ Partial Public NotInheritable Class ImGuiEditorSession
             _viewModel.StatusText = $"Added {kind} inside '{parent.Name}'."
         End If
     End Sub
+
+    ''' <summary>
+    ''' The primitive a kind names, read case-insensitively as Command reads it, with the
+    ''' dimensions a new one of that kind starts with.
+    ''' </summary>
+    Private Shared Function ParseKind(kind As String, ByRef parameters As Single()) As SceneNode.PrimitiveType
+        Dim [type] As SceneNode.PrimitiveType
+        If Not [Enum].TryParse(Of SceneNode.PrimitiveType)(kind, True, [type]) Then Throw New ArgumentException("Unknown primitive kind.", NameOf(kind))
+        parameters = DefaultPrimitiveParameters([type])
+        Return [type]
+    End Function
 
     Public Sub ReparentNode(sourceId As Guid, parentId As Guid, preserveWorld As Boolean) Implements IEditorSession.ReparentNode
         FinishOwnedEditAndRequireIdle()

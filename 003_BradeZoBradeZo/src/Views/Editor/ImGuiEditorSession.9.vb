@@ -137,7 +137,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
                       Next
                       ' This collects the ids of the skinned non-bone nodes in the moved subtree,
                       ' the node itself included. With none, nothing is carried.
-                      If swept.Kind <> SceneNode.SceneNodeKind.Bone AndAlso Not (swept.SkinnedBy Is Nothing) Then deformers.Add(swept.NodeId)
+                      If swept.Kind <> SceneNode.SceneNodeKind.Bone AndAlso swept.SkinRoot <> Guid.Empty Then deformers.Add(swept.NodeId)
                   End Sub
         collect(node)
         If deformers.Count = 0 Then Return result
@@ -152,7 +152,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
                     ' Every non-bone node in the scene skinned by one of those ids is carried. The
                     ' node's own ancestors are excluded, because moving one of them would move the
                     ' node again.
-                    If swept.Kind <> SceneNode.SceneNodeKind.Bone AndAlso deformers.Contains(swept.SkinnedBy) AndAlso Not walked.Contains(swept) Then result.Add(swept)
+                    If swept.Kind <> SceneNode.SceneNodeKind.Bone AndAlso deformers.Contains(swept.SkinRoot) AndAlso Not walked.Contains(swept) Then result.Add(swept)
                     If swept.Kind <> SceneNode.SceneNodeKind.Bone AndAlso hoisted.Contains(swept) Then
                         For Each child In swept.Children
                             If child.Kind = SceneNode.SceneNodeKind.Bone Then hoisted.Add(child)
@@ -302,9 +302,9 @@ Partial Public NotInheritable Class ImGuiEditorSession
                 PickPath(Function() _viewModel.PickAnimationPath(), AddressOf ImportAnimation)
             Case "skeleton_human", "skeleton_quadruped", "skeleton_bird", "skeleton_fish",
                  "skeleton_snake", "skeleton_spider", "skeleton_insect", "skeleton_tentacle"
-                ' The skeleton enum comes from the name's index in SkeletonTemplates.Names, so the
-                ' enum order must match that list. A name missing from the list gives -1.
-                CreateSkeleton(CType(Array.FindIndex(SkeletonTemplates.Names, Function(templateName) templateName = name), SkeletonTemplate))
+                ' The skeleton enum comes from the index in SkeletonTemplates.Names of the name
+                ' after "skeleton_", matched ignoring case, so the enum order must match that list.
+                CreateSkeleton(CType(Array.FindIndex(SkeletonTemplates.Names, Function(templateName) String.Equals("skeleton_" & templateName, name, StringComparison.OrdinalIgnoreCase)), SkeletonTemplate))
             Case "empty_group" : _viewModel.Scene.CreateEmptyGroup(_viewModel.Scene.GetDefaultParent())
                 _viewModel.StatusText = "Created an empty group at the scene root."
             Case "group"
@@ -352,7 +352,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
         If options Is Nothing Then Throw New ArgumentNullException(NameOf(options))
         ' The license is checked before any settings are built or an export is queued.
         AppLicense.Current.Require("Exporting meshes")
-        ' Settings are copied from options now, yet WriteExport still receives options itself when
+        ' Settings are copied from options now, yet the export still reads options' extension when
         ' it runs. The Method cast doesn't check that the value is a defined MeshMethod.
         Dim settings = New MeshExportSettings() With {
             .Resolution = options.Resolution,
@@ -367,7 +367,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
             .Threads = options.Threads,
             .MaxHoleEdges = options.MaxHoleEdges,
             .SeedCell = options.SeedCell}
-        Dim write = Sub() WriteExport(options, settings)
+        Dim write = Sub() _viewModel.ExportMesh(options.Extension, settings)
         Dim app = System.Windows.Application.Current
         ' Without a WPF application the export is written synchronously. Otherwise it is queued
         ' through WriteExportExclusive and runs after this method returns.
@@ -376,6 +376,25 @@ Partial Public NotInheritable Class ImGuiEditorSession
         Else
             app.Dispatcher.BeginInvoke(CType(Sub() WriteExportExclusive(write), Action))
         End If
+    End Sub
+
+    Private _exporting As Boolean
+
+    ''' <summary>
+    ''' Runs one export at a time on the dispatcher. The save dialog pumps the dispatcher, so an
+    ''' export queued while another is open would otherwise start inside it; it is turned away.
+    ''' </summary>
+    Private Sub WriteExportExclusive(write As Action)
+        If _exporting Then
+            _viewModel.StatusText = "An export is already running: finish it first."
+            Return
+        End If
+        _exporting = True
+        Try
+            write()
+        Finally
+            _exporting = False
+        End Try
     End Sub
 
     Private Shared Function ToSliceSettings(options As EditorSliceSettings) As SliceSettings

@@ -9,9 +9,6 @@ Namespace Views.Editor
 Partial Public NotInheritable Class ImGuiEditorSession
     Implements IEditorSession, IDisposable
 
-    Private _previewDiagnostic As String, _frameCache As EditorFrame, _frameScene As SceneViewModel,
-        _frameNode As SceneNode, _frameFilter As String
-
     Public Function Read(Optional filter As String = "") As EditorFrame Implements IEditorSession.Read
         EnsureOpen()
         Dim scene = _viewModel.Scene
@@ -154,16 +151,16 @@ Partial Public NotInheritable Class ImGuiEditorSession
             .OnionLayerCount = If(selected Is Nothing, 1, selected.OnionLayerCount),
             .OnionLayerSpacing = If(selected Is Nothing, TurnLead, selected.OnionLayerSpacing),
             .Elongation = If(selected Is Nothing, Vector3.Zero, selected.Elongation),
-            .Extruder = If(selected Is Nothing, 0, selected.Extruder)}
-        frame.Material = If(selected Is Nothing OrElse selected.Kind <> SceneNode.SceneNodeKind.Primitive, Nothing,
+            .Extruder = If(selected Is Nothing, 0, selected.Extruder),
+            .Material = If(selected Is Nothing OrElse selected.Kind <> SceneNode.SceneNodeKind.Primitive, Nothing,
             New EditorMaterial(selected.Material.Color, selected.Material.Metallic, selected.Material.Roughness, selected.Material.Emission, CInt(selected.Material.Mapping), selected.Material.Tiling, selected.Material.NormalStrength) With {
                 .Maps = selected.Material.Maps(), .Transmission = selected.Material.Transmission, .RefractiveIndex = selected.Material.RefractiveIndex,
                 .HeightAmount = selected.Material.HeightAmount, .HeightMid = selected.Material.HeightMid, .UvScale = selected.Material.UvScale, .UvOffset = selected.Material.UvOffset,
-                .UvRotation = selected.Material.UvRotation})
-        frame.Deformation = If(selected Is Nothing OrElse Not SupportedKind(selected), Array.Empty(Of Single)(), selected.Deformation.ToArray)
-        frame.IsGroup = If(selected Is Nothing OrElse selected.Kind = SceneNode.SceneNodeKind.Primitive OrElse Not SupportedKind(selected), False, canManipulate)
-        frame.MakesSurface = canManipulate
-        frame.CanElongate = (selected IsNot Nothing AndAlso selected.Kind = SceneNode.SceneNodeKind.Primitive AndAlso PrimitiveCatalog.SupportsExactElongation(selected.Primitive))
+                .UvRotation = selected.Material.UvRotation}),
+            .Deformation = If(selected Is Nothing OrElse Not SupportedKind(selected), Array.Empty(Of Single)(), selected.Deformation.ToArray),
+            .IsGroup = If(selected Is Nothing OrElse selected.Kind = SceneNode.SceneNodeKind.Primitive OrElse Not SupportedKind(selected), False, canManipulate),
+            .MakesSurface = canManipulate,
+            .CanElongate = (selected IsNot Nothing AndAlso selected.Kind = SceneNode.SceneNodeKind.Primitive AndAlso PrimitiveCatalog.SupportsExactElongation(selected.Primitive))}
         ' The key is stored after the frame is built, so an exception above leaves the previous
         ' cache untouched.
         _frameCache = frame : _frameScene = scene : _frameNode = selected : _frameFilter = filter : _frameTime = time

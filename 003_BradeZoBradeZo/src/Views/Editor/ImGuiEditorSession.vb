@@ -49,7 +49,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
     Private _poseTime As Single
 
     ''' <summary>Whether the model in the scene is animated.</summary>
-    Public ReadOnly Property HasMotion As Boolean Implements UiInterop.IEditorSession.HasMotion
+    Public ReadOnly Property HasMotion As Boolean
         Get
             Return CurrentPose().Moving
         End Get
@@ -59,7 +59,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
     ''' The model as it is posed at <see cref="AnimationTime"/>.
     ''' Does not change the model.
     ''' </summary>
-    Public Function PosedSnapshot() As List(Of SceneNode) Implements UiInterop.IEditorSession.PosedSnapshot
+    Public Function PosedSnapshot() As List(Of SceneNode)
         Dim scene = _viewModel.Scene
         If Not AnimationPose.HasMotion(scene.RootNodes) Then Return scene.GetSnapshot()
         Return AnimationPose.Apply(scene.GetSnapshot(), AnimationTime)
@@ -77,7 +77,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
     End Function
 
     ''' <summary>The moment the viewport shows, in seconds.</summary>
-    Public ReadOnly Property AnimationTime As Single Implements UiInterop.IEditorSession.AnimationTime
+    Public ReadOnly Property AnimationTime As Single
         Get
             If Not _playing Then Return _time
             Dim length = TimelineLength()
@@ -152,7 +152,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
         _viewModel.Scene.ApplyEdit(
          Sub()
              node.TimelineLength = length
-             node.TimelineFrameRate = framesPerSecond
+             node.TimelineFps = framesPerSecond
              node.TimelineLoop = [loop]
          End Sub)
         ' The shown moment is pulled back inside a timeline that got shorter.
@@ -276,7 +276,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
     Friend Const TurnLead As Single = 0.3F
 
     ''' <summary>Whether the bones are being posed.</summary>
-    Public ReadOnly Property PoseMode As Boolean Implements UiInterop.IEditorSession.PoseMode
+    Public ReadOnly Property PoseMode As Boolean
         Get
             Return _poseMode
         End Get
@@ -339,6 +339,11 @@ Partial Public NotInheritable Class ImGuiEditorSession
         _viewModel.StatusText = $"{bones.Count} scaled bone(s) were given their scale as length: bones are not scaled."
     End Sub
 
+    ''' <summary>Whether a scale is one on every axis, within 0.0001.</summary>
+    Private Shared Function IsNearlyIdentity(scale As Vector3) As Boolean
+        Return MathF.Abs(scale.X - 1.0F) <= 0.0001F AndAlso MathF.Abs(scale.Y - 1.0F) <= 0.0001F AndAlso MathF.Abs(scale.Z - 1.0F) <= 0.0001F
+    End Function
+
     ''' <summary>
     ''' Sets one channel of one node.
     ''' </summary>
@@ -347,7 +352,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
         ' pivot and shear are kept.
         Dim shown = CurrentPose().Find(node.NodeId)
         If shown IsNot Nothing AndAlso shown.Carried <> Vector3.Zero AndAlso
-          node.Kind = SceneNode.SceneNodeKind.Model Then
+          node.Kind = SceneNode.SceneNodeKind.Mesh Then
             Dim keepPivot As New TransformComponent With {
                 .Pivot = shown.Transform.Pivot, .Shear = shown.Transform.Shear,
                 .Position = shown.Transform.Position,
@@ -411,7 +416,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
     Private Function PlaceShown(node As SceneNode, shown As SceneNode, local As Matrix4x4, ByRef diagnostic As String) As Boolean
         Dim placed = Uncarried(shown, local)
         ' Only a carried model without a dolly needs the turn unwinding below.
-        If shown Is Nothing OrElse shown.Carried = Vector3.Zero OrElse Not node.Kind = SceneNode.SceneNodeKind.Model OrElse node.Dolly IsNot Nothing Then
+        If shown Is Nothing OrElse shown.Carried = Vector3.Zero OrElse Not node.Kind = SceneNode.SceneNodeKind.Mesh OrElse node.Dolly IsNot Nothing Then
             Return PlaceMatrix(node, placed, diagnostic)
         End If
         ' The turn read back from the matrix is unwound against the one shown, so
@@ -533,7 +538,6 @@ Partial Public NotInheritable Class ImGuiEditorSession
 #Region "Session state"
 
     Public Const ProjectAssetFolderName As String = "Assets"
-    Private Const MaximumThumbnailBytes As Long = 4194304L
     Private _framing As BoundingBox
     Private ReadOnly _viewModel As MainViewModelMinimal
     Private _scene As SceneViewModel
