@@ -48,9 +48,9 @@ public sealed unsafe partial class ImGuiD3D11Renderer : IDisposable
         }
         fixed (byte* pixels = rgba)
         {
-            var desc = new Texture2DDescription(Format.R8G8B8A8_UNorm, width, height, 1, 1, BindFlags.ShaderResource,
+            var desc = new Texture2DDescription(Format.R8G8B8A8_UNorm, (uint)width, (uint)height, 1, 1, BindFlags.ShaderResource,
                 ResourceUsage.Default, CpuAccessFlags.None);
-            var texture = _device.CreateTexture2D(desc, new SubresourceData((nint)pixels, width * 4));
+            var texture = _device.CreateTexture2D(desc, new SubresourceData((nint)pixels, (uint)(width * 4)));
             var view = _device.CreateShaderResourceView(texture);
             var handle = (ulong)view.NativePointer;
             // Add throws if the handle is already present, so a view pointer is never entered
@@ -70,6 +70,35 @@ public sealed unsafe partial class ImGuiD3D11Renderer : IDisposable
         {
             value.View.Dispose();
             value.Texture.Dispose();
+        }
+    }
+
+    /// <summary>
+    /// Serves the textures the frame asks for, the font atlas among them: a new or changed one is
+    /// made again whole from its pixels, and one no longer drawn is freed.
+    /// </summary>
+    private void UploadTextures(ImDrawDataPtr data)
+    {
+        var textures = data.Textures;
+        if (textures == null) return;
+        for (int n = 0; n < textures->Size; n++)
+        {
+            var texture = textures->Data[n];
+            if (texture.Status is ImTextureStatus.WantCreate or ImTextureStatus.WantUpdates)
+            {
+                // The old image, if any, is freed before its replacement takes the texture's ID.
+                ReleaseImage(texture.TexID);
+                var pixels = new byte[texture.Width * texture.Height * 4];
+                Marshal.Copy((nint)texture.GetPixels(), pixels, 0, pixels.Length);
+                texture.SetTexID(CreateImage(texture.Width, texture.Height, pixels));
+                texture.SetStatus(ImTextureStatus.OK);
+            }
+            else if (texture.Status == ImTextureStatus.WantDestroy && texture.UnusedFrames > 0)
+            {
+                ReleaseImage(texture.TexID);
+                texture.SetTexID(default);
+                texture.SetStatus(ImTextureStatus.Destroyed);
+            }
         }
     }
 
@@ -114,7 +143,7 @@ public sealed unsafe partial class ImGuiD3D11Renderer : IDisposable
     }
 
     private ID3D11Buffer DynamicBuffer(int bytes, BindFlags flags) =>
-        _device.CreateBuffer(new BufferDescription(bytes, flags, ResourceUsage.Dynamic,
+        _device.CreateBuffer(new BufferDescription((uint)bytes, flags, ResourceUsage.Dynamic,
             CpuAccessFlags.Write, ResourceOptionFlags.None, 0));
 
     public void Render(ImDrawDataPtr data)
@@ -177,7 +206,7 @@ public sealed unsafe partial class ImGuiD3D11Renderer : IDisposable
         finally { _context.Unmap(_projection, 0); }
         _context.IASetInputLayout(_layout);
         _context.IASetPrimitiveTopology(PrimitiveTopology.TriangleList);
-        _context.IASetVertexBuffer(0, _vertices!, sizeof(ImDrawVert), 0);
+        _context.IASetVertexBuffer(0, _vertices!, (uint)sizeof(ImDrawVert), 0);
         // Indices are read as 16-bit, matching the ushort size used when the index buffer is sized
         // and filled.
         _context.IASetIndexBuffer(_indices!, Format.R16_UInt, 0);
@@ -228,7 +257,7 @@ public sealed unsafe partial class ImGuiD3D11Renderer : IDisposable
                 _context.PSSetShaderResource(0, view);
                 // Command offsets are relative to their own list; adding the totals of the earlier
                 // lists turns them into positions in the shared buffers.
-                _context.DrawIndexed((int)command.ElemCount, (int)command.IdxOffset + idxOffset,
+                _context.DrawIndexed(command.ElemCount, command.IdxOffset + (uint)idxOffset,
                     (int)command.VtxOffset + vtxOffset);
             }
             vtxOffset += list.VtxBuffer.Size;

@@ -580,7 +580,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         ChangeCharacter(character => character with
         {
             Materials = character.Materials
-                .Select(item => item.Slot == slot ? material : item)
+                .Select((item, index) => index == slot ? material : item)
                 .ToArray(),
         });
 

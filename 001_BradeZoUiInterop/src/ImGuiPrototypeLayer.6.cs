@@ -64,12 +64,12 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
                 };
                 for (var index = 0; index < corners.Length; index++)
                 {
-                    Segment(item.Position, corners[index], 1.5f, draw, colour);
-                    Segment(corners[index], corners[(index + 1) % 4], 1.5f, draw, colour);
+                    Segment(item.Position, corners[index], draw, colour);
+                    Segment(corners[index], corners[(index + 1) % 4], draw, colour);
                 }
 
                 // The marker over the top edge shows which way is up for the camera.
-                Segment((corners[0] + corners[1]) * 0.5f, far + item.Up * halfHeight * 1.35f, 1.5f, draw, colour);
+                Segment((corners[0] + corners[1]) * 0.5f, far + item.Up * halfHeight * 1.35f, draw, colour);
                 draw.AddCircleFilled(center, 4f, 0xFF000000);
                 draw.AddCircleFilled(center, 2.8f, colour);
             }
@@ -101,12 +101,12 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
                         var rim = tip + (right * MathF.Cos(angle) + item.Up * MathF.Sin(angle)) * cone;
                         if (index > 0)
                         {
-                            Segment(previous, rim, 1.5f, draw, colour);
+                            Segment(previous, rim, draw, colour);
                         }
 
                         if (index % 4 == 0 && index < 16)
                         {
-                            Segment(item.Position, rim, 1.5f, draw, colour);
+                            Segment(item.Position, rim, draw, colour);
                         }
 
                         previous = rim;
@@ -117,7 +117,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
                     // For this kind, five parallel lines are drawn along the light's direction.
                     foreach (var offset in new[] { Vector3.Zero, right * size * 0.18f, -right * size * 0.18f, item.Up * size * 0.18f, -item.Up * size * 0.18f })
                     {
-                        Segment(item.Position + offset, item.Position + offset + item.Direction * size, 1.5f, draw, colour);
+                        Segment(item.Position + offset, item.Position + offset + item.Direction * size, draw, colour);
                     }
                 }
             }
@@ -219,8 +219,8 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         Field("Focus distance", "##camerafocus", 2, 0.01f, 0f, 100000f, "%.3f", null);
         if (ImGui.Button("Camera to view"))
         {
-            // The view's position and orientation are written into values 6 to 11.
-            Discrete(() => EditObjectValues(PassingWith(6, Viewport.Position.X, Viewport.Position.Y, Viewport.Position.Z, Viewport.Orientation.X, Viewport.Orientation.Y, Viewport.Orientation.Z)));
+            // The view's camera matrix, its place and turn, becomes this camera's world transform.
+            Discrete(() => _session.SetWorldMatrix(Viewport.CameraWorld()));
         }
 
         if (ImGui.IsItemHovered())

@@ -171,7 +171,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
     void Delete()
         => _session.Command("delete");
 
-    void RoundnessPanel(ref Frame frame)
+    void RoundnessPanel(ref EditorFrame frame)
     {
         // Mode 0 is Round and mode 1 is Onion shell, matching Round and Shell below. Any other
         // value selects neither button.

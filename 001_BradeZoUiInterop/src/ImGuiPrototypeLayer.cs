@@ -81,7 +81,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
                 // Cleared here so DropAsset, which runs on release, does not place the same asset
                 // a second time in the view.
                 _dragAsset = null;
-                TryAction(() => _session.PlacePrefab(asset, nodeId));
+                TryAction(() => _session.PlacePrefab(asset, nodeId, null));
             }
         }
         if (ImGui.AcceptDragDropPayload(MaterialPayload) is { IsNull: false } m && m.IsDelivery())
@@ -608,9 +608,9 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
     {
         try
         {
-            // Framing always uses entireScene: false, whatever the Source choice. StartBake passes
-            // true.
-            var settings = _bakeSettings.Checked(entireScene: false);
+            // Framing needs no bake images, whatever the maps chosen, so it checks with
+            // requireImages: false. StartBake passes true.
+            var settings = _bakeSettings.Checked(requireImages: false);
             var frame = BakeFrame.Create(_session.GetBakeBounds(settings.EntireScene), settings);
             // The editing viewport has finite clip distances.
             if (frame.Far > 299f || frame.WorldSize.Length() > 900)
@@ -659,7 +659,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         _bakeMessage = "Preparing the current pose...";
         try
         {
-            _bakeTask = _session.BakeAsync(_bakeSettings.Checked(entireScene: true), manifestPath, value => _bakeProgress = value, _bakeCancellation.Token);
+            _bakeTask = _session.BakeAsync(_bakeSettings.Checked(requireImages: true), manifestPath, value => _bakeProgress = value, _bakeCancellation.Token);
         }
         catch (Exception error)
         {
@@ -770,10 +770,10 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         }
         foreach (var choice in BakeChoices)
         {
-            var selected = maps.HasFlag(choice.Map);
+            var selected = maps.HasFlag(choice.Maps);
             if (ImGui.Checkbox(choice.Label, ref selected))
             {
-                maps = selected ? maps | choice.Map : maps & ~choice.Map;
+                maps = selected ? maps | choice.Maps : maps & ~choice.Maps;
             }
         }
         ImGui.Checkbox("Replace existing images", ref overwrite);

@@ -10,7 +10,7 @@ using System.Runtime.CompilerServices;
 
 namespace Hexa.NET.ImGui;
 
-[Flags] public enum ImGuiWindowFlags { None = 0, NoCollapse = 1 << 5, AlwaysAutoResize = 1 << 6, NoSavedSettings = 1 << 8 }
+[Flags] public enum ImGuiWindowFlags { None = 0, NoTitleBar = 1 << 0, NoResize = 1 << 1, NoMove = 1 << 2, NoCollapse = 1 << 5, AlwaysAutoResize = 1 << 6, NoSavedSettings = 1 << 8, NoBringToFrontOnFocus = 1 << 13 }
 [Flags] public enum ImGuiChildFlags { None = 0, Borders = 1 }
 [Flags] public enum ImGuiComboFlags { None = 0 }
 [Flags] public enum ImGuiTreeNodeFlags { None = 0, DefaultOpen = 1 << 5 }
@@ -25,10 +25,13 @@ namespace Hexa.NET.ImGui;
 [Flags] public enum ImGuiConfigFlags { None = 0 }
 [Flags] public enum ImGuiTableFlags { None = 0 }
 [Flags] public enum ImDrawFlags { None = 0 }
-public enum ImGuiCond { None = 0, FirstUseEver = 4 }
+public enum ImGuiCond { None = 0, FirstUseEver = 4, Appearing = 8 }
 public enum ImGuiCol { Text }
 public enum ImGuiStyleVar { Alpha }
-public enum ImGuiMouseButton { Left }
+public enum ImGuiMouseButton { Left, Right }
+public enum ImGuiMouseCursor { None = -1, Arrow, TextInput, ResizeAll, ResizeNs, ResizeEw, ResizeNesw, ResizeNwse, Hand, Wait, Progress, NotAllowed }
+[Flags] public enum ImGuiBackendFlags { None = 0, RendererHasVtxOffset = 1 << 3, RendererHasTextures = 1 << 4 }
+public enum ImTextureStatus { OK, Destroyed, WantCreate, WantUpdates, WantDestroy }
 
 public enum ImGuiKey
 {
@@ -48,9 +51,29 @@ public struct ImTextureID
     public ImTextureID(ulong handle) => Handle = handle;
 }
 
-public struct ImTextureData
+public unsafe struct ImTextureData
 {
+    public ImTextureStatus Status;
     public ImTextureID TexID;
+    public int Width;
+    public int Height;
+    public byte* Pixels;
+    public int UnusedFrames;
+}
+
+/// <summary>A texture the renderer is asked to make, update or free; its pixels are RGBA.</summary>
+public unsafe struct ImTextureDataPtr
+{
+    public ImTextureData* Handle;
+    public ImTextureDataPtr(ImTextureData* handle) => Handle = handle;
+    public ref ImTextureStatus Status => ref Handle->Status;
+    public ref ImTextureID TexID => ref Handle->TexID;
+    public ref int Width => ref Handle->Width;
+    public ref int Height => ref Handle->Height;
+    public ref int UnusedFrames => ref Handle->UnusedFrames;
+    public void* GetPixels() => Handle->Pixels;
+    public void SetTexID(ImTextureID texId) => Handle->TexID = texId;
+    public void SetStatus(ImTextureStatus status) => Handle->Status = status;
 }
 
 public unsafe struct ImTextureRef
@@ -115,8 +138,10 @@ public unsafe struct ImDrawListPtr
     public void PopClipRect() { }
 }
 
-public struct ImDrawData
+public unsafe struct ImDrawData
 {
+    /// <summary>The textures with a request for the renderer; null while there are none.</summary>
+    public ImVector<ImTextureDataPtr>* Textures;
     public int CmdListsCount;
     public int TotalIdxCount;
     public int TotalVtxCount;
@@ -137,6 +162,7 @@ public unsafe struct ImDrawDataPtr
     public ref Vector2 DisplayPos => ref Handle->DisplayPos;
     public ref Vector2 DisplaySize => ref Handle->DisplaySize;
     public ref Vector2 FramebufferScale => ref Handle->FramebufferScale;
+    public ref ImVector<ImTextureDataPtr>* Textures => ref Handle->Textures;
 }
 
 public struct ImGuiPayload
@@ -182,7 +208,8 @@ public readonly unsafe struct ImFontAtlasPtr
 
 internal sealed class ImGuiIO
 {
-    internal Vector2 DisplaySize;
+    internal Vector2 DisplaySize, DisplayFramebufferScale = Vector2.One;
+    internal ImGuiBackendFlags BackendFlags;
     internal float DeltaTime = 1f / 60f;
     internal Vector2 MousePos, MousePosPrev, MouseDelta;
     internal float MouseWheel, QueuedWheel;
@@ -204,6 +231,8 @@ public readonly struct ImGuiIOPtr
     readonly ImGuiIO _io;
     internal ImGuiIOPtr(ImGuiIO io) => _io = io;
     public ref Vector2 DisplaySize => ref _io.DisplaySize;
+    public ref Vector2 DisplayFramebufferScale => ref _io.DisplayFramebufferScale;
+    public ref ImGuiBackendFlags BackendFlags => ref _io.BackendFlags;
     public ref float DeltaTime => ref _io.DeltaTime;
     public ref Vector2 MousePos => ref _io.MousePos;
     public ref Vector2 MouseDelta => ref _io.MouseDelta;
@@ -308,6 +337,8 @@ public static unsafe class ImGui
     static ImDrawListPtr DrawList() => new((ImDrawList*)Unsafe.AsPointer(ref Current.DrawList[0]));
     public static ImDrawListPtr GetBackgroundDrawList() => DrawList();
     public static ImDrawListPtr GetWindowDrawList() => DrawList();
+    public static ImDrawListPtr GetForegroundDrawList() => DrawList();
+    public static ImGuiMouseCursor GetMouseCursor() => ImGuiMouseCursor.Arrow;
 
     // IDs are paths: a label under the innermost pushed ID or window.
     static string Id(string label) => (Current.IdStack.Count > 0 ? Current.IdStack[^1] : "") + "/" + label;
@@ -330,7 +361,15 @@ public static unsafe class ImGui
         return true;
     }
 
+    public static bool Begin(string name, ImGuiWindowFlags flags = ImGuiWindowFlags.None)
+    {
+        BeginWindow(name, Current.SeenWindows.Add(name), false);
+        return true;
+    }
+
     public static void End() => EndWindow();
+    public static Vector2 GetWindowPos() => Vector2.Zero;
+    public static Vector2 GetWindowSize() => Current.IO.DisplaySize;
 
     public static bool BeginChild(string strId, Vector2 size = default, ImGuiChildFlags childFlags = ImGuiChildFlags.None,
         ImGuiWindowFlags windowFlags = ImGuiWindowFlags.None)
@@ -384,6 +423,7 @@ public static unsafe class ImGui
     public static Vector2 GetCursorPos() => Current.Cursor;
     public static float GetCursorPosX() => Current.Cursor.X;
     public static void SetCursorPos(Vector2 localPos) => Current.Cursor = localPos;
+    public static void SetCursorScreenPos(Vector2 pos) => Current.Cursor = pos;
     public static Vector2 GetCursorScreenPos() => Current.Cursor;
     public static Vector2 GetContentRegionAvail() => Vector2.Max(Current.IO.DisplaySize - Current.Cursor, Vector2.Zero);
     public static Vector2 GetItemRectMin() => Current.ItemMin;
@@ -397,6 +437,12 @@ public static unsafe class ImGui
 
     public static void Dummy(Vector2 size) => SizedItem(size);
     public static void Image(ImTextureRef texRef, Vector2 imageSize, Vector2 uv0 = default, Vector2 uv1 = default) => SizedItem(imageSize);
+
+    public static bool ImageButton(string strId, ImTextureRef texRef, Vector2 imageSize)
+    {
+        SizedItem(imageSize);
+        return false;
+    }
 
     public static bool InvisibleButton(string strId, Vector2 size, ImGuiButtonFlags flags = ImGuiButtonFlags.None)
     {
@@ -423,6 +469,7 @@ public static unsafe class ImGui
 
     public static bool IsMouseDown(ImGuiMouseButton button) => Current.IO.MouseDown[(int)button];
     public static bool IsMouseClicked(ImGuiMouseButton button, bool repeat = false) => Current.IO.MouseClicked[(int)button];
+    public static bool IsMouseDoubleClicked(ImGuiMouseButton button) => false;
 
     public static bool IsMouseDragging(ImGuiMouseButton button, float lockThreshold = -1)
     {
@@ -438,6 +485,7 @@ public static unsafe class ImGui
     public static bool IsItemDeactivated() => false;
     public static bool IsItemDeactivatedAfterEdit() => false;
     public static bool IsItemHovered(ImGuiHoveredFlags flags = ImGuiHoveredFlags.None) => false;
+    public static bool IsItemClicked(ImGuiMouseButton mouseButton = ImGuiMouseButton.Left) => false;
     public static bool Button(string label, Vector2 size = default) => false;
     public static bool SmallButton(string label) => false;
     public static bool RadioButton(string label, bool active) => false;
@@ -466,6 +514,10 @@ public static unsafe class ImGui
     public static bool CollapsingHeader(string label, ImGuiTreeNodeFlags flags = ImGuiTreeNodeFlags.None) => (flags & ImGuiTreeNodeFlags.DefaultOpen) != 0;
     public static bool BeginDragDropTarget() => false;
     public static void EndDragDropTarget() { }
+    public static bool BeginDragDropSource(ImGuiDragDropFlags flags = ImGuiDragDropFlags.None) => false;
+    public static bool SetDragDropPayload(string type, void* data, nuint sz, ImGuiCond cond = ImGuiCond.None) => false;
+    public static void EndDragDropSource() { }
+    public static bool BeginPopupContextItem(string strId) => false;
     public static ImGuiPayloadPtr AcceptDragDropPayload(string type, ImGuiDragDropFlags flags = ImGuiDragDropFlags.None) => default;
 
     // Drawing-only calls: nothing is laid out or drawn.
