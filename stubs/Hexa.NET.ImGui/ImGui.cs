@@ -177,35 +177,6 @@ public unsafe struct ImGuiPayloadPtr
     public bool IsDelivery() => Handle->Delivery;
 }
 
-/// <summary>The font texture: a small white RGBA block the renderer uploads once.</summary>
-internal sealed unsafe class ImFontAtlas
-{
-    internal const int Width = 8, Height = 8;
-    internal readonly byte[] Pixels = GC.AllocateArray<byte>(Width * Height * 4, pinned: true);
-    internal ImTextureID TexID;
-    internal ImFontAtlas() => Array.Fill(Pixels, (byte)255);
-}
-
-public readonly unsafe struct ImFontAtlasPtr
-{
-    readonly ImFontAtlas _atlas;
-    internal ImFontAtlasPtr(ImFontAtlas atlas) => _atlas = atlas;
-
-    public void GetTexDataAsRGBA32(out byte* outPixels, out int outWidth, out int outHeight) =>
-        GetTexDataAsRGBA32(out outPixels, out outWidth, out outHeight, out _);
-
-    public void GetTexDataAsRGBA32(out byte* outPixels, out int outWidth, out int outHeight, out int outBytesPerPixel)
-    {
-        // The array is pinned, so its address stays valid for the atlas's life.
-        outPixels = (byte*)Unsafe.AsPointer(ref _atlas.Pixels[0]);
-        outWidth = ImFontAtlas.Width;
-        outHeight = ImFontAtlas.Height;
-        outBytesPerPixel = 4;
-    }
-
-    public void SetTexID(ImTextureID id) => _atlas.TexID = id;
-}
-
 internal sealed class ImGuiIO
 {
     internal Vector2 DisplaySize, DisplayFramebufferScale = Vector2.One;
@@ -219,7 +190,6 @@ internal sealed class ImGuiIO
     internal readonly HashSet<ImGuiKey> KeysDown = [];
     internal readonly List<char> InputQueueCharacters = [];
     internal bool WantCaptureMouse, WantTextInput;
-    internal readonly ImFontAtlas Fonts = new();
 }
 
 /// <summary>
@@ -240,7 +210,6 @@ public readonly struct ImGuiIOPtr
     public ref bool KeyShift => ref _io.KeyShift;
     public ref bool WantCaptureMouse => ref _io.WantCaptureMouse;
     public ref bool WantTextInput => ref _io.WantTextInput;
-    public ImFontAtlasPtr Fonts => new(_io.Fonts);
 
     public void AddKeyEvent(ImGuiKey key, bool down)
     {

@@ -10,7 +10,7 @@ public sealed class WorkspaceStoreTests : IDisposable
     public void Dispose() => Directory.Delete(_folder, true);
 
     [Fact]
-    public void SaveThenLoadGivesTheSameLayoutBack()
+    public void Job18_WorkspaceSaveThenLoadGivesTheSameLayoutBack()
     {
         var viewport = new EditorViewport { SceneWidth = 300f, ShowInspector = false, Lighting = 4, Snap = true, SnapAngle = 45f, AssetFolder = "parts" };
         var store = new EditorWorkspaceStore(Path.Combine(_folder, "editor", "workspace.json"));
@@ -28,7 +28,7 @@ public sealed class WorkspaceStoreTests : IDisposable
     [Theory]
     [InlineData("{ \"Version\": 1, \"SceneWidth\": ")]
     [InlineData("{ \"Version\": 1, \"SceneWidth\": 9000, \"InspectorWidth\": 320, \"ShowScene\": true, \"ShowInspector\": true }")]
-    public void ADamagedFileIsReportedAndGivesTheDefaults(string content)
+    public void Job18_ADamagedWorkspaceFileIsReportedAndGivesTheDefaults(string content)
     {
         var path = Path.Combine(_folder, "workspace.json");
         File.WriteAllText(path, content);
