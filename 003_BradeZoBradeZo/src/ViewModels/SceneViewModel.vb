@@ -416,14 +416,6 @@ Public Class SceneViewModel
         End While
     End Sub
 
-    ''' <summary>Lays a key, keeping the easing of a key already within NodeAnimation.SameTime.</summary>
-    Private Shared Function Keyed(animation As NodeAnimation, channel As AnimationChannel, time As Single, value As Vector3) As NodeAnimation
-        Dim ease = KeyEase.Smooth
-        For Each existing In animation.Keys(channel)
-            If MathF.Abs(existing.Time - time) <= NodeAnimation.SameTime Then ease = existing.Ease
-        Next
-        Return animation.WithKey(channel, time, value, ease)
-    End Function
     ''' <summary>
     ''' Calls the public overload, which runs inline inside the surrounding ExecuteEdit, so the
     ''' sphere is still one step.

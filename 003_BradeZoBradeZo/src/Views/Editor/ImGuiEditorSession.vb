@@ -171,17 +171,6 @@ Partial Public NotInheritable Class ImGuiEditorSession
         Return selection
     End Function
 
-    ''' <summary>Lays a key, keeping the easing of a key already at that time.</summary>
-    Private Shared Function Keyed(animation As NodeAnimation, channel As AnimationChannel, time As Single, value As Vector3) As NodeAnimation
-        Dim ease = KeyEase.Smooth
-        For Each existing In animation.Keys(channel)
-            ' Keys within 0.0005 s count as the same time; if several match, the last one's easing
-            ' wins.
-            If MathF.Abs(existing.Time - time) <= 0.0005F Then ease = existing.Ease
-        Next
-        Return animation.WithKey(channel, time, value, ease)
-    End Function
-
     ''' <summary>Sets the object's key on every channel, at this moment.</summary>
     Public Sub SetKey() Implements UiInterop.IEditorSession.SetKey
         Dim node = KeyableSelection()

@@ -44,17 +44,24 @@ Namespace Core.Scene.SceneGraph
         ''' </summary>
         Public Sub KeyRestTurn(root As SceneNode, time As Single, ByRef changeCount As Integer)
             If root.Kind = SceneNode.SceneNodeKind.Bone AndAlso root.Animation.HasKeys(AnimationChannel.Rotation) Then
-                Dim ease = KeyEase.Smooth
-                For Each existing In root.Animation.Keys(AnimationChannel.Rotation)
-                    If MathF.Abs(existing.Time - time) <= NodeAnimation.SameTime Then ease = existing.Ease
-                Next
-                root.Animation = root.Animation.WithKey(AnimationChannel.Rotation, time, root.Transform.RotationEulerDegrees, ease)
+                root.Animation = Keyed(root.Animation, AnimationChannel.Rotation, time, root.Transform.RotationEulerDegrees)
                 changeCount += 1
             End If
             For Each child In root.Children
                 KeyRestTurn(child, time, changeCount)
             Next
         End Sub
+
+        ''' <summary>Lays a key, keeping the easing of a key already at that time.</summary>
+        Public Function Keyed(animation As NodeAnimation, channel As AnimationChannel, time As Single, value As Vector3) As NodeAnimation
+            Dim ease = KeyEase.Smooth
+            For Each existing In animation.Keys(channel)
+                ' Keys within 0.0005 s count as the same time; if several match, the last one's easing
+                ' wins.
+                If MathF.Abs(existing.Time - time) <= 0.0005F Then ease = existing.Ease
+            Next
+            Return animation.WithKey(channel, time, value, ease)
+        End Function
 
         ''' <summary>Resolve the tree into this frame's pose.</summary>
         Public Function Apply(roots As List(Of SceneNode), time As Single) As List(Of SceneNode)
