@@ -63,8 +63,7 @@ Namespace Views.Editor
                                                .Tool = path.Tool}).ToArray()).ToArray(),
                 result.Layers.Select(Function(layer As SliceLayer) layer.Z).ToArray(),
                 result.Size, CSng(result.FilamentLength), result.PrintSeconds, result.Warnings.ToArray()) With {
-                .FilamentByTool = result.FilamentByTool.Select(Function(length As Double) CSng(length)).ToArray(
-                                                                                                                      )}
+                .FilamentByTool = result.FilamentByTool.Select(Function(length As Double) CSng(length)).ToArray()}
             Return editorResult
         End Function
 
