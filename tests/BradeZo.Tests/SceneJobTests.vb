@@ -12,11 +12,33 @@ Imports BradeZo.BradeZo.Views.Editor
 Public Class LicenceCollection
 End Class
 
-''' <summary>A temporary folder for each test, and the scene look-ups both classes below use.</summary>
+''' <summary>A temporary folder for each test, the editor's dialogs, and the scene look-ups the job tests use.</summary>
 Public MustInherit Class SceneTestBase
-    Implements IDisposable
+    Implements IDisposable, IFileDialogService, IDocumentInteractionService
 
     Protected ReadOnly _dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "bradezo-" & Guid.NewGuid().ToString("N"))).FullName
+    Protected _savePath As String
+    Protected ReadOnly _asked As New List(Of String)
+    Protected ReadOnly _errors As New List(Of String)
+
+    ' The editor's dialogs: the save dialog answers _savePath and records the name it offered.
+    Private Function OpenFilePath(title As String, filter As String) As String Implements IFileDialogService.OpenFilePath
+        Return Nothing
+    End Function
+    Private Function SaveFilePath(title As String, filter As String, name As String) As String Implements IFileDialogService.SaveFilePath
+        _asked.Add(name)
+        Return _savePath
+    End Function
+    Private Function ConfirmSaveChanges(name As String) As SaveChangesChoice Implements IDocumentInteractionService.ConfirmSaveChanges
+        Return SaveChangesChoice.Cancel
+    End Function
+    Private Sub ReportError(message As String) Implements IDocumentInteractionService.ReportError
+        _errors.Add(message)
+    End Sub
+    Private Sub NotifyRecovery(message As String) Implements IDocumentInteractionService.NotifyRecovery
+    End Sub
+    Private Sub NotifyMigration(message As String) Implements IDocumentInteractionService.NotifyMigration
+    End Sub
 
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(_dir, True)
@@ -64,6 +86,8 @@ Public Class SceneJobTests
             Dim sphere = doc.Scene.AddSphere(1.5, "Ball")
             Assert.True(doc.Save(file1))
             Assert.Equal(ProjectLifecycleState.Clean, doc.State)
+            ' Before any autosave there is no recovery folder, and nothing to clean up.
+            Assert.Null(doc.CleanupWarning)
             Dim id = doc.DocumentId
             doc.NewDocument()
             Assert.Empty(doc.Scene.RootNodes.Single().Children)
@@ -99,7 +123,7 @@ Public Class SceneJobTests
 
     <Fact>
     Public Sub Job03_AutosaveRecoverDiscard()
-        Using crashed = NewDocument(), nextRun = NewDocument()
+        Using crashed = NewDocument(), nextRun = NewDocument(), lastRun = NewDocument()
             Assert.False(crashed.CaptureAutosave())
             Dim sphere = crashed.Scene.AddSphere(1.0, "Unsaved")
             Assert.True(crashed.CaptureAutosave())
@@ -112,13 +136,16 @@ Public Class SceneJobTests
             Assert.Equal(ProjectLifecycleState.Recovered, nextRun.State)
             Assert.Null(nextRun.CurrentPath)
             Assert.True(nextRun.Scene.IsDirty)
-            ' The first session's close is accepted: its snapshot goes.
-            crashed.DiscardRecovery()
-            Assert.Empty(nextRun.FindRecoveryCandidates())
-            ' A save removes the session's own snapshot.
+            ' The recovered scene autosaves over its snapshot, and saving it removes the snapshot.
             Assert.True(nextRun.CaptureAutosave())
-            Assert.Single(crashed.FindRecoveryCandidates())
+            Assert.Single(lastRun.FindRecoveryCandidates())
             Assert.True(nextRun.Save(Path.Combine(_dir, "kept.pmesh")))
+            Assert.Empty(lastRun.FindRecoveryCandidates())
+            ' An accepted close removes the session's own snapshot.
+            lastRun.Scene.AddBox()
+            Assert.True(lastRun.CaptureAutosave())
+            Assert.Single(crashed.FindRecoveryCandidates())
+            lastRun.DiscardRecovery()
             Assert.Empty(crashed.FindRecoveryCandidates())
         End Using
     End Sub
@@ -163,6 +190,21 @@ Public Class SceneJobTests
         svm.TryUndo()
         svm.AddTorus()
         Assert.False(svm.CanRedo)
+
+        ' Through the editor: a cancelled edit shows the scene's values again, and the next drag moves.
+        Using mvm As New MainViewModelMinimal(Me, Me, NewDocument()), editor As New ImGuiEditorSession(mvm)
+            Dim ball = mvm.Scene.AddSphere(1.0, "Ball")
+            mvm.Scene.ApplyEdit(Sub() ball.Transform.Position = New Vector3(2, 0, 0))
+            Assert.Equal(New Vector3(2, 0, 0), editor.Read().Position)
+            Assert.True(editor.BeginEdit())
+            editor.SetPosition(New Vector3(9, 9, 9))
+            editor.CancelEdit()
+            Assert.Equal(New Vector3(2, 0, 0), editor.Read().Position)
+            Assert.True(editor.BeginEdit())
+            Assert.True(editor.SetWorldMatrix(Matrix4x4.CreateTranslation(0, 3, 0)))
+            editor.CommitEdit()
+            Assert.Equal(New Vector3(0, 3, 0), Find(mvm.Scene.RootNodes, ball.NodeId).Transform.Position)
+        End Using
     End Sub
 
     <Fact>
@@ -221,6 +263,16 @@ Public Class SceneJobTests
         Assert.Equal(1, compiled.Cameras.Count)
         Assert.True(compiled.PrimitiveNodeIds.Count >= 11 + kinds.Count + body.Bones.Count)
         Assert.True(compiled.GetDistance(Vector3.Zero) < 0)
+
+        ' The editor's Add under a row: the six built-in kinds become children with their default sizes.
+        Using mvm As New MainViewModelMinimal(Me, Me, NewDocument()), editor As New ImGuiEditorSession(mvm)
+            Dim group = mvm.Scene.CreateEmptyGroup(mvm.Scene.GetDefaultParent())
+            For Each kind In {"sphere", "box", "cylinder", "torus", "capsule", "cone"}
+                editor.CreateChild(group.NodeId, kind)
+            Next
+            Assert.Equal({"Sphere 1", "Box 1", "Cylinder 1", "Torus 1", "Capsule 1", "Cone 1"}, group.Children.Select(Function(n) n.Name))
+            Assert.Equal({1.5F, 1.5F, 1.5F}, group.Children(1).PrimitiveParameters)
+        End Using
     End Sub
 
     <Fact>
@@ -323,34 +375,10 @@ End Class
 <Collection("licence")>
 Public Class SceneLicenceTests
     Inherits SceneTestBase
-    Implements IFileDialogService, IDocumentInteractionService
-
-    Private _savePath As String
-    Private ReadOnly _asked As New List(Of String)
-    Private ReadOnly _errors As New List(Of String)
 
     Public Overrides Sub Dispose()
         AppLicense.UseForTests(False)
         MyBase.Dispose()
-    End Sub
-
-    ' The editor's dialogs: the save dialog answers _savePath and records the name it offered.
-    Private Function OpenFilePath(title As String, filter As String) As String Implements IFileDialogService.OpenFilePath
-        Return Nothing
-    End Function
-    Private Function SaveFilePath(title As String, filter As String, name As String) As String Implements IFileDialogService.SaveFilePath
-        _asked.Add(name)
-        Return _savePath
-    End Function
-    Private Function ConfirmSaveChanges(name As String) As SaveChangesChoice Implements IDocumentInteractionService.ConfirmSaveChanges
-        Return SaveChangesChoice.Cancel
-    End Function
-    Private Sub ReportError(message As String) Implements IDocumentInteractionService.ReportError
-        _errors.Add(message)
-    End Sub
-    Private Sub NotifyRecovery(message As String) Implements IDocumentInteractionService.NotifyRecovery
-    End Sub
-    Private Sub NotifyMigration(message As String) Implements IDocumentInteractionService.NotifyMigration
     End Sub
 
     <Fact>

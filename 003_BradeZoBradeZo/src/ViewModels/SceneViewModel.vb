@@ -331,7 +331,11 @@ Public Class SceneViewModel
                                ' given.
                                Dim parameters = If(customParameters Is Nothing, PrimitiveCatalog.Defaults(kind), DirectCast(customParameters.Clone(), Single()))
                                If parameters.Length = 0 Then Throw New ArgumentOutOfRangeException(NameOf(kind))
-                               Dim validationError = PrimitiveCatalog.ValidationError(kind, parameters)
+                               ' The catalog knows the kinds from RoundBox on. The built-in kinds
+                               ' below it need every dimension positive, as SetPrimitiveParameter
+                               ' checks them.
+                               Dim validationError = If(kind >= SceneNode.PrimitiveType.RoundBox, PrimitiveCatalog.ValidationError(kind, parameters),
+                                   If(parameters.All(Function(dimension) Single.IsFinite(dimension) AndAlso dimension > 0.0F AndAlso dimension <= 1000000.0F), Nothing, "Dimensions must be positive and at most one million scene units."))
                                If validationError IsNot Nothing Then Throw New ArgumentException(validationError)
                                Dim baseName = kind.ToString()
                                Dim index = 1

@@ -62,7 +62,9 @@ Public NotInheritable Class AutosaveStore
     Public Sub Remove(snapshotId As Guid)
         Dim path = SnapshotPath(snapshotId)
         ' File.Delete does nothing for a missing file, so a snapshot without a .bak is removed
-        ' without error.
+        ' without error, but it throws for a missing folder: before the first autosave there is
+        ' nothing to remove.
+        If Not System.IO.Directory.Exists(DirectoryPath) Then Return
         System.IO.File.Delete(path)
         System.IO.File.Delete(path & ".bak")
     End Sub

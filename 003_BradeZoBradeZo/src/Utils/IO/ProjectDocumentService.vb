@@ -225,6 +225,9 @@ Namespace Utils.IO
             If loaded.Recovery.SnapshotId <> _snapshotId Then RemoveOwnRecovery()
             NewIdentity()
             _documentId = loaded.DocumentId
+            ' The recovered snapshot becomes this session's own, so the next autosave replaces it
+            ' and a save or an accepted close removes it.
+            _snapshotId = loaded.Recovery.SnapshotId
             ' NewIdentity has cleared the path, so the recovered scene is untitled and dirty until
             ' saved.
             _recovered = True

@@ -306,7 +306,8 @@ Namespace Views.Editor
         Public Sub RenameAsset(prefabPath As String, name As String) Implements IEditorSession.RenameAsset
             If String.IsNullOrWhiteSpace(name) Then Throw New InvalidOperationException("A prefab needs a name.")
             Dim folder = PrefabLibrary.Rename(prefabPath, name)
-            _viewModel.StatusText = $"Renamed prefab to '{Path.GetFileName(Path.GetDirectoryName(folder))}'."
+            ' A character keeps its name in its file and its folder keeps the old one.
+            _viewModel.StatusText = $"Renamed prefab to '{If(Path.GetFileName(folder) = CharacterLibrary.FileName, CharacterLibrary.ReadName(folder), Path.GetFileName(Path.GetDirectoryName(folder)))}'."
         End Sub
 
         Public Sub DeleteAsset(prefabPath As String) Implements IEditorSession.DeleteAsset

@@ -199,6 +199,9 @@ Namespace Views.Editor
             Finally
                 _scene = Nothing
                 _node = Nothing
+                ' The cancel puts copies of the nodes back under the same revision, so the cached
+                ' pose would keep the detached ones.
+                _pose = Nothing
             End Try
         End Sub
 
@@ -227,12 +230,12 @@ Namespace Views.Editor
             ' an active edit. Transform setters go through KeepChildren, while dimension, blend
             ' and material setters assign directly.
             Validate(value) : Dim node = CurrentNode()
-            KeepChildren(node, Sub() node.Transform.Position = value)
+            KeepChildren(node, Sub() Place(node, AnimationChannel.Position, value))
         End Sub
 
         Public Sub SetRotation(value As Vector3) Implements IEditorSession.SetRotation
             Validate(value) : Dim node = CurrentNode()
-            KeepChildren(node, Sub() node.Transform.RotationEulerDegrees = value)
+            KeepChildren(node, Sub() Place(node, AnimationChannel.Rotation, value))
         End Sub
 
         Public Sub SetScale(value As Vector3) Implements IEditorSession.SetScale
@@ -244,7 +247,7 @@ Namespace Views.Editor
                 _viewModel.StatusText = "Scale components must be nonzero" : Return
             End If
             Dim node = CurrentNode()
-            KeepChildren(node, Sub() node.Transform.Scale = value)
+            KeepChildren(node, Sub() Place(node, AnimationChannel.Scale, value))
         End Sub
 
         Public Sub SetRadius(value As Single) Implements IEditorSession.SetRadius

@@ -189,14 +189,16 @@ Partial Public NotInheritable Class ImGuiEditorSession
             Else
                 sections.RemoveAt(insertion)
             End If
-            If path.Count > twists.Count Then
-                ' A new first point copies the old first twist, and a new last point copies the
-                ' old last one. Any other new point takes the mean of its neighbours, so 10 and 30
-                ' give 20.
-                twists.Insert(insertion, If(insertion = 0, twists(0), If(insertion = twists.Count, twists(insertion - 1), (twists(insertion - 1) + twists(insertion)) * 0.5F)))
-            Else
-                twists.RemoveAt(insertion)
-            End If
+            For Each values In {twists, scales}
+                If path.Count > values.Count Then
+                    ' A new first point copies the old first twist and scale, and a new last point
+                    ' copies the old last ones. Any other new point takes the mean of its
+                    ' neighbours, so 10 and 30 give 20.
+                    values.Insert(insertion, If(insertion = 0, values(0), If(insertion = values.Count, values(insertion - 1), (values(insertion - 1) + values(insertion)) * 0.5F)))
+                Else
+                    values.RemoveAt(insertion)
+                End If
+            Next
             ' Slot 0 is always kept empty, because the first point's section lives in the base
             ' profile. If a removal shifts a real section into slot 0, it becomes the profile.
             If sections(0).Length > 0 Then

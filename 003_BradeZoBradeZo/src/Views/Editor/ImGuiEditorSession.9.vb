@@ -31,28 +31,16 @@ Partial Public NotInheritable Class ImGuiEditorSession
             _viewModel.StatusText = "Cannot manipulate a nonfinite or singular transform"
             Return False
         End If
-        ' Writes go to the pose's copy of the node when it has one, otherwise to the node itself.
-        Dim target = If(CurrentPose().Find(node.NodeId), node)
+        ' The node as the view shows it: the pose's copy when it has one, otherwise the node itself.
+        Dim shown = CurrentPose().Find(node.NodeId)
         ' A drag that lands where the node is already shown returns true without writing, keying
         ' or moving children.
-        If Close(value, ShownLocal(target) * parentWorld) Then Return True
+        If Close(value, ShownLocal(If(shown, node)) * parentWorld) Then Return True
         Dim rejection = CType(Nothing, String)
         Dim placed As Boolean
-        KeepChildren(node, Sub()
-                               ' A fresh component keeps only the pivot; everything else comes
-                               ' from the matrix. It replaces the transform only if TrySetMatrix
-                               ' accepts it.
-                               Dim keeping = New TransformComponent() With {.Pivot = target.Transform.Pivot}
-                               ' value * offset removes the parent. With row vectors, world =
-                               ' local * parentWorld, so local = world * inverse(parentWorld).
-                               ' Bones pass false as the third argument and every other kind
-                               ' passes true.
-                               placed = keeping.TrySetMatrix(value * offset, rejection, node.Kind <> SceneNode.SceneNodeKind.Bone)
-                               If placed Then
-                                   target.Transform = keeping
-                                   AutoKey(target)
-                               End If
-                           End Sub)
+        ' value * offset removes the parent. With row vectors, world = local * parentWorld, so
+        ' local = world * inverse(parentWorld). The scene's own node takes it, keyed as placed.
+        KeepChildren(node, Sub() placed = PlaceShown(node, shown, value * offset, rejection))
         If Not placed Then _viewModel.StatusText = rejection
         Return placed
     End Function
