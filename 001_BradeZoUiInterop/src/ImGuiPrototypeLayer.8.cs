@@ -57,6 +57,15 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         "RevolvedCutDisk", "RevolvedArc", "RevolvedRoundedX", "RevolvedHeart", "RevolvedRhombus", "RevolvedHexagram",
         "RevolvedVesica", "RevolvedMoon", "RevolvedParallelogram", "RevolvedUnevenCapsule", "RevolvedPentagram", "RevolvedTunnel",
     };
+    /// <summary>The session's skeleton templates; each one is added by its "skeleton_" command.</summary>
+    static readonly string[] SkeletonTemplates = { "Human", "Quadruped", "Bird", "Fish", "Snake", "Spider", "Insect", "Tentacle" };
+    /// <summary>What can be added inside a chosen object, by the kind the session's CreateChild takes.</summary>
+    static readonly (string Label, string Kind)[] ChildKinds =
+    {
+        ("Sphere", "sphere"), ("Box", "box"), ("Cylinder", "cylinder"), ("Torus", "torus"), ("Capsule", "capsule"), ("Cone", "cone"),
+        ("Empty group", "group"), ("Bone", "bone"), ("Camera", "camera"), ("Point light", "light_point"),
+        ("Spot light", "light_spot"), ("Sun light", "light_sun"),
+    };
     static readonly string[] DollyEases = { "Steady speed between points", "Smooth speed", "Jump from point to point" };
     /// <summary>
     /// Only these entries carry real pixel sizes. "Viewport" holds 0 x 0 and "Custom" holds -1 x
@@ -220,10 +229,10 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
     }
 
     void Round()
-        => _session.SetSurfaceMode(0);
+        => Discrete(() => _session.SetSurfaceMode(0));
 
     void Shell()
-        => _session.SetSurfaceMode(1);
+        => Discrete(() => _session.SetSurfaceMode(1));
 
     void Slider(string label, string id, float value, float most, Func<float, EditorMaterial> change)
     {

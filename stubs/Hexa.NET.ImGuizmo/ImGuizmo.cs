@@ -13,6 +13,12 @@ public enum ImGuizmoOperation
     Scale = 4,
 }
 
+public enum ImGuizmoMode
+{
+    Local,
+    World,
+}
+
 public static class ImGuizmo
 {
     internal static ImGuiContextPtr Context { get; private set; }
@@ -21,4 +27,16 @@ public static class ImGuizmo
     public static void SetImGuiContext(ImGuiContextPtr ctx) => Context = ctx;
 
     public static void Enable(bool enable) => Enabled = enable;
+
+    public static void SetOrthographic(bool isOrthographic) { }
+
+    public static void SetDrawlist(ImDrawListPtr drawlist) { }
+
+    public static void SetRect(float x, float y, float width, float height) { }
+
+    /// <summary>Nothing is grabbed here: the matrix is left as it is.</summary>
+    public static unsafe bool Manipulate(float* view, float* projection, ImGuizmoOperation operation, ImGuizmoMode mode,
+        float* matrix, float* deltaMatrix, float* snap) => false;
+
+    public static bool IsUsing() => false;
 }
