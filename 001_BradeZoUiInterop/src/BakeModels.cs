@@ -154,7 +154,7 @@ public sealed record BakeFrame
         var near = relativeSlack;
         // The floor on the depth span keeps far above near for a model with no depth along the
         // bake axis.
-        var far = relativeSlack + Math.Max(2f * extentOnAxis, relativeSlack * 1e-3f);
+        var far = 2f * relativeSlack + Math.Max(2f * extentOnAxis, relativeSlack * 1e-3f);
         var position = center + direction * distance;
         if (!Finite(position) || !float.IsFinite(far) || !float.IsFinite(halfHeight)) {
             throw new InvalidOperationException("The model is too large to bake.");
