@@ -162,7 +162,7 @@ public sealed record BakeFrame
 
         // Far from the origin, float32 positions become too coarse for the sensor's
         // resolution; such a model is refused instead of being baked with smeared samples.
-        const float sensorZero = .25f;
+        const float pixelFraction = .25f;
         // Approximates the float32 spacing at the model's farthest coordinate from the origin,
         // using single precision epsilon.
         var originError = Math.Max(
@@ -171,7 +171,7 @@ public sealed record BakeFrame
         // One quarter of a sensor pixel in world units: with half height 1 and 1024 rows, 2 / 1024
         // * 0.25 is about 0.00049.
         var requiredResolution = Math.Max(
-            2f * halfHeight / checkedSettings.Height * sensorZero,
+            2f * halfHeight / checkedSettings.Height * pixelFraction,
             1e-7f);
         if (originError > requiredResolution) {
             throw new InvalidOperationException(

@@ -27,7 +27,9 @@ public sealed record EditorFrame
     {
         // A with expression copies only the top level, so nested records are rebuilt with their
         // own copied arrays. A null Dolly, Material or Sweep stays null.
-        var frame = this with
+        // Sweep.Sections is jagged: ConvertAll copies the outer array, and Copy copies each inner
+        // array, so no section row is shared either.
+        return this with
         {
             DocumentPath = documentPath,
             DocumentName = string.IsNullOrEmpty(documentPath)
@@ -68,9 +70,6 @@ public sealed record EditorFrame
                 Sections = Array.ConvertAll(Sweep.Sections, Copy)
             }
         };
-        // Sweep.Sections is jagged: ConvertAll copies the outer array, and Copy copies each inner
-        // array, so no section row is shared either.
-        return frame;
     }
 
     /// <summary>
@@ -171,9 +170,7 @@ public sealed record EditorFrame
     /// </summary>
     public float OnionLayerSpacing { get; init; } = 0.3f;
     public Vector3 Elongation { get; init; }
-    // The selected primitive's 3D-extrusion depth (0 = a flat 2-D shape), or, when a
-    // parametric mesh is selected instead, the depth of its cross-section volume feature
-    // (0 = pure boundary mesh).
+    // The printer extruder, 0 to 7, that prints the selected shape.
     public int Extruder { get; init; }
     public float Time { get; init; }
     public bool Playing { get; init; }

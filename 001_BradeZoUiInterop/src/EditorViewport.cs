@@ -83,7 +83,7 @@ public sealed class EditorViewport
     /// millimetres. For example, distance 5.22 with UnitScale 10 gives 6.53 mm, then log10 0.81,
     /// floor 0, and a 1 mm step. The 1e-6 floor keeps Log10 away from zero and negative input.
     /// </summary>
-    public float GridStepMillimetres => MathF.Pow(DefaultUnitScale,
+    public float GridStepMillimetres => MathF.Pow(10f,
         MathF.Floor(MathF.Log10(Math.Max(_distance * UnitScale / 8f, 1e-6f))));
 
     /// <summary>

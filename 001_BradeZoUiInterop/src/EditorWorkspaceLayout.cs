@@ -21,18 +21,18 @@ public sealed record EditorWorkspaceLayout
     [JsonRequired] public float InspectorWidth { get; init; } = 320f;
     [JsonRequired] public bool ShowScene { get; init; } = true;
     [JsonRequired] public bool ShowInspector { get; init; } = true;
-    public int Lighting { get; init; } = 2;
+    public int Lighting { get; init; } = EditorViewport.DefaultLighting;
     public bool ShowGrid { get; init; } = true;
     public bool ShowBounds { get; init; }
-    public float UnitScale { get; init; } = 10f;
+    public float UnitScale { get; init; } = EditorViewport.DefaultUnitScale;
     public bool Snap { get; init; }
     public float SnapMove { get; init; }
     public float SnapAngle { get; init; } = 15f;
     public float SnapScale { get; init; } = 0.1f;
-    public int Preview { get; init; } = 3;
-    public int EditQuality { get; init; } = 1;
+    public int Preview { get; init; } = EditorViewport.DefaultPreview;
+    public int EditQuality { get; init; } = EditorViewport.DefaultEditQuality;
     public bool ShowAssets { get; init; } = true;
-    public float AssetsHeight { get; init; } = 170f;
+    public float AssetsHeight { get; init; } = EditorViewport.DefaultAssetsHeight;
     public string AssetFolder { get; init; } = "";
     public float TimelineHeight { get; init; }
 
@@ -105,9 +105,9 @@ public sealed record EditorWorkspaceLayout
             || !float.IsFinite(SnapScale) || SnapScale < 0.001f || SnapScale > 100
             || SceneWidth < 140 || SceneWidth > 480
             || InspectorWidth < 260 || InspectorWidth > 600
-            || !float.IsFinite(AssetsHeight) || AssetsHeight < 110 || AssetsHeight > 2000
+            || !float.IsFinite(AssetsHeight) || AssetsHeight < EditorViewport.MinimumAssetsHeight || AssetsHeight > EditorViewport.MaximumAssetsHeight
             || !float.IsFinite(TimelineHeight) || (TimelineHeight != 0
-                && (TimelineHeight < 76 || TimelineHeight > 4000))
+                && (TimelineHeight < EditorViewport.MinimumTimelineHeight || TimelineHeight > EditorViewport.MaximumTimelineHeight))
             || (AssetFolder?.Length ?? 0) > 1024)
         {
             throw new InvalidDataException("The saved workspace version or panel sizes are invalid.");

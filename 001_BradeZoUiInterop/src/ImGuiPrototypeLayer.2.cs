@@ -212,7 +212,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
 
         // The snap control is held by default when the checkbox is off, like every other
         // tool. A zero scale would flatten the box and could not be undone.
-        if (Viewport.Snap != _sweepControl)
+        if (Viewport.Snap != _controlHeld)
         {
             // The step has a floor so a zero or negative snap setting cannot divide by zero.
             float step = Math.Max(Viewport.SnapScale, 0.001f);

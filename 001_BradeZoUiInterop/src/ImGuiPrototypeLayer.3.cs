@@ -17,7 +17,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         var io = ImGui.GetIO();
         // Modifier state is sent before the key event so ImGui sees the right chords for this key.
         io.AddKeyEvent(ImGuiKey.ImGuiModCtrl, control); io.AddKeyEvent(ImGuiKey.ImGuiModShift, shift); io.AddKeyEvent(ImGuiKey.ImGuiModAlt, alt);
-        _sweepControl = control;
+        _controlHeld = control;
         var key = virtualKey switch
         {
             >= 65 and <= 90 => (ImGuiKey)((int)ImGuiKey.A + virtualKey - 65),
@@ -187,11 +187,11 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
                 else
                 {
                     profile = (float[])frame.CustomProfile.Clone();
-                    // An odd-length profile has no strength pair, so inner counts the point pairs
+                    // An odd-length profile has no strength pair, so pointCount counts the point pairs
                     // before the trailing value. Only those coordinates shrink to 70%; the
                     // trailing values keep their values.
-                    var inner = profile.Length / 2 - (profile.Length % 2 == 0 ? 1 : 0);
-                    for (var index = 0; index < 2 * inner; index++) profile[index] *= .7f;
+                    var pointCount = profile.Length / 2 - (profile.Length % 2 == 0 ? 1 : 0);
+                    for (var index = 0; index < 2 * pointCount; index++) profile[index] *= .7f;
                 }
             }
             // Profile layout is x,y pairs, then an optional strength, then one last value. So an

@@ -59,7 +59,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         {
             var world = Vector3.Transform(track[i], frame.ParentWorld);
             if (!ProjectWorld(world, out var point)) continue;
-            uint tint = (uint)(i == _dollyPoint ? 0xFF33AAFF : 0xFFFFCC66);
+            uint tint = i == _dollyPoint ? 0xFF33AAFF : 0xFFFFCC66;
             var edge = new Vector2[] { point + new Vector2(0, -6), point + new Vector2(6, 0),
                 point + new Vector2(0, 6), point + new Vector2(-6, 0) };
             // A black quad grown by 1.5 pixels outlines the diamond.
@@ -572,7 +572,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         _measureCapture = true;
         try
         {
-            if (MeasuredPoint(mouse, _sweepControl, out var point))
+            if (MeasuredPoint(mouse, _controlHeld, out var point))
             {
                 // A fourth click starts a fresh measurement with that click's point.
                 if (_measurePoints.Count >= 3) _measurePoints.Clear();

@@ -121,7 +121,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         EditorSceneObject? cameraObject = null;
         foreach (EditorSceneObject sceneObject in frame.SceneObjects)
         {
-            if (sceneObject.Kind == 3 && sceneObject.Id == camera)
+            if (sceneObject.Kind == EditorObjectKind.Camera && sceneObject.Id == camera)
                 cameraObject = sceneObject;
         }
         // A camera that is no longer in the scene, or is no longer a camera, falls back to the
@@ -131,7 +131,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         int lightCount = 0;
         foreach (EditorSceneObject sceneObject in frame.SceneObjects)
         {
-            if (sceneObject.Kind != 3)
+            if (sceneObject.Kind != EditorObjectKind.Camera)
                 lightCount++;
         }
 
@@ -148,7 +148,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
                     camera = Guid.Empty;
                 foreach (EditorSceneObject sceneObject in frame.SceneObjects)
                 {
-                    if (sceneObject.Kind != 3)
+                    if (sceneObject.Kind != EditorObjectKind.Camera)
                         continue;
                     // Camera names may repeat, so each row is scoped by its id to keep the
                     // selectables apart.

@@ -159,10 +159,10 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
                     changed[0] = choice;
                     // Moving into or out of the sun kind resets strength and size, because the two
                     // kinds use these fields on very different scales.
-                    if ((choice == 2) != (kind == 2))
+                    if ((choice == EditorObjectKind.Sun) != (kind == EditorObjectKind.Sun))
                     {
-                        changed[4] = choice == 2 ? 1.5f : 10f;
-                        changed[5] = choice == 2 ? 3f : 0.1f;
+                        changed[4] = choice == EditorObjectKind.Sun ? 1.5f : 10f;
+                        changed[5] = choice == EditorObjectKind.Sun ? 3f : 0.1f;
                     }
 
                     Discrete(() => EditObjectValues(changed));
@@ -175,9 +175,9 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         var colour = new Vector3(values[1], values[2], values[3]);
         ImGui.TextUnformatted("Colour");
         ImGui.SetNextItemWidth(-1f);
-        Track(ImGui.ColorEdit3("##lightcolour", ref colour), () => EditObjectValues(PassingWith(1, colour.X, colour.Y, colour.Z)));
+        Track(ImGui.ColorEdit3("##lightcolour", ref colour), () => EditObjectValues(ObjectValuesWith(1, colour.X, colour.Y, colour.Z)));
 
-        if (kind == 2)
+        if (kind == EditorObjectKind.Sun)
         {
             Field("Strength", "##lightstrength", 4, 0.02f, 0f, 1000f, "%.2f", "As the render panel's sun: 1.5 is a bright day.");
             Field("Softness", "##lightsize", 5, 0.1f, 0f, 90f, "%.1f deg", "The light's width across in the sky. Wider gives softer shadows.");
@@ -188,7 +188,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
             Field("Radius", "##lightsize", 5, 0.005f, 0f, 1000f, "%.3f", "The size of the lamp. A larger one gives softer shadows.");
         }
 
-        if (kind == 1)
+        if (kind == EditorObjectKind.Spot)
         {
             Field("Cone", "##lightcone", 6, 0.5f, 1f, 179f, "%.0f deg", null);
             Field("Edge softness", "##lightsoft", 7, 0.01f, 0f, 1f, "%.2f", "The share of the cone, from its edge inwards, over which the light fades out.");
@@ -196,8 +196,8 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
 
         ImGui.TextWrapped(kind switch
         {
-            1 => "A spot shines along its own -Y: turn it to aim it. Lights show in rendered pictures (File > Render), not in the editing view.",
-            2 => "A sun shines along its own -Y from far away: only its turn matters, not its place. Lights show in rendered pictures (File > Render), not in the editing view.",
+            EditorObjectKind.Spot => "A spot shines along its own -Y: turn it to aim it. Lights show in rendered pictures (File > Render), not in the editing view.",
+            EditorObjectKind.Sun => "A sun shines along its own -Y from far away: only its turn matters, not its place. Lights show in rendered pictures (File > Render), not in the editing view.",
             _ => "A point light shines every way from where it is. Lights show in rendered pictures (File > Render), not in the editing view. Key it on the timeline to move it.",
         });
     }
@@ -213,7 +213,6 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
             return;
         }
 
-        var values = (float[])frame.ObjectValues.Clone();
         Field("Field of view", "##camerafov", 0, 0.2f, 1f, 170f, "%.1f deg", "Up and down. A small angle is a long lens; a large one a wide lens.");
         Field("Lens radius", "##cameralens", 1, 0.001f, 0f, 1000f, "%.3f", "Zero keeps everything sharp. A wider lens blurs what is nearer or further than the focus distance.");
         Field("Focus distance", "##camerafocus", 2, 0.01f, 0f, 100000f, "%.3f", null);
@@ -351,7 +350,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         var leastLayer = editing.MinLayerHeight;
         var step = editing.AdaptiveStep;
         var overhang = editing.SupportAngle;
-        var lines = editing.SupportSpacing;
+        var supportSpacing = editing.SupportSpacing;
         var bridgeSpeed = editing.BridgeSpeed;
         var bridgeFlow = editing.BridgeFlow;
         var startCode = editing.StartGcode;
@@ -387,7 +386,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
             if (supports)
             {
                 overhang = Number("Overhang angle", overhang, 1f, 5f, 85f, "%.0f deg");
-                lines = Number("Support line spacing", lines, 0.1f, 0.5f, 20f, "%.1f mm");
+                supportSpacing = Number("Support line spacing", supportSpacing, 0.1f, 0.5f, 20f, "%.1f mm");
             }
 
             bridgeSpeed = Number("Bridge speed", bridgeSpeed, 1f, 1f, 1000f, "%.0f mm/s");
@@ -485,7 +484,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
             AdaptiveStep = step,
             Supports = supports,
             SupportAngle = overhang,
-            SupportSpacing = lines,
+            SupportSpacing = supportSpacing,
             BridgeSpeed = bridgeSpeed,
             BridgeFlow = bridgeFlow,
             StartGcode = startCode ?? "",
@@ -541,12 +540,12 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
 
         // A single line budget is shared by all paths of the layer, so the paths late in the layer
         // can lose their lines when the layer is dense.
-        var spent = SliceLineBudget;
+        var remaining = SliceLineBudget;
         foreach (var path in result.Layers[_sliceLayer])
         {
             var colour = SliceColour(path, 1f);
             var points = path.Points.Length / 2;
-            for (var index = 1; index < points && spent > 0; index++, spent--)
+            for (var index = 1; index < points && remaining > 0; index++, remaining--)
             {
                 draw.AddLine(Place(path.Points, index - 1), Place(path.Points, index), colour, 1.5f);
             }
@@ -621,15 +620,15 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
             }
         }
 
-        var above = 0;
+        var chosenPoints = 0;
         foreach (var path in result.Layers[last])
         {
-            above += path.Points.Length / 2;
+            chosenPoints += path.Points.Length / 2;
         }
 
         // The chosen layer is always drawn, so its points, counted up to 3500, come off the budget
         // first. The budget never drops below 1000, so the layers below never vanish entirely.
-        var budget = Math.Max(SliceLineBudget - Math.Min(above, 3500), 1000);
+        var budget = Math.Max(SliceLineBudget - Math.Min(chosenPoints, 3500), 1000);
         // Draw every layer below only when the lines they hold fit the budget; otherwise keep
         // every 2nd, 3rd or at most 4th layer. Example: 9000 points below and a budget of 4000
         // give (9000 + 3999) / 4000 = 3, so every third layer is drawn.
@@ -653,7 +652,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
             var light = current ? 1f : 0.4f + 0.45f * layer / Math.Max(last, 1);
             // The chosen layer thins only once it holds more than 3500 points; 7000 points gives
             // every second point.
-            var thin = current ? Math.Max(1, above / 3500) : stride;
+            var thin = current ? Math.Max(1, chosenPoints / 3500) : stride;
             foreach (var path in result.Layers[layer])
             {
                 if (!current && path.Kind is not (0 or 4 or 6))

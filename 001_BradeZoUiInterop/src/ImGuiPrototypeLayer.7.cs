@@ -306,7 +306,6 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
                         : "The material as the file has it.");
                 if (ImGui.BeginDragDropTarget())
                 {
-                    var frameSlot = slot;
                     var accept = ImGui.AcceptDragDropPayload(MaterialPayload);
                     // A drop is applied only when it is delivered and a material asset is being
                     // dragged. The pending asset is cleared at once so it cannot be applied twice.
@@ -315,7 +314,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
                         _dragAsset = null;
                         // The slot and mesh are copied to locals before the deferred action
                         // captures them.
-                        int materialSlot = frameSlot.Index;
+                        int materialSlot = slot.Index;
                         Guid mesh = frame.SelectionId;
                         TryAction(() => _session.ApplyMeshMaterial(path, mesh, materialSlot));
                     }
@@ -491,16 +490,16 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         // A chain holds between 1 and 16 bones.
         Track(ImGui.DragInt("##ikchain", ref chain, 0.1f, 1, 16),
             () => _session.SetBone(frame.BoneLength, frame.IkTarget, Math.Clamp(chain, 1, 16)));
-        var bone = frame.Rig;
+        var rig = frame.Rig;
         ImGui.TextUnformatted("Pole target");
-        NodeCombo(frame, "##ikpole", bone.IkPole,
-            id => _session.SetRig(bone with { IkPole = id }));
+        NodeCombo(frame, "##ikpole", rig.IkPole,
+            id => _session.SetRig(rig with { IkPole = id }));
         if (ImGui.IsItemHovered())
             ImGui.SetTooltip("The node the chain bends towards: put it in front of a knee or behind an elbow. " +
                              "Moving it turns the knee or elbow; without one the chain bends the way it was made.");
-        bool orient = bone.IkOrient;
+        bool orient = rig.IkOrient;
         if (ImGui.Checkbox("Takes the target's turn", ref orient))
-            Discrete(() => _session.SetRig(bone with { IkOrient = orient }));
+            Discrete(() => _session.SetRig(rig with { IkOrient = orient }));
         if (ImGui.IsItemHovered())
             ImGui.SetTooltip("This bone (a hand, a foot) turns with its IK target, and the bones above " +
                              "place it: turn the target to lay a foot flat or turn a hand.");

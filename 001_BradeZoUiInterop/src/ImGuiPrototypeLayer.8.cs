@@ -294,7 +294,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
     }
 
     /// <summary>An integer slider clipped to <paramref name="least"/>..<paramref name="most"/>.</summary>
-    internal static int RangeField2(string label, int value, int least, int most)
+    internal static int IntRangeField(string label, int value, int least, int most)
     {
         ImGui.SetNextItemWidth(120);
         // The slider writes into the local copy; only the clamped return value reaches the caller.

@@ -262,7 +262,7 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         var transmission = material.Transmission;
         var refraction = material.RefractiveIndex;
         var tiling = material.Tiling;
-        var amount = material.NormalStrength;
+        var normalStrength = material.NormalStrength;
         var height = material.HeightAmount;
         var heightMid = material.HeightMid;
         var mapping = material.Mapping;
@@ -417,9 +417,9 @@ public sealed partial class ImGuiPrototypeLayer : IDisposable
         if (material.Maps[1].Length > 0)
         {
             ImGui.SetNextItemWidth(260f);
-            if (ImGui.SliderFloat("Normal strength", ref amount, 0f, 4f))
+            if (ImGui.SliderFloat("Normal strength", ref normalStrength, 0f, 4f))
             {
-                material = material with { NormalStrength = amount };
+                material = material with { NormalStrength = normalStrength };
             }
         }
         if (material.Maps[6].Length > 0)
