@@ -27,12 +27,9 @@ Namespace Core.Rendering.D3D
         ''' the real client size on the next layout change or Tick.
         ''' </summary>
         Protected Overrides Function BuildWindowCore(hwndParent As HandleRef) As HandleRef
-            Const WS_CHILD As UInteger = &H40000000UI
-            Const WS_VISIBLE As UInteger = &H10000000UI
-            Const SS_NOTIFY As UInteger = &H100UI
             ' The combined value is &H50000100, which is below &H80000000, so CInt does not
             ' overflow.
-            Const EditorHostStyle As Integer = CInt(WS_CHILD Or WS_VISIBLE Or SS_NOTIFY)
+            Const EditorHostStyle As Integer = CInt(NativeMethods.EditorHostStyle)
 
             ' Without SS_NOTIFY a static control is transparent to hit-testing, and this window
             ' would receive no mouse messages.
@@ -168,12 +165,12 @@ Namespace Core.Rendering.D3D
                         NativeMethods.SetCapture(hwnd)
                         Dim Button As Integer = If(msg = &H204 OrElse msg = &H206, 1, If(msg = &H201 OrElse msg = &H203, 0, 2))
                         ' _MouseButtons is a bitmask: bit 0 left, 1 right, 2 middle.
-                        _MouseButtons = _MouseButtons Or CInt(1 << Button)
+                        _MouseButtons = _MouseButtons Or (1 << Button)
                         _Editor.Mouse(X, Y, Button, True, 0.0F, _EditorDpi)
                         handled = True
                     Case &H202, &H205, &H208
                         Dim Button As Integer = If(msg = &H205, 1, If(msg = &H202, 0, 2))
-                        _MouseButtons = _MouseButtons And Not CInt(1 << Button)
+                        _MouseButtons = _MouseButtons And Not (1 << Button)
                         _Editor.Mouse(X, Y, Button, False, 0.0F, _EditorDpi)
                         ' Capture is released only after the last held button goes up.
                         If _MouseButtons = 0 Then

@@ -66,8 +66,7 @@ Namespace Core.Rendering.D3D
                 compiledRoot = New CompiledScene({instruction}, {Guid.Empty}, adapter.GetBounds())
             End If
 
-            Dim fieldInstructionCount As Integer = compiledRoot.InstructionCount
-            Dim targetCount As Integer = fieldInstructionCount +
+            Dim targetCount As Integer = compiledRoot.InstructionCount +
             compiledRoot.Instructions.Sum(Function(instruction)
                                               Return (If(instruction.Sweep Is Nothing, 0,
                                               instruction.Sweep.Segments.Length + instruction.Sweep.Sections.Length - 1)) +

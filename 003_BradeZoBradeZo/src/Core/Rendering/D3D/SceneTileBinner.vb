@@ -63,8 +63,8 @@ Namespace Core.Rendering.D3D
 
         ''' <summary>Parses the candidate data into its kinds and primitive data.</summary>
         Public Sub New(index As Single())
-            ' Records are GroupSize floats apart; a trailing partial record is ignored.
-            Dim count = index.Length \ GroupSize
+            ' Records are IndexStrideBytes \ 4 (8) floats apart; a trailing partial record is ignored.
+            Dim count = index.Length \ (GpuSceneLayout.IndexStrideBytes \ 4)
             ReDim _kind(0 To count - 1)
             ReDim _weight(0 To count - 1)
             ReDim _centre(0 To count - 1)
@@ -72,13 +72,13 @@ Namespace Core.Rendering.D3D
 
             ' The program is kept in postfix order, as the shader evaluates it.
             Dim program As New List(Of Integer)(count)
-            Dim narrowest As Single = 0
-            Dim blendSum As Single = 0
+            Dim widestRadius As Single = 0
+            Dim widestHardUnion As Single = 0
             Dim blendMax As Single = 0
             Dim fuseSum As Single = 0
             Dim justFused = False
             For i = 0 To count - 1
-                Dim at = i * GroupSize
+                Dim at = i * (GpuSceneLayout.IndexStrideBytes \ 4)
                 ' The fourth float selects the kind: below −3.5 a domain end, below −2.5 a begin,
                 ' above −1.5 a primitive whose radius it is, and between those an operator.
                 Select Case index(at + 3)
@@ -96,7 +96,7 @@ Namespace Core.Rendering.D3D
                         ' give its blend radius and shape, and its program entry carries the Fused
                         ' bit.
                         If index(at + 4) > 0.5F Then
-                            _weight(i) = BlendWeight(0, index(at + 5), index(at + 6), narrowest, blendSum)
+                            _weight(i) = BlendWeight(0, index(at + 5), index(at + 6), widestRadius, widestHardUnion)
                             fuseSum += _weight(i)
                             blendMax = Math.Max(blendMax, _weight(i))
                             program.Add(i Or Fused)
@@ -107,7 +107,7 @@ Namespace Core.Rendering.D3D
                     Case Else
                         ' Operator codes sit 100 above the first float: 0 and 3 union, 2 and 8
                         ' intersect, every other code subtracts.
-                        Dim operation = CInt(index(at)) - 100
+                        Dim operation = CInt(index(at)) - OperationTypeBase
                         Select Case operation
                             Case 0, 3
                                 _kind(i) = Kind.Union
@@ -116,9 +116,9 @@ Namespace Core.Rendering.D3D
                             Case Else
                                 _kind(i) = Kind.Subtract
                         End Select
-                        ' This weight still feeds narrowest and blendSum even when the operator is
+                        ' This weight still feeds widestRadius and widestHardUnion even when the operator is
                         ' dropped below.
-                        _weight(i) = BlendWeight(operation, index(at + 1), index(at + 6), narrowest, blendSum)
+                        _weight(i) = BlendWeight(operation, index(at + 1), index(at + 6), widestRadius, widestHardUnion)
                         If justFused Then
                             ' The fused primitive before it already carries the
                             ' operator's softness.
@@ -132,7 +132,7 @@ Namespace Core.Rendering.D3D
             Next
             _program = program.ToArray()
             ' Hard unions up to radius 0.2 and a widest radius of 0.4 give 0.5 + 0.4 = 0.9.
-            _baseMargin = 2.5F * blendSum + narrowest
+            _baseMargin = 2.5F * widestHardUnion + widestRadius
             ' The extra is capped at 2.5 times the widest blend radius. A blend radius of 0.4 caps
             ' it at 1.0, making the full margin 1.9 in that example.
             _fullMargin = _baseMargin + Math.Min(fuseSum, 2.5F * blendMax / 1.5F)
@@ -142,7 +142,7 @@ Namespace Core.Rendering.D3D
         ''' The soft margin a blended operator or fused primitive adds; a hard union
         ''' adds none but records its radius.
         ''' </summary>
-        Private Shared Function BlendWeight(operation As Integer, radius As Single, shape As Single, ByRef widest As Single, ByRef widestAbsolute As Single) As Single
+        Private Shared Function BlendWeight(operation As Integer, radius As Single, shape As Single, ByRef widest As Single, ByRef widestHardUnion As Single) As Single
             ' A radius that is zero, negative or NaN adds nothing and is not recorded. Operation 0
             ' with a non-blending shape is a hard union: its radius is recorded and its weight is
             ' 0. Fused primitives pass operation 0.
@@ -150,7 +150,7 @@ Namespace Core.Rendering.D3D
             widest = Math.Max(widest, radius)
             Dim blends = shape < 0.5F OrElse (shape > 2.5F AndAlso shape < 3.5F)
             If operation = 0 AndAlso Not blends Then
-                widestAbsolute = Math.Max(widestAbsolute, radius)
+                widestHardUnion = Math.Max(widestHardUnion, radius)
                 Return 0.0F
             End If
             Return 1.5F * radius
@@ -282,14 +282,14 @@ Namespace Core.Rendering.D3D
                 Dim groupsX = (_tilesX + GroupSize - 1) \ GroupSize
                 Dim groupsY = (_tilesY + GroupSize - 1) \ GroupSize
                 Dim tiles = _tilesX * _tilesY
-                Dim mask As Integer() = New Integer(0 To tiles * TileValues - 1) {}
-                Dim groupTile As Integer()() = New Integer(groupsX * groupsY - 1)() {}
-                Dim groupMask As Integer() = New Integer(0 To groupsX * groupsY - 1) {}
+                Dim tileRecords As Integer() = New Integer(0 To tiles * TileValues - 1) {}
+                Dim groupLists As Integer()() = New Integer(groupsX * groupsY - 1)() {}
+                Dim groupLengths As Integer() = New Integer(0 To groupsX * groupsY - 1) {}
                 Dim overflow = 0
-                Dim primitives = _scene._program.Length
+                Dim programLength = _scene._program.Length
                 Parallel.For(Of Scratch)(
                     0, groupsX * groupsY,
-                    Function() New Scratch(primitives),
+                    Function() New Scratch(programLength),
                     Function(group, state, scratch)
                         Dim x0 = (group Mod groupsX) * GroupSize
                         Dim y0 = (group \ groupsX) * GroupSize
@@ -299,7 +299,7 @@ Namespace Core.Rendering.D3D
                         Dim soft = 0.0F
                         ' The group prunes the whole program against its block of tiles; each tile
                         ' then walks only the group's survivors.
-                        Dim length = Prune(_scene._program, primitives, scratch.Group, x0, x1, y0, y1, scratch, soft)
+                        Dim length = Prune(_scene._program, programLength, scratch.Group, x0, x1, y0, y1, scratch, soft)
                         ' Any malformed walk stops all groups, and Build returns Nothing.
                         If length < 0 Then
                             Interlocked.Exchange(overflow, 1)
@@ -341,36 +341,36 @@ Namespace Core.Rendering.D3D
                                 offset = [shared]
                                 previous = count
                                 ' Relative to the group's block; the merge adds the block's start.
-                                mask(slot) = [shared]
-                                mask(slot + 1) = count
-                                mask(slot + 2) = BitConverter.SingleToInt32Bits(soft)
+                                tileRecords(slot) = [shared]
+                                tileRecords(slot + 1) = count
+                                tileRecords(slot + 2) = BitConverter.SingleToInt32Bits(soft)
                             Next
                         Next
 
-                        groupTile(group) = result
+                        groupLists(group) = result
                         ' Only the first at words of result are copied into the merge.
-                        groupMask(group) = at
+                        groupLengths(group) = at
                         Return scratch
                     End Function,
                     Sub(scratch)
                         ' Nothing to merge: each group wrote its own slots.
                     End Sub)
-                ' Reached only when no group stopped, so every groupTile entry is filled.
+                ' Reached only when no group stopped, so every groupLists entry is filled.
                 If overflow <> 0 Then Return Nothing
 
                 ' Concatenate the groups' blocks in order and shift each tile's
                 ' offset by the start of its group's block.
-                Dim header = HeaderValues + mask.Length
+                Dim blockStart = HeaderValues + tileRecords.Length
                 ' Tiles across, tiles down, tile size and a spare word left zero, three words per
                 ' tile, then the groups' lists in group order. For 2 by 1 tiles the lists start at
                 ' 4 + 6 = 10.
-                Dim merged As Integer() = New Integer(0 To header + groupMask.Sum() - 1) {}
+                Dim merged As Integer() = New Integer(0 To blockStart + groupLengths.Sum() - 1) {}
                 merged(0) = _tilesX
                 merged(1) = _tilesY
                 merged(2) = TileSize
-                Array.Copy(mask, 0, merged, HeaderValues, mask.Length)
-                For group = 0 To groupTile.Length - 1
-                    Array.Copy(groupTile(group), 0, merged, header, groupMask(group))
+                Array.Copy(tileRecords, 0, merged, HeaderValues, tileRecords.Length)
+                For group = 0 To groupLists.Length - 1
+                    Array.Copy(groupLists(group), 0, merged, blockStart, groupLengths(group))
 
                     Dim left = (group Mod groupsX) * GroupSize
                     Dim top = (group \ groupsX) * GroupSize
@@ -378,10 +378,10 @@ Namespace Core.Rendering.D3D
                         For column = left To Math.Min(left + GroupSize, _tilesX) - 1
                             ' Shared offsets point inside the same block, so one shift serves them
                             ' too.
-                            merged(HeaderValues + (row * _tilesX + column) * TileValues) += header
+                            merged(HeaderValues + (row * _tilesX + column) * TileValues) += blockStart
                         Next
                     Next
-                    header += groupMask(group)
+                    blockStart += groupLengths(group)
                 Next
                 Return merged
             End Function
@@ -486,21 +486,21 @@ Namespace Core.Rendering.D3D
                             ' stay on the copied entries and nothing inside is culled, but
                             ' operators and fused primitives inside add their blends. A domain
                             ' with no matching end fails the walk.
-                            Dim sheet = 0
+                            Dim nesting = 0
                             Do
                                 entry = source(item)
                                 index = entry And Integer.MaxValue
                                 target(output) = entry
                                 output += 1
                                 If kinds(index) = Kind.DomainBegin Then
-                                    sheet += 1
+                                    nesting += 1
                                 ElseIf kinds(index) = Kind.DomainEnd Then
-                                    sheet -= 1
+                                    nesting -= 1
                                 ElseIf kinds(index) <> Kind.Primitive OrElse entry < 0 Then
                                     blends += weights(index)
                                 End If
                                 ' Resumes the outer loop after the domain's last entry.
-                                If sheet = 0 Then Continue For
+                                If nesting = 0 Then Continue For
                                 item += 1
                             Loop While item < sourceCount
                             Return -1
@@ -511,13 +511,13 @@ Namespace Core.Rendering.D3D
                         Case Else
                             ' An operator needs two operands.
                             If depth < 2 Then Return -1
-                            Dim left = depth - 2, asked = depth - 1
-                            If live(left) AndAlso live(asked) Then
+                            Dim left = depth - 2, right = depth - 1
+                            If live(left) AndAlso live(right) Then
                                 target(output) = index
                                 output += 1
                                 blends += weights(index)
                             ElseIf kinds(index) = Kind.Union Then
-                                live(left) = live(left) OrElse live(asked)
+                                live(left) = live(left) OrElse live(right)
                             ElseIf kinds(index) = Kind.Intersect OrElse Not live(left) Then
                                 output = starts(left)
                                 live(left) = False

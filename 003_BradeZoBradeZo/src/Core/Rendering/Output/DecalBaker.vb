@@ -182,8 +182,7 @@ Namespace Core.Rendering.Output
                         File.Move(System.IO.Path.Combine(stagingFolder, System.IO.Path.GetFileName(finalFile)), finalFile)
                         committed.Add(finalFile)
                     Next
-                Catch rollback As Exception
-                    Dim original = rollback
+                Catch original As Exception
                     Try
                         ' New files are deleted before old ones move back, because File.Move does
                         ' not overwrite an existing file.

@@ -36,7 +36,7 @@ Namespace Core.Rendering.Output
                 ' Decoding runs outside the lock, so two callers may decode one file at once; the
                 ' later store replaces the earlier.
                 Dim rgba = D3D11Renderer.LoadTexture(path)
-                Dim srcSize = 512
+                Dim srcSize = D3D11Renderer.TextureSize
                 Dim block = srcSize \ Size
                 Dim pixels(Size * Size - 1) As Vector4
                 For v = 0 To Size - 1

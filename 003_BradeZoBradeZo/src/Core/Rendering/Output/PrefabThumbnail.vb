@@ -51,8 +51,7 @@ Namespace Core.Rendering.Output
         Private Function BoundsOf(scene As CompiledScene, meshes As List(Of PosedMesh)) As BoundingBox
             Dim bounds = scene.GetBounds()
             If Not bounds.IsValid() OrElse Not bounds.IsFinite Then bounds = scene.LooseBounds
-            For Each item In meshes
-                Dim mesh = item
+            For Each mesh In meshes
                 Dim lower = New Vector3(Single.MaxValue)
                 Dim upper = New Vector3(Single.MinValue)
                 For Each position In mesh.Positions
@@ -173,8 +172,7 @@ Namespace Core.Rendering.Output
             Dim hitTriangle As Integer = -1
             Dim hitU As Single = 0
             Dim hitV As Single = 0
-            For Each item In meshes
-                Dim mesh = item
+            For Each mesh In meshes
                 Dim triangle As Integer
                 Dim u As Single
                 Dim v As Single
@@ -190,10 +188,10 @@ Namespace Core.Rendering.Output
 
             ' The hit threshold and the normal's step scale with the size of the scene.
             Dim margin = radius * 0.0015F
-            Dim threshold = MathF.Max(0.0F, nearest)
+            Dim travelled = MathF.Max(0.0F, nearest)
             For [step] As Integer = 0 To 160
-                If threshold > reach Then Exit For
-                Dim point = eye + direction * threshold
+                If travelled > reach Then Exit For
+                Dim point = eye + direction * travelled
                 Dim sample = scene.Evaluate(point)
                 If Not Single.IsFinite(sample.Distance) Then Exit For
                 If sample.Distance < margin Then
@@ -201,8 +199,8 @@ Namespace Core.Rendering.Output
                     colours.TryGetValue(sample.PrimitiveId, instruction)
                     Return Lit(SurfaceAt(instruction, point, SurfaceNormal(scene, point, radius * 0.002F)), direction, light)
                 End If
-                threshold += MathF.Max(sample.Distance, margin * 0.5F)
-                If threshold > farthest Then Exit For
+                travelled += MathF.Max(sample.Distance, margin * 0.5F)
+                If travelled > farthest Then Exit For
             Next
 
             If hitMesh Is Nothing Then Return Vector4.Zero
@@ -252,13 +250,13 @@ Namespace Core.Rendering.Output
             If instruction IsNot Nothing AndAlso material.HasMaps Then
                 Dim projection = instruction.TextureProjection
                 Dim position = Vector3.Transform(point, projection)
-                Dim worldNormal = Vector3.TransformNormal(normal, projection)
-                Dim normal2 = If(worldNormal.LengthSquared() > 0, Vector3.Normalize(worldNormal), Vector3.UnitY)
+                Dim projectedNormal = Vector3.TransformNormal(normal, projection)
+                Dim textureNormal = If(projectedNormal.LengthSquared() > 0, Vector3.Normalize(projectedNormal), Vector3.UnitY)
                 Dim mapping As Integer = CByte(material.Mapping)
                 Dim tiling = material.Tiling
                 Dim sampleMapped = Function(slot As TextureSlot) As Vector4?
                                        Dim image = MaterialImage.Load(material.Map(slot))
-                                       Return If(image Is Nothing, Nothing, CType(image.SampleMapped(position, normal2, mapping, tiling, material.Place), Vector4?))
+                                       Return If(image Is Nothing, Nothing, CType(image.SampleMapped(position, textureNormal, mapping, tiling, material.Place), Vector4?))
                                    End Function
                 Dim sampled = sampleMapped(TextureSlot.Albedo)
                 If sampled IsNot Nothing Then surface.Albedo *= Linear3(New Vector3(sampled.Value.X, sampled.Value.Y, sampled.Value.Z))
@@ -275,7 +273,7 @@ Namespace Core.Rendering.Output
                 If material.NormalStrength > 0 Then
                     Dim image = MaterialImage.Load(material.Map(TextureSlot.Normal))
                     If image IsNot Nothing Then
-                        Dim world = Vector3.TransformNormal(image.Bend(position, normal2, mapping, tiling, material.NormalStrength, material.Place), Matrix4x4.Transpose(projection))
+                        Dim world = Vector3.TransformNormal(image.Bend(position, textureNormal, mapping, tiling, material.NormalStrength, material.Place), Matrix4x4.Transpose(projection))
                         If world.LengthSquared() > 0 Then surface.Normal = Vector3.Normalize(world)
                     End If
                 End If
@@ -289,15 +287,15 @@ Namespace Core.Rendering.Output
         Private Function PoseMeshes(scene As CompiledScene) As List(Of PosedMesh)
             Dim meshes As New List(Of PosedMesh)()
             For Each placed In scene.Meshes
-                Dim asset2 = MeshAsset.TryLoad(placed.Source)
-                If asset2 Is Nothing OrElse asset2.TriangleCount = 0 Then Continue For
+                Dim asset = MeshAsset.TryLoad(placed.Source)
+                If asset Is Nothing OrElse asset.TriangleCount = 0 Then Continue For
 
-                Dim posed As New PosedMesh With {.Asset = asset2}
-                asset2.Skin(placed.World, placed.JointDeltas, posed.Positions, posed.Normals)
-                If placed.SmoothAngle > 0 Then asset2.SmoothNormals(posed.Positions, placed.SmoothAngle, posed.Normals)
-                posed.Boxes = asset2.Tree.Fitted(posed.Positions, asset2.Imported.Triangles)
+                Dim posed As New PosedMesh With {.Asset = asset}
+                asset.Skin(placed.World, placed.JointDeltas, posed.Positions, posed.Normals)
+                If placed.SmoothAngle > 0 Then asset.SmoothNormals(posed.Positions, placed.SmoothAngle, posed.Normals)
+                posed.Boxes = asset.Tree.Fitted(posed.Positions, asset.Imported.Triangles)
                 Dim materialOverrides = If(placed.Materials, Array.Empty(Of SurfaceMaterial)())
-                posed.Materials = Enumerable.Range(0, asset2.Materials.Length).Select(Function(slot) If(slot < materialOverrides.Length AndAlso materialOverrides(slot) IsNot Nothing, materialOverrides(slot), asset2.Materials(slot))).ToArray()
+                posed.Materials = Enumerable.Range(0, asset.Materials.Length).Select(Function(slot) If(slot < materialOverrides.Length AndAlso materialOverrides(slot) IsNot Nothing, materialOverrides(slot), asset.Materials(slot))).ToArray()
                 meshes.Add(posed)
             Next
             Return meshes
