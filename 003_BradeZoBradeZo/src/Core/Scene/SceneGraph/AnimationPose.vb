@@ -4,9 +4,6 @@ Imports BradeZo.BradeZo.Utils.Math
 
 Namespace Core.Scene.SceneGraph
 
-    ''' <summary>The local matrix of a node at a time.</summary>
-    Public Delegate Function LocationHandler(Of T, TResult)(value As T) As TResult
-
     ''' <summary>
     ''' Resolves animation into the live scene: clips, dolly paths, IK,
     ''' constraints, joint limits, mesh clips and skin bases.
@@ -58,7 +55,7 @@ Namespace Core.Scene.SceneGraph
             For Each existing In animation.Keys(channel)
                 ' Keys within 0.0005 s count as the same time; if several match, the last one's easing
                 ' wins.
-                If MathF.Abs(existing.Time - time) <= 0.0005F Then ease = existing.Ease
+                If MathF.Abs(existing.Time - time) <= NodeAnimation.SameTime Then ease = existing.Ease
             Next
             Return animation.WithKey(channel, time, value, ease)
         End Function
@@ -71,19 +68,19 @@ Namespace Core.Scene.SceneGraph
             Dim rest As Dictionary(Of SceneNode, Matrix4x4) = New Dictionary(Of SceneNode, Matrix4x4)()
             Dim carried As List(Of SceneNode) = New List(Of SceneNode)()
             Dim tree As Dictionary(Of SceneNode, SceneNode) = ParentsOf(roots)
-            Dim blocks As List(Of SceneNode) = New List(Of SceneNode)()
+            Dim jointedMeshes As List(Of SceneNode) = New List(Of SceneNode)()
             Dim carriers As HashSet(Of SceneNode)
 
             ' tree comes from ParentsOf and reaches every node, so both lists cover the whole tree
             ' before any clip runs.
             For Each node In tree.Keys
                 If node.SkinRoot <> Guid.Empty Then carried.Add(node)
-                If node.Kind = SceneNode.SceneNodeKind.Mesh AndAlso node.MeshJoints.Length > 0 Then blocks.Add(node)
+                If node.Kind = SceneNode.SceneNodeKind.Mesh AndAlso node.MeshJoints.Length > 0 Then jointedMeshes.Add(node)
             Next
 
             ' Rest transforms are recorded before any clip is applied, for the
             ' meshes and skins that refer to them.
-            If carried.Count > 0 OrElse blocks.Count > 0 Then
+            If carried.Count > 0 OrElse jointedMeshes.Count > 0 Then
                 For Each node In tree.Keys
                     rest(node) = node.Transform.ToMatrix()
                 Next
@@ -127,7 +124,7 @@ Namespace Core.Scene.SceneGraph
 
             ' Mesh clips drive the bones their meshes are bound to.
             carriers = New HashSet(Of SceneNode)()
-            For Each node In blocks
+            For Each node In jointedMeshes
                 ' Mesh clips play before IK, so IK, constraints and limits can still adjust the
                 ' bones they drive.
                 If node.MeshStrips.Length > 0 AndAlso node.MeshClips.Length > 0 Then Play(node, time, nodes, parents, rest, carriers)
@@ -210,7 +207,7 @@ Namespace Core.Scene.SceneGraph
             ' Mesh joint matrices: each joint's inverse rest world times its
             ' current world; a mesh that moved off its rest carries that
             ' difference into every joint.
-            For Each node In blocks
+            For Each node In jointedMeshes
                 ' There is one matrix per bound joint id. An id with no node, or with a rest world
                 ' that cannot be inverted, keeps identity.
                 Dim joints(node.MeshJoints.Length - 1) As Matrix4x4
@@ -224,13 +221,13 @@ Namespace Core.Scene.SceneGraph
                        Matrix4x4.Invert(RestWorld(joint, parents, rest), inverse) Then joints(index) = inverse * World(joint, parents)
                 Next
 
-                Dim foretold As Matrix4x4 = RestWorld(node, parents, rest)
-                Dim foretoldWorld As Matrix4x4
+                Dim meshRest As Matrix4x4 = RestWorld(node, parents, rest)
+                Dim worldInverse As Matrix4x4
 
                 ' Close ignores the fourth column and allows 1e-6 per cell, so a mesh still at
                 ' rest gets no edit.
-                If Matrix4x4.Invert(World(node, parents), foretoldWorld) AndAlso Not Close(foretoldWorld * foretold, Matrix4x4.Identity) Then
-                    Dim edit = foretoldWorld * foretold
+                If Matrix4x4.Invert(World(node, parents), worldInverse) AndAlso Not Close(worldInverse * meshRest, Matrix4x4.Identity) Then
+                    Dim edit = worldInverse * meshRest
 
                     For j = 0 To joints.Length - 1
                         joints(j) = edit * joints(j)
@@ -288,17 +285,17 @@ Namespace Core.Scene.SceneGraph
 
                 Dim head As Matrix4x4
                 Dim inverse As Matrix4x4
-                Dim bed As Boolean = joint.Kind = SceneNode.SceneNodeKind.Bone
+                Dim usableBone As Boolean = joint.Kind = SceneNode.SceneNodeKind.Bone
 
-                If bed Then
+                If usableBone Then
                     head = World(joint, parents)
-                    bed = Matrix4x4.Invert(head, inverse)
+                    usableBone = Matrix4x4.Invert(head, inverse)
                 End If
 
                 ' A bone's index is the count before it is added below. Only pushes happen in
                 ' between, so its children receive the index it will have. A non-bone, or a bone
                 ' whose world cannot be inverted, passes its own parent index down.
-                Dim used As Integer = If(bed, bones.Count, front.parent)
+                Dim used As Integer = If(usableBone, bones.Count, front.parent)
 
                 For index = joint.Children.Count - 1 To 0 Step -1
                     ' Children are pushed in reverse so they pop in their listed order. This keeps
@@ -306,12 +303,10 @@ Namespace Core.Scene.SceneGraph
                     frontier.Push((joint.Children(index), used, front.level + (If(joint.Kind = SceneNode.SceneNodeKind.Bone, 1, 0))))
                 Next
 
-                If bed Then
+                If usableBone Then
                     ' The inverse of the joint's world, then its rest up to the
                     ' first ancestor on the skin's own path, then that
                     ' ancestor's current world.
-                    Dim farWorld As Matrix4x4 = head
-                    Dim farBind As Matrix4x4 = inverse
                     Dim driver As Matrix4x4 = Matrix4x4.Identity
                     Dim carrier As SceneNode = joint
 
@@ -328,11 +323,11 @@ Namespace Core.Scene.SceneGraph
                     ' local space. It then goes out through the rest transforms up to the first
                     ' ancestor on the skin's own path, and then through that ancestor's current
                     ' world. A bone that lies on the skin's path itself gets identity.
-                    Dim carried As Matrix4x4 = farBind * driver
+                    Dim carried As Matrix4x4 = inverse * driver
 
                     ' A result that is not finite falls back to identity.
                     If Not SceneCompiler.MatrixFinite(carried) Then carried = Matrix4x4.Identity
-                    bones.Add(New SkinBone With {.Head = farWorld.Translation, .Tail = Tip(joint, parents), .ToRest = carried, .Parent = front.parent})
+                    bones.Add(New SkinBone With {.Head = head.Translation, .Tail = Tip(joint, parents), .ToRest = carried, .Parent = front.parent})
                 End If
             End While
 
@@ -390,9 +385,9 @@ Namespace Core.Scene.SceneGraph
                 cling(index) = Single.MaxValue
 
                 For sample = 0 To MaxIkChain
-                    ' The divisor 16 equals MaxIkChain, so the 17 samples run exactly from head to
-                    ' tail. The two values must change together.
-                    Dim station As Vector3 = Vector3.Lerp(head, tail, sample / 16.0F)
+                    ' Dividing by the loop bound MaxIkChain makes the samples run exactly from head
+                    ' to tail.
+                    Dim station As Vector3 = Vector3.Lerp(head, tail, CSng(sample) / MaxIkChain)
                     ' Clamping into the box gives its nearest point, so any sample inside the box
                     ' has distance zero.
                     cling(index) = MathF.Min(cling(index), Vector3.Distance(station, Vector3.Clamp(station, shell.Min, shell.Max)))
@@ -637,8 +632,8 @@ Namespace Core.Scene.SceneGraph
                 ' The effector is read again here instead of taken from the points array, because
                 ' turning the earlier bones has already moved it. This is why it is passed as a
                 ' function.
-                Dim lent As Vector3 = If(index = chain.Count - 1, effector(), World(chain(index + 1), parents).Translation)
-                Dim turn As Quaternion = Between(Toward(anchor, lent), Toward(anchor, points(index + 1)))
+                Dim currentEnd As Vector3 = If(index = chain.Count - 1, effector(), World(chain(index + 1), parents).Translation)
+                Dim turn As Quaternion = Between(Toward(anchor, currentEnd), Toward(anchor, points(index + 1)))
                 ' Bones are turned root first, and each World call sees the turns already made
                 ' above it.
                 SetWorld(bone, posed * Matrix4x4.CreateTranslation(-anchor) * Matrix4x4.CreateFromQuaternion(turn) * Matrix4x4.CreateTranslation(anchor), parents)
@@ -768,18 +763,18 @@ Namespace Core.Scene.SceneGraph
             For index = 0 To count - 1
                 Dim bone As SceneNode = holder(index)
                 If bone Is Nothing Then Continue For
-                Dim mover As SceneNode = Nothing
-                parents.TryGetValue(bone, mover)
+                Dim parent As SceneNode = Nothing
+                parents.TryGetValue(bone, parent)
                 Dim above As Integer
                 Dim toChild As Matrix4x4
 
                 ' A bound parent is measured against its driven world, an unbound parent against
                 ' its rest world, and a root against identity.
-                If Matrix4x4.Invert(If(mover IsNot Nothing AndAlso slot.TryGetValue(mover, above), skinned(above), If(mover Is Nothing, Matrix4x4.Identity, RestWorld(mover, parents, rest))), toChild) Then
+                If Matrix4x4.Invert(If(parent IsNot Nothing AndAlso slot.TryGetValue(parent, above), skinned(above), If(parent Is Nothing, Matrix4x4.Identity, RestWorld(parent, parents, rest))), toChild) Then
                     Dim driven As JointPose = JointPose.Of(skinned(index) * toChild)
-                    Dim ongoing As Matrix4x4
-                    If Not rest.TryGetValue(bone, ongoing) Then ongoing = bone.Transform.ToMatrix()
-                    Dim rested As JointPose = JointPose.Of(ongoing)
+                    Dim restLocal As Matrix4x4
+                    If Not rest.TryGetValue(bone, restLocal) Then restLocal = bone.Transform.ToMatrix()
+                    Dim rested As JointPose = JointPose.Of(restLocal)
                     Dim held As JointPose = JointPose.Of(bone.Transform.ToMatrix())
                     ' Transposing a pure rotation inverts it. This keeps the bone's own change
                     ' from rest, such as a keyframe clip applied earlier this frame, on top of the
@@ -827,7 +822,7 @@ Namespace Core.Scene.SceneGraph
             Dim scale As Vector3 = carrier.Transform.Scale
             Dim shear As Vector3 = carrier.Transform.Shear
 
-            Dim sample As LocationHandler(Of Single, Matrix4x4) = Function(at) (New TransformComponent With {
+            Dim sample As Func(Of Single, Matrix4x4) = Function(at) (New TransformComponent With {
                     .RotationEulerDegrees = If(animation.HasKeys(AnimationChannel.Rotation), animation.Evaluate(AnimationChannel.Rotation, at, rotation), rotation),
                     .Scale = If(animation.HasKeys(AnimationChannel.Scale), animation.Evaluate(AnimationChannel.Scale, at, scale), scale), .Shear = shear}).ToMatrix()
             Dim start As Single = ready.Start
@@ -930,17 +925,17 @@ Namespace Core.Scene.SceneGraph
         End Function
 
         Private Function Between(a As Vector3, b As Vector3) As Quaternion
-            Dim line As Single = Vector3.Dot(a, b)
+            Dim dot As Single = Vector3.Dot(a, b)
 
-            If line > 0.999999F Then Return Quaternion.Identity
+            If dot > 0.999999F Then Return Quaternion.Identity
             ' Opposite vectors have no single axis, so any axis perpendicular to a gives the half
             ' turn. Crossing with X, or with Z when a lies near X, keeps that cross product from
             ' vanishing.
-            If line < -0.999999F Then Return Quaternion.CreateFromAxisAngle(Vector3.Normalize(Vector3.Cross(a, If(MathF.Abs(a.X) < 0.9F, Vector3.UnitX, Vector3.UnitZ))), MathF.PI)
+            If dot < -0.999999F Then Return Quaternion.CreateFromAxisAngle(Vector3.Normalize(Vector3.Cross(a, If(MathF.Abs(a.X) < 0.9F, Vector3.UnitX, Vector3.UnitZ))), MathF.PI)
             ' For unit a and b, the cross product with w = 1 + dot, once normalized, turns a onto
             ' b. For example, a = X and b = Y give (0, 0, 1, 1) / √2, a quarter turn about Z. Both
             ' inputs must already be unit length.
-            Return Quaternion.Normalize(New Quaternion(Vector3.Cross(a, b), 1.0F + line))
+            Return Quaternion.Normalize(New Quaternion(Vector3.Cross(a, b), 1.0F + dot))
         End Function
 
     End Module

@@ -28,10 +28,10 @@ Namespace Core.Scene.SceneGraph
 
             Dim seenAt As Date = IO.File.GetLastWriteTimeUtc(full)
             Dim key As String = asset.Source & "|" & full
-            Dim why As (Modified As Date, Clip As RetargetedClip) = Nothing
+            Dim cached As (Modified As Date, Clip As RetargetedClip) = Nothing
             ' A cached clip is reused only while the file's write time is unchanged; a rewritten
             ' file is read and retargeted again.
-            If Cache.TryGetValue(key, why) AndAlso why.Modified = seenAt Then Return why.Clip
+            If Cache.TryGetValue(key, cached) AndAlso cached.Modified = seenAt Then Return cached.Clip
 
             Dim made As RetargetedClip = Retarget(asset, SkeletalMeshReader.ReadAnimation(full, 30.0F))
             Cache(key) = (seenAt, made)
@@ -91,16 +91,16 @@ Namespace Core.Scene.SceneGraph
             ' This is the ratio of the animation's units to the character's. The character's scale
             ' is floored so it is never divided by zero. Example: 0.01 / 1 = 0.01 turns a root
             ' offset of 150 into 1.5.
-            Dim boning As Single = animation.UnitScale / MathF.Max(asset.Imported.UnitScale, 0.000001F)
+            Dim unitRatio As Single = animation.UnitScale / MathF.Max(asset.Imported.UnitScale, 0.000001F)
 
-            Dim restNow(joints.Count - 1) As Matrix4x4
+            Dim restLocal(joints.Count - 1) As Matrix4x4
             For j As Integer = 0 To joints.Count - 1
                 Dim parent As Integer = joints(j).Parent
                 Dim inverse As Matrix4x4
                 ' With System.Numerics row vectors, world = local * parentWorld, so local = world
                 ' * inverse(parentWorld). When the parent cannot be inverted, the world matrix is
                 ' used as the local one.
-                restNow(j) = If(parent >= 0 AndAlso Matrix4x4.Invert(joints(parent).RestWorld, inverse), joints(j).RestWorld * inverse, joints(j).RestWorld)
+                restLocal(j) = If(parent >= 0 AndAlso Matrix4x4.Invert(joints(parent).RestWorld, inverse), joints(j).RestWorld * inverse, joints(j).RestWorld)
             Next
 
             Dim poses(animation.Frames.Length - 1)() As JointPose
@@ -109,7 +109,7 @@ Namespace Core.Scene.SceneGraph
                 Dim jointsAt(joints.Count - 1) As JointPose
                 For j As Integer = 0 To joints.Count - 1
                     Dim parent As Integer = joints(j).Parent
-                    Dim local As Matrix4x4 = restNow(j)
+                    Dim local As Matrix4x4 = restLocal(j)
                     Dim node As Integer = nodeFor(j)
 
                     If node >= 0 Then
@@ -117,9 +117,9 @@ Namespace Core.Scene.SceneGraph
                             ' Only root joints take the animation's translation; child joints keep
                             ' their rest offsets.
                             local = sourceAt(node)
-                            local.Translation *= boning
+                            local.Translation *= unitRatio
                         Else
-                            Dim pair As Matrix4x4
+                            Dim parentInverse As Matrix4x4
                             Dim oldScale As Vector3, oldTurn As Quaternion, oldMoved As Vector3
 
                             ' The reference frame is the animation node matched to the character's
@@ -128,8 +128,8 @@ Namespace Core.Scene.SceneGraph
                             ' lengths stay the character's and the animation's scale is dropped.
                             ' If the inversion or decomposition fails, the joint keeps its rest
                             ' pose.
-                            If Matrix4x4.Invert(If(nodeFor(parent) >= 0, sourceAt(nodeFor(parent)), If(animation.NodeParents(node) >= 0, sourceAt(animation.NodeParents(node)), Matrix4x4.Identity)), pair) AndAlso Matrix4x4.Decompose(sourceAt(node) * pair, oldScale, oldTurn, oldMoved) Then
-                                local = Matrix4x4.CreateFromQuaternion(Quaternion.Normalize(oldTurn)) * Matrix4x4.CreateTranslation(restNow(j).Translation)
+                            If Matrix4x4.Invert(If(nodeFor(parent) >= 0, sourceAt(nodeFor(parent)), If(animation.NodeParents(node) >= 0, sourceAt(animation.NodeParents(node)), Matrix4x4.Identity)), parentInverse) AndAlso Matrix4x4.Decompose(sourceAt(node) * parentInverse, oldScale, oldTurn, oldMoved) Then
+                                local = Matrix4x4.CreateFromQuaternion(Quaternion.Normalize(oldTurn)) * Matrix4x4.CreateTranslation(restLocal(j).Translation)
                             End If
                         End If
                     End If
@@ -177,10 +177,10 @@ Namespace Core.Scene.SceneGraph
         Private Function Heading(turn As Quaternion, origin As Quaternion) As Single
             Dim corrected As Quaternion = turn * Quaternion.Inverse(origin)
             ' Only the Y and W components are read, which is exact only for a pure turn about Y.
-            Dim yawn As Single = 2.0F * MathF.Atan2(corrected.Y, corrected.W)
-            If yawn > MathF.PI Then yawn -= 2.0F * MathF.PI
-            If yawn < -MathF.PI Then yawn += 2.0F * MathF.PI
-            Return yawn     ' the quaternion holds half the angle; doubled it is the heading, kept within half a turn either way.
+            Dim yaw As Single = 2.0F * MathF.Atan2(corrected.Y, corrected.W)
+            If yaw > MathF.PI Then yaw -= 2.0F * MathF.PI
+            If yaw < -MathF.PI Then yaw += 2.0F * MathF.PI
+            Return yaw     ' the quaternion holds half the angle; doubled it is the heading, kept within half a turn either way.
         End Function
 
         ''' <summary>The index of the joint meant for the ground, the root most joints pass under, or -1 were there nothing.</summary>
@@ -197,13 +197,13 @@ Namespace Core.Scene.SceneGraph
                 below(j) += 1
             Next
 
-            Dim leaf As Integer = -1
+            Dim rootIndex As Integer = -1
             For i As Integer = 0 To joints.Count - 1
                 ' The root with the most joints under it wins, counting itself. On a tie the
                 ' earlier index stays, and with no joints the result is -1.
-                If joints(i).Parent < 0 Then If leaf < 0 OrElse below(i) > below(leaf) Then leaf = i
+                If joints(i).Parent < 0 Then If rootIndex < 0 OrElse below(i) > below(rootIndex) Then rootIndex = i
             Next
-            Return leaf
+            Return rootIndex
         End Function
 
         ''' <summary>A window's joints at a time, carried to where its cycles have brought the character.</summary>

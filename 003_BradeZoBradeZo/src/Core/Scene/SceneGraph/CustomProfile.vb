@@ -21,7 +21,7 @@ Namespace Core.Scene.SceneGraph
 
         ''' <summary>Corners that turn more than this, in degrees, keep their kink.</summary>
         Public Const SmoothTurnDegrees As Single = 8.5F
-        Private ReadOnly SmoothTurnCos As Single = MathF.Cos(SmoothTurnDegrees * 3.1415927F / 180.0F)
+        Private ReadOnly SmoothTurnCos As Single = MathF.Cos(SmoothTurnDegrees * MathF.PI / 180.0F)
 
         ''' <summary>True when <paramref name="p"/> stores a <i>smooth</i> outline.</summary>
         Public Function IsSmooth(p As Single()) As Boolean
@@ -67,19 +67,18 @@ Namespace Core.Scene.SceneGraph
                 ' With strength zero the tangents are zero, so the edge stays on its chord and
                 ' gets one step. The result is then just the anchors.
                 If s <= 0.0F Then Continue For
-                Dim dOpen As Vector2 = Nothing
+                Dim prevD As Vector2 = Nothing
                 Dim prevH = p0
-                ' The loop bound and the divisor 32 must agree so that the last sample lands at t
-                ' = 1.
+                ' Dividing by the loop bound MaxVertices makes the last sample land at t = 1.
                 For k = 1 To MaxVertices
-                    Dim h = Hermite(span(e), k / 32.0F), d = h - prevH
+                    Dim h = Hermite(span(e), CSng(k) / MaxVertices), d = h - prevH
                     ' Near-zero steps are skipped so Normalize never sees a zero vector.
                     If d.LengthSquared() > 1.0E-20F Then
                         d = Vector2.Normalize(d)
                         ' Rounding can push the dot product of two unit vectors past ±1, where
                         ' Acos returns NaN.
-                        If dOpen <> Vector2.Zero Then turning(e) += MathF.Acos(Math.Clamp(Vector2.Dot(dOpen, d), -1.0F, 1.0F))
-                        dOpen = d
+                        If prevD <> Vector2.Zero Then turning(e) += MathF.Acos(Math.Clamp(Vector2.Dot(prevD, d), -1.0F, 1.0F))
+                        prevD = d
                     End If
                     cum(e)(k - 1) = turning(e)
                     prevH = h
@@ -91,7 +90,7 @@ Namespace Core.Scene.SceneGraph
             For e As Integer = 0 To n - 1
                 ' Steps are the edge's turning in degrees divided by 4, rounded up, with at least
                 ' one. An edge turning 90° gets 23 steps, and a straight edge gets 1.
-                div(e) = Math.Max(1, CInt(MathF.Ceiling(turning(e) * 180.0F / 3.1415927F / SampleTurnDegrees)))
+                div(e) = Math.Max(1, CInt(MathF.Ceiling(turning(e) * 180.0F / MathF.PI / SampleTurnDegrees)))
             Next
             Dim total = div.Sum()
             ' Over budget: scale every edge's steps down proportionally.

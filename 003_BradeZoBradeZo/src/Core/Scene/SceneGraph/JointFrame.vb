@@ -26,11 +26,11 @@ Namespace Core.Scene.SceneGraph
         End Function
 
         Public Shared Function [Of](matrix As Matrix4x4) As JointPose
-            Dim scaleV As Vector3, turnQ As Quaternion, spanV As Vector3
+            Dim scaleV As Vector3, turnQ As Quaternion, placeV As Vector3
             ' When Decompose fails, only the translation is kept, with unit scale and identity
             ' turn.
-            If Matrix4x4.Decompose(matrix, scaleV, turnQ, spanV) Then
-                Return New JointPose() With {.Scale = scaleV, .Turn = Quaternion.Normalize(turnQ), .Place = spanV}
+            If Matrix4x4.Decompose(matrix, scaleV, turnQ, placeV) Then
+                Return New JointPose() With {.Scale = scaleV, .Turn = Quaternion.Normalize(turnQ), .Place = placeV}
             Else
                 Return New JointPose() With {.Scale = Vector3.One, .Turn = Quaternion.Identity, .Place = matrix.Translation}
             End If

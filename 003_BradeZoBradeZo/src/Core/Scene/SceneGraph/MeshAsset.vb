@@ -212,15 +212,15 @@ Public NotInheritable Class MeshAsset
         Dim triangles = Imported.Triangles
         Dim faces = triangles.Length \ 3
         ' These are unnormalised cross products whose length is twice the triangle area.
-        Dim corner = New Vector3(faces - 1) {}
+        Dim areaNormal = New Vector3(faces - 1) {}
         Dim unitNormal = New Vector3(faces - 1) {}
         For face = 0 To faces - 1
             Dim a = positions(triangles(3 * face))
             Dim b = positions(triangles(3 * face + 1))
             Dim c = positions(triangles(3 * face + 2))
-            corner(face) = Vector3.Cross(b - a, c - a)
+            areaNormal(face) = Vector3.Cross(b - a, c - a)
             ' Degenerate triangles get a zero normal and so add nothing below.
-            unitNormal(face) = If(corner(face).LengthSquared() > 1.0E-30F, Vector3.Normalize(corner(face)), Vector3.Zero)
+            unitNormal(face) = If(areaNormal(face).LengthSquared() > 1.0E-30F, Vector3.Normalize(areaNormal(face)), Vector3.Zero)
         Next
 
         ' The angle is in degrees, clamped to 0..180. The small subtraction lets faces exactly at
@@ -229,20 +229,20 @@ Public NotInheritable Class MeshAsset
         Dim cosLimit As Single = MathF.Cos(Math.Clamp(angle, 0.0F, 180.0F) * MathF.PI / 180.0F) - 0.0001F
         If normals Is Nothing OrElse normals.Length <> positions.Length Then normals = New Vector3(positions.Length - 1) {}
         For vertex As Integer = 0 To positions.Length - 1
-            Dim interest = Vector3.Zero
+            Dim reference = Vector3.Zero
             ' The reference direction is the sum of the vertex's own face normals, before welding.
             For Each face_index In _vertexFaces(vertex)
-                interest += unitNormal(face_index)
+                reference += unitNormal(face_index)
             Next
 
             ' A vertex without faces, or whose faces cancel, keeps whatever the normals array
             ' held, which is zero in a freshly allocated array.
-            If interest.LengthSquared() < 1.0E-20F Then Continue For
-            interest = Vector3.Normalize(interest)
+            If reference.LengthSquared() < 1.0E-20F Then Continue For
+            reference = Vector3.Normalize(reference)
             Dim smooth = Vector3.Zero
             Dim place_index = _placeOf(vertex)
             For Each face_index In _placeFaces(place_index)
-                Dim dot = Vector3.Dot(unitNormal(face_index), interest)
+                Dim dot = Vector3.Dot(unitNormal(face_index), reference)
                 ' Testing the absolute value lets faces with opposite winding count; they are
                 ' flipped below to match.
                 If MathF.Abs(dot) < cosLimit Then Continue For
@@ -266,7 +266,7 @@ Public NotInheritable Class MeshAsset
                 smooth += (If(dot < 0.0F, -unitNormal(face_index), unitNormal(face_index))) * interior
             Next
             ' If the accepted faces cancel, the unsmoothed reference direction is used.
-            normals(vertex) = If(smooth.LengthSquared() > 1.0E-30F, Vector3.Normalize(smooth), interest)
+            normals(vertex) = If(smooth.LengthSquared() > 1.0E-30F, Vector3.Normalize(smooth), reference)
         Next
     End Sub
 

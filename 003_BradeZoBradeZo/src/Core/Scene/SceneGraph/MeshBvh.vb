@@ -161,12 +161,12 @@ Public NotInheritable Class MeshBvh
             Dim box = boxes(node)
             Dim lower = (box.Low - origin) * reciprocal
             Dim upper = (box.High - origin) * reciprocal
-            Dim enter_lower = Vector3.Min(lower, upper)
-            Dim enter_upper = Vector3.Max(lower, upper)
+            Dim entries = Vector3.Min(lower, upper)
+            Dim exits = Vector3.Max(lower, upper)
             ' Entry is clamped at 0 and exit at the nearest hit so far. Boxes behind the origin or
             ' beyond a found hit are skipped, and the limit tightens as hits are found.
-            Dim enter = MathF.Max(MathF.Max(enter_lower.X, enter_lower.Y), MathF.Max(enter_lower.Z, 0.0F))
-            Dim leave = MathF.Min(MathF.Min(enter_upper.X, enter_upper.Y), MathF.Min(enter_upper.Z, nearest))
+            Dim enter = MathF.Max(MathF.Max(entries.X, entries.Y), MathF.Max(entries.Z, 0.0F))
+            Dim leave = MathF.Min(MathF.Min(exits.X, exits.Y), MathF.Min(exits.Z, nearest))
             If enter > leave Then
                 ' A missed box skips its whole subtree. A hit inner node descends to its left
                 ' child next, and its right child is reached through the left subtree's Skip.

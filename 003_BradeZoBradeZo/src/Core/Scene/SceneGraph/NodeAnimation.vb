@@ -179,8 +179,7 @@ Namespace Core.Scene.SceneGraph
         ''' given easing. If there are no keys in the channel it gives back the value <paramref name="fallback"/>.
         ''' </summary>
         Public Function EvaluateTurn(time As Single, fallback As Vector3) As Vector3
-            ' Index 1 is the rotation channel.
-            Dim channelKeys = _channels(1)
+            Dim channelKeys = _channels(AnimationChannel.Rotation)
             If channelKeys.Length = 0 Then Return fallback
             If time <= channelKeys(0).Time Then Return channelKeys(0).Value
             If time >= channelKeys.Last().Time Then Return channelKeys.Last().Value
@@ -228,9 +227,8 @@ Namespace Core.Scene.SceneGraph
                         Return "Two keys of a channel cannot be at the same time."
                 Next
             Next
-            ' Index 2 is the scale channel. Any zero axis fails, including negative zero; negative
-            ' scales pass.
-            If _channels(2).Any(Function(key) key.Value.X = 0 OrElse key.Value.Y = 0 OrElse key.Value.Z = 0) Then _
+            ' Any zero axis fails, including negative zero; negative scales pass.
+            If _channels(AnimationChannel.Scale).Any(Function(key) key.Value.X = 0 OrElse key.Value.Y = 0 OrElse key.Value.Z = 0) Then _
                 Return "A scale key cannot be zero."
             Return Nothing
         End Function

@@ -89,14 +89,14 @@ Public NotInheritable Class OutlineField
     'within exactWithin.
     Private Function Lookup(point As Vector2, outline() As Single, exactWithin As Single, ByRef measured As Boolean,
                              ByRef offGrid As Boolean) As Single
-        Dim exact As Single
+        Dim estimate As Single
         Dim cellSpace As Vector2 = (point - Origin) / Cell
         measured = False
         offGrid = False
         If Not Single.IsFinite(cellSpace.X) OrElse Not Single.IsFinite(cellSpace.Y) Then
             ' A non-finite coordinate has no grid index: answer with the exact walk.
-            measured = True : exact = CustomProfile.Distance(point, outline, Single.NaN)
-            Return exact
+            measured = True : estimate = CustomProfile.Distance(point, outline, Single.NaN)
+            Return estimate
         End If
 
         ' Off grid: the distance to the outline's bounding box, unless within exactWithin.
@@ -107,13 +107,13 @@ Public NotInheritable Class OutlineField
             ' outline, so it serves as a lower bound.
             Dim offGridLow As Single = Vector2.Max(Vector2.Max(Low - point, point - High), Vector2.Zero).Length()
             If offGridLow > exactWithin Then
-                exact = offGridLow
-                Return exact
+                estimate = offGridLow
+                Return estimate
             End If
 
             ' Close enough to need the exact answer.
-            measured = True : exact = CustomProfile.Distance(point, outline, Single.NaN)
-            Return exact
+            measured = True : estimate = CustomProfile.Distance(point, outline, Single.NaN)
+            Return estimate
         End If
 
         ' Clamp so the top and right edges interpolate within the last cell.
@@ -121,20 +121,20 @@ Public NotInheritable Class OutlineField
         Dim row As Integer = Math.Min(CInt(Math.Floor(cellSpace.Y)), Size - 2)
         Dim shiftX As Single = cellSpace.X - column
         Dim shiftY As Single = cellSpace.Y - row
-        Dim topRow As Integer = row * Size + column
-        exact = (Values(topRow) * (1.0F - shiftX) + Values(topRow + 1) * shiftX) * (1.0F - shiftY) +
-                 (Values(topRow + Size) * (1.0F - shiftX) + Values(topRow + Size + 1) * shiftX) * shiftY
+        Dim cornerIndex As Integer = row * Size + column
+        estimate = (Values(cornerIndex) * (1.0F - shiftX) + Values(cornerIndex + 1) * shiftX) * (1.0F - shiftY) +
+                 (Values(cornerIndex + Size) * (1.0F - shiftX) + Values(cornerIndex + Size + 1) * shiftX) * shiftY
 
         ' Far from the outline the interpolated value is moved Slack cells toward zero.
-        If Math.Abs(exact) > Math.Max(2.0F * Cell, exactWithin) Then
+        If Math.Abs(estimate) > Math.Max(Clear * Cell, exactWithin) Then
             ' With Cell 0.1, an interpolated 0.5 becomes 0.425; a negative value moves up by the
             ' same amount.
-            exact = exact - Math.Sign(exact) * Slack * Cell
+            estimate = estimate - Math.Sign(estimate) * Slack * Cell
         Else
             ' Near the outline, measure with the exact walk.
-            measured = True : exact = CustomProfile.Distance(point, outline, Single.NaN)
+            measured = True : estimate = CustomProfile.Distance(point, outline, Single.NaN)
         End If
-        Return exact
+        Return estimate
 
     End Function
 

@@ -3,9 +3,6 @@ Imports BradeZo.BradeZo.Utils.Math
 
 Namespace Core.Scene.SceneGraph
 
-    ''' <summary>A test or mapping of one stored value.</summary>
-    Public Delegate Function VectorTransform(Of T, TResult)(value As T) As TResult
-
     ''' <summary>
     ''' A non destructive local shaping applied to a primitive: a twist, a bend and a taper about
     ''' the X, Y and Z axes and a surface noise, together with a repetition of copies of the
@@ -96,7 +93,7 @@ Namespace Core.Scene.SceneGraph
             If values.Any(Function(v As Single) Not Single.IsFinite(v)) Then Throw New ArgumentException("Invalid deformation values.")
             ' Counts must be whole and of magnitude at most 64 so that CInt is exact. Their sign
             ' and exact ranges are left to ValidationError, which this method does not call.
-            Dim whole As VectorTransform(Of Single, Boolean) = Function(v As Single) v = MathF.Truncate(v) AndAlso MathF.Abs(v) <= MaxRepeat
+            Dim whole As Func(Of Single, Boolean) = Function(v As Single) v = MathF.Truncate(v) AndAlso MathF.Abs(v) <= MaxRepeat
             ' Eleven values hold a twist and a taper about Y, a bend about X, noise amount and
             ' frequency, three counts and the spacing. The ring fields keep None's values.
             If values.Length = 11 Then

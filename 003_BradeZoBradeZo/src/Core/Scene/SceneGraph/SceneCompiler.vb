@@ -140,9 +140,9 @@ Namespace Core.Scene.SceneGraph
                 Dim v = If(node.ObjectValues, SceneObjects.DefaultLight(LightKind.Point))
                 ' A light aims along local -Y.
                 _lights.Add(New SceneLight With {
-                            .Id = node.NodeId, .Kind = CType(v(0), LightKind), .Position = world.Translation,
-                            .Direction = Aim(-Vector3.UnitY, world), .Colour = New Vector3(v(1), v(2), v(3)),
-                            .Strength = v(4), .Size = v(5), .ConeDegrees = v(6), .Softness = v(7)})
+                            .Id = node.NodeId, .Kind = CType(v(SceneObjects.LightKindAt), LightKind), .Position = world.Translation,
+                            .Direction = Aim(-Vector3.UnitY, world), .Colour = New Vector3(v(SceneObjects.LightColourAt), v(SceneObjects.LightColourAt + 1), v(SceneObjects.LightColourAt + 2)),
+                            .Strength = v(SceneObjects.LightStrengthAt), .Size = v(SceneObjects.LightSizeAt), .ConeDegrees = v(SceneObjects.LightConeAt), .Softness = v(SceneObjects.LightSoftnessAt)})
             ElseIf node.Kind = SceneNode.SceneNodeKind.Mesh Then
                 ' A mesh node without a source adds no mesh, but its children are still compiled.
                 If Not String.IsNullOrEmpty(node.MeshSource) Then
@@ -157,7 +157,7 @@ Namespace Core.Scene.SceneGraph
                 _cameras.Add(New SceneCamera With {
                              .Id = node.NodeId, .Name = node.Name, .Position = world.Translation,
                              .Forward = Aim(Vector3.UnitZ, world), .Up = Aim(Vector3.UnitY, world),
-                             .FovDegrees = v(0), .LensRadius = v(1), .FocusDistance = v(2)})
+                             .FovDegrees = v(SceneObjects.CameraFovAt), .LensRadius = v(SceneObjects.CameraLensAt), .FocusDistance = v(SceneObjects.CameraFocusAt)})
             End If
             Dim branchBounds = BoundingBox.Empty
             Dim hasGeometry = False
@@ -167,7 +167,7 @@ Namespace Core.Scene.SceneGraph
             Dim skinDomain = -1
             If node.SkinPose IsNot Nothing Then
                 _openDomains += 1
-                If _openDomains > 8 Then _
+                If _openDomains > CompiledScene.MaximumDomainDepth Then _
                     Throw New SceneCompilationException(node, "Modified groups can be nested at most 8 deep.")
                 skinDomain = _program.Count
                 _program.Add(New FieldInstruction With {
@@ -201,20 +201,20 @@ Namespace Core.Scene.SceneGraph
                 Else
                     ' Sweep bounds arrive in local space and are grown by the self offset before
                     ' the world transform.
-                    Dim offso = New Vector3(node.SelfSmoothRadius)
+                    Dim selfOffset = New Vector3(node.SelfSmoothRadius)
                     branchBounds = BoundingBox.TransformAABB(
-                        New BoundingBox(sweep.Bounds.Min - offso, sweep.Bounds.Max + offso), world)
+                        New BoundingBox(sweep.Bounds.Min - selfOffset, sweep.Bounds.Max + selfOffset), world)
                 End If
                 If Not node.Deformation.IsNone Then
-                    Dim spc = New Vector3(node.SelfSmoothRadius)
+                    Dim selfOffset = New Vector3(node.SelfSmoothRadius)
                     ' The deformation extent is measured in local space, before the world
                     ' transform, on the same box the undeformed primitive uses.
-                    Dim subs = If(sweep Is Nothing,
-                                  PrimitiveBounds(node, Matrix4x4.Identity),
-                                  New BoundingBox(sweep.Bounds.Min - spc, sweep.Bounds.Max + spc))
+                    Dim localBounds = If(sweep Is Nothing,
+                                         PrimitiveBounds(node, Matrix4x4.Identity),
+                                         New BoundingBox(sweep.Bounds.Min - selfOffset, sweep.Bounds.Max + selfOffset))
                     Dim taperReach As Vector3 = Vector3.Zero
                     Dim twistReach As Vector3 = Vector3.Zero
-                    Dim distorted = node.Deformation.Extent(subs, taperReach, twistReach)
+                    Dim distorted = node.Deformation.Extent(localBounds, taperReach, twistReach)
                     ' Taper and twist reach belong to the primitive instruction just added, so no
                     ' instruction may be emitted between that Add and these writes.
                     _program(_program.Count - 1).TaperReach = taperReach
@@ -240,7 +240,7 @@ Namespace Core.Scene.SceneGraph
                (Not node.Deformation.IsNone OrElse node.SelfSmoothRadius <> 0 OrElse node.SelfFieldModeValue <> Nothing) Then
                 ValidateSelfModifiers(node)
                 _openDomains += 1
-                If _openDomains > 8 Then _
+                If _openDomains > CompiledScene.MaximumDomainDepth Then _
                     Throw New SceneCompilationException(node, "Modified groups can be nested at most 8 deep.")
                 targetDomain = _program.Count
                 _program.Add(New FieldInstruction With {
@@ -258,18 +258,18 @@ Namespace Core.Scene.SceneGraph
                     ' In a Csg node the node's own operation and blend settings apply to every
                     ' child; elsewhere each child brings its own.
                     Dim operation = If(node.Kind = SceneNode.SceneNodeKind.Csg, node.CsgOperation, child.BooleanOperation)
-                    Dim shape = If(node.Kind = SceneNode.SceneNodeKind.Csg, node.CsgBlendRadius, child.SmoothingRadius)
+                    Dim blendRadius = If(node.Kind = SceneNode.SceneNodeKind.Csg, node.CsgBlendRadius, child.SmoothingRadius)
                     Dim isBoolean = node.Kind = SceneNode.SceneNodeKind.Csg
                     ' The first operand with geometry, whether the node's primitive or its first
                     ' visible child, emits no operation. Each later one is combined with the
                     ' result so far.
-                    If hasGeometry Then Combine(node, operation, shape,
+                    If hasGeometry Then Combine(node, operation, blendRadius,
                                                 If(isBoolean, node.CsgBlendShape, child.SmoothingShape),
                                                 If(isBoolean, node.CsgBlendSteps, child.SmoothingSteps),
                                                 If(isBoolean, node.CsgMaterialBlend, child.SmoothingMaterialBlend),
                                                 If(isBoolean, node.CsgMaterialWidth, child.SmoothingMaterialWidth),
                                                 If(isBoolean, node.CsgEdgeSoftness, child.EdgeSoftness))
-                    branchBounds = CombineBounds(branchBounds, childBounds, If(hasGeometry, operation, SceneNode.BooleanMode.Union), shape,
+                    branchBounds = CombineBounds(branchBounds, childBounds, If(hasGeometry, operation, SceneNode.BooleanMode.Union), blendRadius,
                                                  If(isBoolean, node.CsgEdgeSoftness, child.EdgeSoftness))
                     hasGeometry = True
                 End If
@@ -306,7 +306,7 @@ Namespace Core.Scene.SceneGraph
             End If
             ' This is checked after the node's subtree is emitted, so the throw comes at the first
             ' node whose instructions push the total past 4096.
-            If _program.Count > 4096 Then _
+            If _program.Count > CompiledScene.MaximumInstructions Then _
                 Throw New SceneCompilationException(node, "Scene exceeds 4096 field instructions.")
             Return branchBounds
         End Function
@@ -319,7 +319,7 @@ Namespace Core.Scene.SceneGraph
             If Not [Enum].IsDefined(GetType(SceneNode.BooleanMode), operation) OrElse
                Not Single.IsFinite(radius) OrElse radius < 0 OrElse
                Not [Enum].IsDefined(GetType(SceneNode.BlendShape), shape) OrElse
-               steps < 1 OrElse steps > 16 OrElse
+               steps < 1 OrElse steps > SceneNode.MaxBlendSteps OrElse
                Not [Enum].IsDefined(GetType(SceneNode.MaterialBlend), materialBlend) OrElse
                Not Single.IsFinite(materialWidth) OrElse materialWidth < 0 OrElse
                Not Single.IsFinite(softness) OrElse softness < 0 Then _
@@ -497,8 +497,8 @@ Namespace Core.Scene.SceneGraph
                     ' Corner radius, frame wall and ellipsoid radius never leave their box.
                     Return symmetric(p(0), p(1), p(2))
                 Case SceneNode.PrimitiveType.CappedTorus
-                    Dim minor0 = p(1) * (If(p(0) >= MathF.PI * 0.5F, 1.0F, MathF.Sin(p(0))))
-                    Return centred(minor0 + p(2), p(1) * MathF.Cos(p(0)) - p(2), p(1) + p(2), p(2))
+                    Dim arcHalfWidth = p(1) * (If(p(0) >= MathF.PI * 0.5F, 1.0F, MathF.Sin(p(0))))
+                    Return centred(arcHalfWidth + p(2), p(1) * MathF.Cos(p(0)) - p(2), p(1) + p(2), p(2))
                 Case SceneNode.PrimitiveType.Link
                     Return symmetric(p(1) + p(2), p(0) + p(1) + p(2), p(2))
                 Case SceneNode.PrimitiveType.HexPrism
@@ -612,8 +612,8 @@ Namespace Core.Scene.SceneGraph
                     Dim r = p(1) * (If(p(0) >= MathF.PI * 0.5F, 1.0F, MathF.Sin(p(0)))) + p(2)
                     Return New Vector4(-r, p(1) * MathF.Cos(p(0)) - p(2), r, p(1) + p(2))
                 Case 56
-                    Dim normalized = 0.5F * p(0) + p(1)
-                    Return symmetric(normalized, normalized)
+                    Dim halfExtent = 0.5F * p(0) + p(1)
+                    Return symmetric(halfExtent, halfExtent)
                 Case 58 : Return New Vector4(-0.6035534F, 0.0F, 0.6035534F, 1.1035534F)
                 Case 60 : Return symmetric(p(0), p(1))
                 Case 62 : Return symmetric(p(0) * 1.7320508F, 2.0F * p(0))
@@ -624,8 +624,8 @@ Namespace Core.Scene.SceneGraph
                     Dim y = If(x >= 0, outer, MathF.Sqrt(MathF.Max(outer * outer - x * x, 0.0F)))
                     Return New Vector4(-outer, -y, x, y)
                 Case 68
-                    Dim circleRadius = p(0) + MathF.Abs(p(2))
-                    Return symmetric(circleRadius, p(1))
+                    Dim halfExtentX = p(0) + MathF.Abs(p(2))
+                    Return symmetric(halfExtentX, p(1))
                 Case 70
                     Dim r = MathF.Max(p(0), p(1))
                     Return New Vector4(-r, -p(0), r, p(2) + p(1))

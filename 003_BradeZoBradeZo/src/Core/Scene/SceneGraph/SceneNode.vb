@@ -1026,8 +1026,8 @@ Namespace Core.Scene.SceneGraph
                 ' Nothing is normalized to NodeRig.None, so _rig is never Nothing. The rig is
                 ' validated before the equality check.
                 If value Is Nothing Then value = NodeRig.None
-                Dim InRange = value.ValidationError()
-                If InRange IsNot Nothing Then Throw New ArgumentOutOfRangeException("value", InRange)
+                Dim problem = value.ValidationError()
+                If problem IsNot Nothing Then Throw New ArgumentOutOfRangeException("value", problem)
                 If _rig.Equals(value) Then Return
                 _rig = value
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Rig)))

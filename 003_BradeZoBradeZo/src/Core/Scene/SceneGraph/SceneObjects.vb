@@ -176,12 +176,12 @@ Namespace Core.Scene.SceneGraph
             Dim lowest = Single.PositiveInfinity
 
             If Segments.Length > 1 Then
-                For point_index = 0 To Segments.Length - 1
-                    Dim axis = AxisDistance(Segments(point_index), point - Segments(point_index).Start) - Segments(point_index).BoundRadius
+                For segmentIndex = 0 To Segments.Length - 1
+                    Dim capsuleDistance = AxisDistance(Segments(segmentIndex), point - Segments(segmentIndex).Start) - Segments(segmentIndex).BoundRadius
 
-                    If axis < lowest Then
-                        lowest = axis
-                        index = point_index
+                    If capsuleDistance < lowest Then
+                        lowest = capsuleDistance
+                        index = segmentIndex
                     End If
                 Next
 
@@ -216,13 +216,13 @@ Namespace Core.Scene.SceneGraph
                         Continue For
                     End If
 
-                    Dim axis = AxisDistance(segment, local) - segment.BoundRadius
+                    Dim capsuleDistance = AxisDistance(segment, local) - segment.BoundRadius
                     ' A positive capsule distance is scaled by 1/√2 before the prune test, so 10
                     ' counts as about 7.07; negative values stay as they are.
-                    Dim reaches = If(axis > 0.0F, axis * 0.70710678F, axis)
-                    Dim deform = reaches / segment.DistanceCorrection
+                    Dim scaledDistance = If(capsuleDistance > 0.0F, capsuleDistance * 0.70710678F, capsuleDistance)
+                    Dim lowerBound = scaledDistance / segment.DistanceCorrection
 
-                    If deform > nearest Then
+                    If lowerBound > nearest Then
                         Continue For
                     End If
 
@@ -256,8 +256,8 @@ Namespace Core.Scene.SceneGraph
 
         Private Function Piece(segment As SweepSegment, q As Vector3, before As Single, after As Single, Optional exactly As Boolean = False, Optional reach As Single = 0.0F) As Single
 
-            Dim rstart = segment.StartDirection
-            Dim fin = segment.EndDirection
+            Dim startDirection = segment.StartDirection
+            Dim endDirection = segment.EndDirection
             Dim length = segment.Length
             ' t starts at the point's share of the way between the two planes: before 3 and after
             ' 1 give t = 0.75. When both are near zero, t goes to the end the point lies past.
@@ -273,39 +273,39 @@ Namespace Core.Scene.SceneGraph
 
                 ' Cubic Hermite curve from Start to Tangent times length, leaving along
                 ' StartDirection and arriving along EndDirection.
-                centre = (segment.Tangent * ((3.0F * squared) - (2.0F * cube))) + (rstart * (cube - (2.0F * squared) + t)) + (fin * (cube - squared))
+                centre = (segment.Tangent * ((3.0F * squared) - (2.0F * cube))) + (startDirection * (cube - (2.0F * squared) + t)) + (endDirection * (cube - squared))
                 centre = centre * length
                 ' The frame tangent blends the end directions instead of using the curve
                 ' derivative computed below.
-                shape_tangent = Vector3.Normalize(Vector3.Lerp(rstart, fin, t))
+                shape_tangent = Vector3.Normalize(Vector3.Lerp(startDirection, endDirection, t))
 
                 If refinement = 2 Then
                     Exit For
                 End If
 
-                Dim shape_tangent_derivative = (segment.Tangent * ((6.0F * t) - (6.0F * squared)) + (rstart * ((3.0F * squared) - (4.0F * t) + 1.0F)) + (fin * ((3.0F * squared) - (2.0F * t)))) * length
-                Dim speed = Vector3.Dot(shape_tangent_derivative, shape_tangent) - Vector3.Dot(q - centre, fin - rstart)
+                Dim centreDerivative = (segment.Tangent * ((6.0F * t) - (6.0F * squared)) + (startDirection * ((3.0F * squared) - (4.0F * t) + 1.0F)) + (endDirection * ((3.0F * squared) - (2.0F * t)))) * length
+                Dim speed = Vector3.Dot(centreDerivative, shape_tangent) - Vector3.Dot(q - centre, endDirection - startDirection)
 
                 ' The divisor never drops below a quarter of the length, so for a length of 4 it
                 ' is at least 1 and a flat or negative speed cannot blow up or reverse the step.
                 t = Math.Clamp(t + (Vector3.Dot(q - centre, shape_tangent) / MathF.Max(speed, 0.25F * length)), 0.0F, 1.0F)
             Next
 
-            Dim role = Vector3.Lerp(Turn(segment.Normal, segment.Tangent, rstart), Turn(segment.Normal, segment.Tangent, fin), t)
+            Dim frameNormal = Vector3.Lerp(Turn(segment.Normal, segment.Tangent, startDirection), Turn(segment.Normal, segment.Tangent, endDirection), t)
 
-            ' A blend of two unit vectors is shorter and may tilt off the tangent, so role is
+            ' A blend of two unit vectors is shorter and may tilt off the tangent, so frameNormal is
             ' projected and renormalised.
-            role = Vector3.Normalize(role - (shape_tangent * Vector3.Dot(role, shape_tangent)))
+            frameNormal = Vector3.Normalize(frameNormal - (shape_tangent * Vector3.Dot(frameNormal, shape_tangent)))
             twist = segment.StartTwist + ((segment.EndTwist - segment.StartTwist) * t)
             If twist <> 0.0F Then
-                role = (role * MathF.Cos(twist)) + (Vector3.Cross(shape_tangent, role) * MathF.Sin(twist))
+                frameNormal = (frameNormal * MathF.Cos(twist)) + (Vector3.Cross(shape_tangent, frameNormal) * MathF.Sin(twist))
             End If
 
             Dim local = q - centre
             Dim scale = segment.StartScale + ((segment.EndScale - segment.StartScale) * t)
             ' Cross-section coordinates are divided by scale so the profile is measured at unit
             ' size.
-            Dim plane = New Vector2(Vector3.Dot(local, role), Vector3.Dot(local, Vector3.Cross(shape_tangent, role))) / scale
+            Dim plane = New Vector2(Vector3.Dot(local, frameNormal), Vector3.Dot(local, Vector3.Cross(shape_tangent, frameNormal))) / scale
             Dim correction = segment.StartCorrection + ((segment.EndCorrection - segment.StartCorrection) * t)
             Dim window = If(reach > 0.0F, (reach * correction) / scale, 0.0F)
             Dim base = If(exactly, CustomProfile.Distance(plane, Sections(segment.FromSection), Single.NaN), Fields(segment.FromSection).Distance(plane, Sections(segment.FromSection), window))

@@ -73,8 +73,8 @@ Namespace Core.Scene.SceneGraph
                 Dim alongBone As Single = If(span < 0.000000000001F, 0, Math.Clamp(Vector3.Dot(v, axis) / span, 0, 1))
                 ' Higher means closer: minus the distance to the bone segment, minus how far the
                 ' point lies beyond the bone.
-                Dim extra = -(beyond(index) + Vector3.Distance(v, axis * alongBone))
-                If Meets(bone, index) Then expected = Math.Max(expected, extra) Else unexpected = Math.Max(unexpected, extra)
+                Dim score = -(beyond(index) + Vector3.Distance(v, axis * alongBone))
+                If Meets(bone, index) Then expected = Math.Max(expected, score) Else unexpected = Math.Max(unexpected, score)
             Next
             Return Math.Max(0, unexpected - expected) * Rate
         End Function
@@ -88,13 +88,13 @@ Namespace Core.Scene.SceneGraph
             bone.Real = Quaternion.Identity
             bone.Dual = New Quaternion(0, 0, 0, 0)
 
-            Dim scaleV As Vector3, turn As Quaternion, span As Vector3
-            If Not Matrix4x4.Decompose(bone.ToRest, scaleV, turn, span) OrElse
+            Dim scaleV As Vector3, turn As Quaternion, translation As Vector3
+            If Not Matrix4x4.Decompose(bone.ToRest, scaleV, turn, translation) OrElse
                Math.Abs(scaleV.X - 1) > 0.001F OrElse Math.Abs(scaleV.Y - 1) > 0.001F OrElse Math.Abs(scaleV.Z - 1) > 0.001F Then
                 Return
             End If
 
-            Dim leftover = Matrix4x4.CreateFromQuaternion(turn) * Matrix4x4.CreateTranslation(span) - bone.ToRest
+            Dim leftover = Matrix4x4.CreateFromQuaternion(turn) * Matrix4x4.CreateTranslation(translation) - bone.ToRest
             ' Any 3x3 entry that the rebuilt turn and move miss by more than 0.001 marks the bone
             ' as not rigid.
             For Each entry In {leftover.M11, leftover.M12, leftover.M13, leftover.M21, leftover.M22, leftover.M23, leftover.M31, leftover.M32, leftover.M33}
@@ -102,7 +102,7 @@ Namespace Core.Scene.SceneGraph
             Next
             turn = Quaternion.Normalize(turn)
             bone.Real = turn
-            Dim pull = Times(New Quaternion(span.X, span.Y, span.Z, 0), turn)
+            Dim pull = Times(New Quaternion(translation.X, translation.Y, translation.Z, 0), turn)
             ' The dual part is half the move times the turn. Example: no turn and a move of
             ' (2,0,0) give Dual (1,0,0,0) as X,Y,Z,W.
             bone.Dual = New Quaternion(pull.X * 0.5F, pull.Y * 0.5F, pull.Z * 0.5F, pull.W * 0.5F)
@@ -132,11 +132,11 @@ Namespace Core.Scene.SceneGraph
                     Dim axis = If(length > 0.000001F, (_bones(index).Tail - _bones(index).Head) / length, Vector3.Zero)
                     Dim axisP = _bones(parent).Tail - _bones(parent).Head
                     axisP = If(axisP.Length() > 0.000001F, Vector3.Normalize(axisP), Vector3.Zero)
-                    Dim Span2 = axis + axisP
+                    Dim bisector = axis + axisP
                     ' When parent and child point opposite ways the sum vanishes, so the child's
                     ' axis is used, then UnitY.
-                    If Span2.Length() < 0.001F Then Span2 = axis
-                    _bones(index).Plane = If(Span2.Length() < 0.001F, Vector3.UnitY, Vector3.Normalize(Span2))
+                    If bisector.Length() < 0.001F Then bisector = axis
+                    _bones(index).Plane = If(bisector.Length() < 0.001F, Vector3.UnitY, Vector3.Normalize(bisector))
                 End If
             Next
             ' e^-4.6 is about 0.01, so a bone farther by mean length / Sharpness gets about 1% of
@@ -156,9 +156,9 @@ Namespace Core.Scene.SceneGraph
                 Dim axisP = _bones(parent).RestTail - _bones(parent).RestHead
                 axis = If(axis.Length() > 0.000001F, Vector3.Normalize(axis), Vector3.Zero)
                 axisP = If(axisP.Length() > 0.000001F, Vector3.Normalize(axisP), Vector3.Zero)
-                Dim Span2 = axis + axisP
-                If Span2.Length() < 0.001F Then Span2 = axis
-                _bones(index).RestPlane = If(Span2.Length() < 0.001F, Vector3.UnitY, Vector3.Normalize(Span2))
+                Dim bisector = axis + axisP
+                If bisector.Length() < 0.001F Then bisector = axis
+                _bones(index).RestPlane = If(bisector.Length() < 0.001F, Vector3.UnitY, Vector3.Normalize(bisector))
             Next
         End Sub
 
@@ -225,26 +225,27 @@ Namespace Core.Scene.SceneGraph
                 holds(index) = -(beyond(index) + Vector3.Distance(v, span * alongBone)) * Rate
             Next
 
-            Dim fall As Single = -1.0E+30F
-            Dim bend = 0
+            Dim topScore As Single = -1.0E+30F
+            Dim leader = 0
             Dim taken As ULong = 0
 
             ' Each pass penalises the leader if it has not been penalised yet, or else its first
             ' unpenalised neighbour. It stops once the leader and all its neighbours are
             ' penalised. At most one bit per bone is set, so the extra pass ensures a final pass
-            ' that only finds the leader again, leaving fall and bend matched to the final scores.
+            ' that only finds the leader again, leaving topScore and leader matched to the final
+            ' scores.
             For pass As Integer = 0 To bones.Length
-                fall = -1.0E+30F
+                topScore = -1.0E+30F
                 For other As Integer = 0 To bones.Length - 1
-                    If holds(other) > fall Then fall = holds(other) : bend = other
+                    If holds(other) > topScore Then topScore = holds(other) : leader = other
                 Next
 
                 Dim branch As Integer = -1
-                If (taken And (CULng(1) << bend)) = 0 Then
-                    branch = bend
+                If (taken And (CULng(1) << leader)) = 0 Then
+                    branch = leader
                 Else
                     For other As Integer = 0 To bones.Length - 1
-                        If (taken And (CULng(1) << other)) = 0 AndAlso Meets(bend, other) Then branch = other : Exit For
+                        If (taken And (CULng(1) << other)) = 0 AndAlso Meets(leader, other) Then branch = other : Exit For
                     Next
                 End If
                 If branch < 0 Then Exit For
@@ -253,26 +254,26 @@ Namespace Core.Scene.SceneGraph
             Next
 
             Dim where = Vector3.Zero
-            Dim span2 As Single = 0
+            Dim squaredOffsets As Single = 0
             Dim weight As Single = 0, best As Single = -1.0E+30F
             Dim real = New Quaternion(0, 0, 0, 0), sum = New Quaternion(0, 0, 0, 0)
             Dim rigid = True
-            Dim runsTo = bones(bend).Parent
-            Dim bending = bones(bend).Real
+            Dim runsTo = bones(leader).Parent
+            Dim leaderTurn = bones(leader).Real
 
             For index As Integer = 0 To bones.Length - 1
-                If index = bend OrElse index = runsTo OrElse bones(index).Parent = bend Then
-                    ' fall is the top score, so the leader's share is 1 and weight is never below
+                If index = leader OrElse index = runsTo OrElse bones(index).Parent = leader Then
+                    ' topScore is the top score, so the leader's share is 1 and weight is never below
                     ' 1.
-                    Dim share = MathF.Exp(holds(index) - fall)
+                    Dim share = MathF.Exp(holds(index) - topScore)
                     Dim lie = Vector3.Transform(point, bones(index).ToRest) - point
                     where += lie * share
-                    span2 += lie.LengthSquared() * share
+                    squaredOffsets += lie.LengthSquared() * share
                     weight += share
                     rigid = rigid AndAlso bones(index).Rigid
                     ' q and -q are the same turn. Flipping each one to the leader's side stops
                     ' opposite signs from cancelling.
-                    Dim face = If(Quaternion.Dot(bones(index).Real, bending) < 0, -share, share)
+                    Dim face = If(Quaternion.Dot(bones(index).Real, leaderTurn) < 0, -share, share)
                     real += bones(index).Real * face
                     sum += bones(index).Dual * face
                 Else
@@ -280,12 +281,12 @@ Namespace Core.Scene.SceneGraph
                 End If
             Next
             ' straying is the RMS spread of the offsets around their weighted mean.
-            Dim centre = where / weight, turning = real.Length(), straying = MathF.Sqrt(Math.Max(span2 / weight - centre.LengthSquared(), 0))
+            Dim centre = where / weight, turning = real.Length(), straying = MathF.Sqrt(Math.Max(squaredOffsets / weight - centre.LengthSquared(), 0))
             ' Example: Rate 36.8 and straying 0.1 give 0.8 / 2.84, about 0.28.
             factor = SkinBinding.Margin / (1 + SkinBinding.Squeeze * _Rate * straying)
             ' Scales by 0.35 when an outside bone ties the leader, rising to 1 once it trails by
             ' 4.6. Example: a gap of 2.3 gives 0.675.
-            If best > -1.0E+29F Then factor = factor * (SkinBinding.Handover + (1 - SkinBinding.Handover) * Math.Clamp((fall - best) / 4.6F, 0, 1))
+            If best > -1.0E+29F Then factor = factor * (SkinBinding.Handover + (1 - SkinBinding.Handover) * Math.Clamp((topScore - best) / 4.6F, 0, 1))
 
             ' Offsets are blended linearly unless every blended bone is rigid and the turns do not
             ' cancel.
@@ -314,10 +315,10 @@ Namespace Core.Scene.SceneGraph
             ' A box that is not finite is returned unchanged.
             If Not rest.IsFinite Then Return rest
             Dim leaves = BoundingBox.Empty
-            For Each clean In _bones
+            For Each bone In _bones
                 Dim inverse As Matrix4x4
                 ' A singular ToRest makes the box unbounded.
-                If Not Matrix4x4.Invert(clean.ToRest, inverse) Then Return BoundingBox.Unbounded
+                If Not Matrix4x4.Invert(bone.ToRest, inverse) Then Return BoundingBox.Unbounded
                 leaves = BoundingBox.Union(leaves, BoundingBox.TransformAABB(rest, inverse))
             Next
             ' Grown by a tenth of the union's diagonal, for example 0.2 for a diagonal of 2.

@@ -2,9 +2,6 @@ Imports System.Numerics
 
 Namespace Core.Scene.SceneGraph
 
-    ''' <summary>A check of one material value.</summary>
-    Public Delegate Function ValueFunction(Of T, TResult)(value As T) As TResult
-
     ''' <summary>
     ''' The surface quality of a part or a paint sample: a base colour, metallic, roughness and
     ''' emission factors, the image each texture slot is put on, and the mapping, tiling and
@@ -120,13 +117,13 @@ Namespace Core.Scene.SceneGraph
             Get
                 ' Only a non-empty path at index 6 gives any height. Amount 0.05 with mid 0.5
                 ' reaches 0.025; with mid 0.2 the stronger side is 0.8, giving 0.04.
-                Return If(_maps(6).Length <> 0, HeightAmount * MathF.Max(HeightMid, 1.0F - HeightMid), 0.0F)
+                Return If(_maps(CInt(TextureSlot.Height)).Length <> 0, HeightAmount * MathF.Max(HeightMid, 1.0F - HeightMid), 0.0F)
             End Get
         End Property
 
         ''' <summary>Why this material cannot be used, Nothing when it can.</summary>
         Public Function ValidationError() As String
-            Dim unit As ValueFunction(Of Single, Boolean) = Function(value As Single) Single.IsFinite(value) AndAlso value >= 0.0F AndAlso value <= 1.0F
+            Dim unit As Func(Of Single, Boolean) = Function(value As Single) Single.IsFinite(value) AndAlso value >= 0.0F AndAlso value <= 1.0F
             If Not (unit(Color.X) AndAlso unit(Color.Y) AndAlso unit(Color.Z)) Then Return "Each part of a material's colour must be between 0 and 1."
             If Not unit(Metallic) OrElse Not unit(Roughness) Then Return "Metallic and roughness must be between 0 and 1."
             If Not Single.IsFinite(Emission) OrElse Emission < 0.0F OrElse Emission > 100.0F Then Return "Emission must be between 0 and 100."
@@ -136,10 +133,10 @@ Namespace Core.Scene.SceneGraph
             If Not unit(Transmission) Then Return "Transmission must be between 0 and 1."
             If Not Single.IsFinite(HeightAmount) OrElse HeightAmount < 0.0F OrElse HeightAmount > 1000.0F Then Return "The height amount must be between 0 and 1000."
             If Not unit(HeightMid) Then Return "The height mid level must be between 0 and 1."
-            Dim scaleValid As ValueFunction(Of Single, Boolean) = Function(value As Single) Single.IsFinite(value) AndAlso value >= 0.0001F AndAlso value <= 10000.0F
+            Dim scaleValid As Func(Of Single, Boolean) = Function(value As Single) Single.IsFinite(value) AndAlso value >= 0.0001F AndAlso value <= 10000.0F
             ' The scale is a divisor in Place, so it must stay away from zero.
             If Not (scaleValid(UvScale.X) AndAlso scaleValid(UvScale.Y)) Then Return "The texture scale must be between 0.0001 and 10000."
-            Dim shiftValid As ValueFunction(Of Single, Boolean) = Function(value As Single) Single.IsFinite(value) AndAlso MathF.Abs(value) <= 1.0E+6F
+            Dim shiftValid As Func(Of Single, Boolean) = Function(value As Single) Single.IsFinite(value) AndAlso MathF.Abs(value) <= 1.0E+6F
             If Not (shiftValid(UvOffset.X) AndAlso shiftValid(UvOffset.Y)) Then Return "The texture shift must be between -1000000 and 1000000."
             If Not Single.IsFinite(UvRotation) OrElse MathF.Abs(UvRotation) > 36000.0F Then Return "The texture rotation must be between -36000 and 36000 degrees."
             If Not Single.IsFinite(RefractiveIndex) OrElse RefractiveIndex < 1.0F OrElse RefractiveIndex > 4.0F Then Return "The refractive index must be between 1 and 4."

@@ -262,7 +262,7 @@ Public Module SweepProfile
         If p Is Nothing OrElse p.Length < 17 OrElse p.Length > 1240 Then Return "A valid cross-section and 2 to 16 path points are required."
         If p.Any(Function(v) Not Single.IsFinite(v) OrElse MathF.Abs(v) > 1000000.0F) Then Return "Sweep parameters must be finite and within one million units."
         If p(0) <> MathF.Truncate(p(0)) OrElse p(1) <> MathF.Truncate(p(1)) Then Return "Invalid sweep point counts."
-        If p(0) < 7 OrElse p(0) > 66 OrElse p(1) < 2 OrElse p(1) > 16 Then Return "Invalid sweep point counts."
+        If p(0) < 7 OrElse p(0) > 66 OrElse p(1) < 2 OrElse p(1) > MaxControlPoints Then Return "Invalid sweep point counts."
         Dim length As Integer = 4 + CInt(p(0)) + CInt(p(1)) * 3
         ' Either the array ends right after the path or it holds a full scale block. GetTwists and
         ' GetPointScales below depend on this.
@@ -275,8 +275,8 @@ Public Module SweepProfile
         End If
         ' Safe to call here: either ReadSections just succeeded or no fields exist, and then the
         ' twists are all zero.
-        Dim twistTurns As Single() = GetTwists(p)
-        If twistTurns.Any(Function(v) MathF.Abs(v) > 3600) Then Return "Twists must be within ten turns."
+        Dim twistDegrees As Single() = GetTwists(p)
+        If twistDegrees.Any(Function(v) MathF.Abs(v) > 3600) Then Return "Twists must be within ten turns."
         Dim scales As Single() = GetPointScales(p)
         If scales.Any(Function(v) v < 0.001F) Then Return "Point scales must be at least 0.001."
         ' NaN cannot reach these comparisons, because every value was already checked to be
@@ -463,13 +463,13 @@ Public Module SweepProfile
         Dim scales As Single() = GetPointScales(p)
         Dim sampleIntervals As New List(Of Integer)
         Dim uniformScale = scales.All(Function(v) v = scales(0))
-        Dim twistTurns As Single() = GetTwists(p)
-        Dim twisted As Boolean = twistTurns.Any(Function(v) v <> 0)
+        Dim twistDegrees As Single() = GetTwists(p)
+        Dim twisted As Boolean = twistDegrees.Any(Function(v) v <> 0)
         ' Intervals are skipped only when nothing varies along the path. SampleAlong then returns
         ' early and no section spans are laid out, so an empty list is never searched.
         Dim path As Vector3() = SamplePath(GetPath(p), p(2), If(uniformScale AndAlso indexes.Count = 1 AndAlso Not twisted, Nothing, sampleIntervals))
         Dim sampledScales As Single() = SampleAlong(scales, path, sampleIntervals)
-        Dim sampledTwist As Single() = If(twisted, SampleAlong(twistTurns, path, sampleIntervals).Select(Function(v) v * (MathF.PI / 180.0F)).ToArray(), New Single(path.Length - 1) {})
+        Dim sampledTwist As Single() = If(twisted, SampleAlong(twistDegrees, path, sampleIntervals).Select(Function(v) v * (MathF.PI / 180.0F)).ToArray(), New Single(path.Length - 1) {})
         ' Reach times the largest point scale is the widest the cross-section can get.
         If maximumReach * scales.Max() > 1000000.0F Then Throw New ArgumentException("The tapered cross-section exceeds the coordinate range.")
 
@@ -525,7 +525,7 @@ Public Module SweepProfile
             If Vector3.Dot(segments(i - 1).Tangent, segments(i).Tangent) < -0.5F Then Throw New ArgumentException("The path turns too sharply. Add intermediate points or smooth the bend.")
         Next
 
-        Dim right As New Vector3()
+        Dim previousTangent As New Vector3()
         Dim reference As New Vector3()
         Dim bounds As BoundingBox = BoundingBox.Empty
         For i = 0 To segments.Length - 1
@@ -536,13 +536,13 @@ Public Module SweepProfile
                 ' collapse.
                 reference = Vector3.Normalize(Vector3.Cross(If(MathF.Abs(tangent.Y) < 0.95F, Vector3.UnitY, Vector3.UnitZ), tangent))
             Else
-                Dim turn As Single = Vector3.Dot(right, tangent)
+                Dim turn As Single = Vector3.Dot(previousTangent, tangent)
                 If turn < -0.5F Then Throw New ArgumentException("The path turns too sharply. Add intermediate points or smooth the bend.")
                 ' Rotates the carried normal by the turn from the previous tangent to this one.
                 ' With (axis, 1 + cos) normalised, the rotation is the full angle between them.
                 ' Rejecting turn < -0.5 keeps 1 + turn away from zero, where the axis would
                 ' vanish.
-                Dim rotation As Quaternion = Quaternion.Normalize(New Quaternion(Vector3.Cross(right, tangent), 1.0F + turn))
+                Dim rotation As Quaternion = Quaternion.Normalize(New Quaternion(Vector3.Cross(previousTangent, tangent), 1.0F + turn))
                 reference = Vector3.Transform(reference, rotation)
                 ' Removes drift so the normal stays perpendicular to this segment.
                 reference = Vector3.Normalize(reference - tangent * Vector3.Dot(reference, tangent))
@@ -577,11 +577,11 @@ Public Module SweepProfile
             ' For example, tilt 0.75 with no twist gives sqrt(1 + 0.5625) = 1.25.
             segment.DistanceCorrection = MathF.Sqrt(1 + tilt * tilt + twist * twist)
 
-            Dim blockMax As Vector3 = segment.Start + tangent * segment.Length
+            Dim segmentEnd As Vector3 = segment.Start + tangent * segment.Length
             Dim blockRadius As Vector3 = New Vector3(segment.BoundRadius)
-            bounds = BoundingBox.Union(bounds, New BoundingBox(Vector3.Min(segment.Start, blockMax) - blockRadius, Vector3.Max(segment.Start, blockMax) + blockRadius))
+            bounds = BoundingBox.Union(bounds, New BoundingBox(Vector3.Min(segment.Start, segmentEnd) - blockRadius, Vector3.Max(segment.Start, segmentEnd) + blockRadius))
             segments(i) = segment
-            right = tangent
+            previousTangent = tangent
         Next
         Dim rawCorrections As Single() = segments.Select(Function(segment) segment.DistanceCorrection).ToArray()
         For i = 0 To segments.Length - 1

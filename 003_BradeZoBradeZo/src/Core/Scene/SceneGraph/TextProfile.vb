@@ -279,8 +279,8 @@ Public NotInheritable Class CompiledText
         Next
         ' A margin of a quarter letter height on each side gives the field room outside the
         ' glyphs.
-        Dim inset As Single = 0.25F * size
-        Dim span As Vector2 = High - Low + New Vector2(2 * inset)
+        Dim margin As Single = 0.25F * size
+        Dim span As Vector2 = High - Low + New Vector2(2 * margin)
         Dim cell As Single = size / CellsPerEm
         ' The cell grows when needed so the longer side stays within MaxSide samples. For size 1
         ' and a 10 by 1 outline, the span is 10.5 by 1.5, the cell is 1/64, and the grid is 673 by
@@ -335,10 +335,10 @@ Public NotInheritable Class CompiledText
 
     ''' <summary>Exact distance to the swept glyph body at a 3D point.</summary>
     Public Function Distance(point As Vector3) As Single
-        Dim window As New Vector2(Distance(New Vector2(point.X, point.Y)), MathF.Abs(point.Z) - HalfDepth)
+        Dim distances As New Vector2(Distance(New Vector2(point.X, point.Y)), MathF.Abs(point.Z) - HalfDepth)
         ' The X component is the 2D distance and the Y component is the distance to the Z slab.
         ' Outside both, they combine as a length; otherwise the larger of the two applies.
-        Return Vector2.Max(window, Vector2.Zero).Length + MathF.Min(MathF.Max(window.X, window.Y), 0)
+        Return Vector2.Max(distances, Vector2.Zero).Length + MathF.Min(MathF.Max(distances.X, distances.Y), 0)
     End Function
 
 #End Region
@@ -388,7 +388,7 @@ Public NotInheritable Class CompiledText
         Dim nearestEdge(count - 1) As Integer
         ' Only samples within three cells of an edge's extent are measured directly. The rest
         ' start at infinity with no edge.
-        Dim reach As Single = 3 * cellSize
+        Dim reach As Single = Band * cellSize
         ' Each row writes only its own indices, so the rows need no locking.
         Parallel.For(0, gridHeight,
         Sub(j)
