@@ -78,14 +78,14 @@ public static partial class SkeletalMeshReader
 
         for (uint i = 0; i < animation->MNumChannels; i++)
         {
-            NodeAnim* channel = (NodeAnim*)animation->MChannels[i];
+            NodeAnim* channel = animation->MChannels[i];
             string name = Text(channel->MNodeName);
 
-            for (int joint = 0; joint < nodes.Count; joint++)
+            for (int node = 0; node < nodes.Count; node++)
             {
-                if (nodes[joint].Name == name)
+                if (nodes[node].Name == name)
                 {
-                    channels[joint] = (nint)channel;
+                    channels[node] = (nint)channel;
                     break;
                 }
             }
@@ -189,7 +189,7 @@ public static partial class SkeletalMeshReader
             return null;
         }
 
-        Animation* animation = (Animation*)scene->MAnimations[0];
+        Animation* animation = scene->MAnimations[0];
         double ticks = animation->MTicksPerSecond > 0 ? animation->MTicksPerSecond : 25;
         float duration = (float)(animation->MDuration / ticks);
         if (!float.IsFinite(duration) || duration <= 0f)

@@ -205,7 +205,7 @@ public static partial class SkeletalMeshReader
                 throw new InvalidDataException("The file holds no animation.");
             }
 
-            Animation* animation = (Animation*)scene->MAnimations[0];
+            Animation* animation = scene->MAnimations[0];
             double ticks = animation->MTicksPerSecond > 0 ? animation->MTicksPerSecond : 25;
             float duration = (float)(animation->MDuration / ticks);
             if (!float.IsFinite(duration) || duration <= 0f)

@@ -185,18 +185,18 @@ Partial Public NotInheritable Class AdaptiveTangentSurfingExporter
             Dim origin = New Vector3(vertices(ia), vertices(ia + 1), vertices(ia + 2))
             Dim geometricNormal = Vector3.Cross(New Vector3(vertices(ib), vertices(ib + 1), vertices(ib + 2)) - origin,
                                                 New Vector3(vertices(ic), vertices(ic + 1), vertices(ic + 2)) - origin)
-            Dim doubledArea = geometricNormal.LengthSquared()
+            Dim doubledAreaSquared = geometricNormal.LengthSquared()
 
             ' Degenerate triangles are skipped, because normalizing a near-zero cross product
             ' would divide by almost nothing.
-            If doubledArea < 0.000000000000000000000001F Then Continue For
+            If doubledAreaSquared < 0.000000000000000000000001F Then Continue For
 
-            geometricNormal /= MathF.Sqrt(doubledArea)
+            geometricNormal /= MathF.Sqrt(doubledAreaSquared)
 
             For corner = triangle To triangle + 2
                 Dim offset = CInt(indices(corner)) * 8
                 If Vector3.Dot(geometricNormal, New Vector3(vertices(offset + 3), vertices(offset + 4), vertices(offset + 5))) < CornerNormalLimit Then
-                    duplicates.Add((corner, geometricNormal, doubledArea))
+                    duplicates.Add((corner, geometricNormal, doubledAreaSquared))
                 End If
             Next
         Next
@@ -235,15 +235,15 @@ Partial Public NotInheritable Class AdaptiveTangentSurfingExporter
             Dim target As Integer = -1
             ' A candidate must reach the limit to be used. Because the test is >=, a later
             ' candidate with an equal dot product replaces an earlier one.
-            Dim bestNormal = CornerNormalLimit
+            Dim bestDot = CornerNormalLimit
             For Each candidate In candidates
                 Dim candidateOffset = candidate * 8
                 Dim dot = Vector3.Dot(duplicate.Normal, New Vector3(expandedVertices(candidateOffset + 3),
                                                                      expandedVertices(candidateOffset + 4),
                                                                      expandedVertices(candidateOffset + 5)))
-                If dot >= bestNormal Then
+                If dot >= bestDot Then
                     target = candidate
-                    bestNormal = dot
+                    bestDot = dot
                 End If
             Next
 
@@ -310,7 +310,7 @@ Partial Public NotInheritable Class AdaptiveTangentSurfingExporter
             Dim cell = pending.Pop()
             Dim size = cell.Size
             Dim center = cell.Center
-            Dim diagonal = MathF.Max(size.X, MathF.Max(size.Y, size.Z))
+            Dim largestSide = MathF.Max(size.X, MathF.Max(size.Y, size.Z))
 
             ' Once the budget is spent, every remaining cell is kept whole. The result can only be
             ' looser, never miss a surface cell.
@@ -329,16 +329,16 @@ Partial Public NotInheritable Class AdaptiveTangentSurfingExporter
             ' through this cell.
             If MathF.Abs(distance) > size.Length() * 0.5F Then Continue Do
 
-            If diagonal <= cellSize Then
+            If largestSide <= cellSize Then
                 fitted = BoundingBox.Union(fitted, cell)
                 Continue Do
             End If
 
             ' Only axes longer than half the largest side are halved, which keeps cells close to
             ' cubic. For example, an 8x5x2 cell splits along X and Y only.
-            Dim splitX = size.X > diagonal * 0.5F
-            Dim splitY = size.Y > diagonal * 0.5F
-            Dim splitZ = size.Z > diagonal * 0.5F
+            Dim splitX = size.X > largestSide * 0.5F
+            Dim splitY = size.Y > largestSide * 0.5F
+            Dim splitZ = size.Z > largestSide * 0.5F
 
             For x = 0 To If(splitX, 1, 0)
                 For y = 0 To If(splitY, 1, 0)

@@ -467,23 +467,23 @@ Namespace Core.Export.Slicing
                 Dim profile(CInt(MathF.Ceiling(height / half)) + 2) As Single
                 Parallel.For(0, profile.Length, New ParallelOptions With {.CancellationToken = cancellation},
                              Sub(index As Integer)
-                                 Dim layer = index * half
+                                 Dim sampleHeight = index * half
                                  Dim lean As Single = 0
                                  ' Every second block is enough to gauge the slope.
                                  For bj = 0 To BlocksY - 1 Step 2
                                      For bi = 0 To BlocksX - 1 Step 2
                                          Dim bed = BlockMiddle(bi, bj)
-                                         If MathF.Abs(Field(bed, layer)) > 2 * BlockReach Then Continue For
+                                         If MathF.Abs(Field(bed, sampleHeight)) > 2 * BlockReach Then Continue For
                                          ' Central differences over ±1 cell each span 2 cells, and
                                          ' the shared factor cancels in the ratio.
-                                         Dim area = New Vector2(Field(bed + New Vector2(Cell, 0), layer) - Field(bed - New Vector2(Cell, 0), layer),
-                                                                Field(bed + New Vector2(0, Cell), layer) - Field(bed - New Vector2(0, Cell), layer))
-                                         Dim span = Field(bed, layer + Cell) - Field(bed, layer - Cell)
-                                         Dim areaLength = area.Length()
+                                         Dim horizontal = New Vector2(Field(bed + New Vector2(Cell, 0), sampleHeight) - Field(bed - New Vector2(Cell, 0), sampleHeight),
+                                                                      Field(bed + New Vector2(0, Cell), sampleHeight) - Field(bed - New Vector2(0, Cell), sampleHeight))
+                                         Dim vertical = Field(bed, sampleHeight + Cell) - Field(bed, sampleHeight - Cell)
+                                         Dim horizontalLength = horizontal.Length()
                                          ' Only points where the horizontal change is over a fifth
                                          ' of the whole count, so the ratio is at most √0.96 / 0.2
                                          ' ≈ 4.9. Near-flat tops and bottoms are left out.
-                                         If areaLength > 0.2F * MathF.Sqrt(areaLength * areaLength + span * span) Then lean = MathF.Max(lean, MathF.Abs(span) / areaLength)
+                                         If horizontalLength > 0.2F * MathF.Sqrt(horizontalLength * horizontalLength + vertical * vertical) Then lean = MathF.Max(lean, MathF.Abs(vertical) / horizontalLength)
                                      Next
                                  Next
                                  profile(index) = lean
@@ -1052,21 +1052,21 @@ Namespace Core.Export.Slicing
                 Dim line = _settings.LineWidth
                 Dim direction = New Vector2(MathF.Cos(angle), MathF.Sin(angle)), across = New Vector2(-direction.Y, direction.X)
                 Dim corners = {Node(0, 0), Node(_nx - 1, 0), Node(0, _ny - 1), Node(_nx - 1, _ny - 1)}
-                Dim along0 = corners.Min(Function(corner) Vector2.Dot(corner, across)), along1 = corners.Max(Function(corner) Vector2.Dot(corner, across))
-                Dim across0 = corners.Min(Function(corner) Vector2.Dot(corner, direction)), across1 = corners.Max(Function(corner) Vector2.Dot(corner, direction))
+                Dim acrossMin = corners.Min(Function(corner) Vector2.Dot(corner, across)), acrossMax = corners.Max(Function(corner) Vector2.Dot(corner, across))
+                Dim alongMin = corners.Min(Function(corner) Vector2.Dot(corner, direction)), alongMax = corners.Max(Function(corner) Vector2.Dot(corner, direction))
                 Dim [step] = _cell
                 Dim forward = True
 
                 ' Lines fall on whole multiples of the spacing across the bed, so layers with the
                 ' same angle repeat the same lines.
-                For position = CInt(MathF.Ceiling(along0 / spacing)) To CInt(MathF.Floor(along1 / spacing))
+                For position = CInt(MathF.Ceiling(acrossMin / spacing)) To CInt(MathF.Floor(acrossMax / spacing))
                     Dim runs As New List(Of ToolPath)()
                     Dim inRun = False
                     Dim runStart As Single = 0
                     ' One step past the end is always outside, which closes any run still open.
-                    For index = 0 To CInt(MathF.Ceiling((across1 - across0) / [step])) + 1
-                        Dim distance = across0 + index * [step]
-                        Dim isInside = distance <= across1 AndAlso inside.Invoke(across * (position * spacing) + direction * distance)
+                    For index = 0 To CInt(MathF.Ceiling((alongMax - alongMin) / [step])) + 1
+                        Dim distance = alongMin + index * [step]
+                        Dim isInside = distance <= alongMax AndAlso inside.Invoke(across * (position * spacing) + direction * distance)
                         If isInside AndAlso Not inRun Then
                             inRun = True
                             runStart = distance

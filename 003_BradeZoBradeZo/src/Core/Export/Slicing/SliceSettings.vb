@@ -92,45 +92,45 @@ Namespace Core.Export.Slicing
 
             ' Inclusive range test that also fails for NaN and both infinities, so a field left at
             ' an infinity never passes.
-            Dim value As Func(Of Single, Single, Single, Boolean) = Function(v, least, most) Single.IsFinite(v) AndAlso v >= least AndAlso v <= most
+            Dim inRange As Func(Of Single, Single, Single, Boolean) = Function(v, least, most) Single.IsFinite(v) AndAlso v >= least AndAlso v <= most
 
             ' Checks run in this order and the first failure is returned, so a user fixing one
             ' value may then see the next message.
-            If Not value(Scale, 0.001F, 100000.0F) Then Return "Scale must be between 0.001 and 100000 millimetres a unit."
-            If Not value(LayerHeight, 0.02F, 2.0F) Then Return "Layer height must be between 0.02 and 2 mm."
-            If Not value(LineWidth, 0.1F, 3.0F) Then Return "Line width must be between 0.1 and 3 mm."
+            If Not inRange(Scale, 0.001F, 100000.0F) Then Return "Scale must be between 0.001 and 100000 millimetres a unit."
+            If Not inRange(LayerHeight, 0.02F, 2.0F) Then Return "Layer height must be between 0.02 and 2 mm."
+            If Not inRange(LineWidth, 0.1F, 3.0F) Then Return "Line width must be between 0.1 and 3 mm."
             ' Equal values pass: a 0.45 mm layer with a 0.45 mm line is accepted, 0.46 is not.
             If LayerHeight > LineWidth Then Return "A layer cannot be higher than the line is wide."
             If Perimeters < 0 OrElse Perimeters > 20 Then Return "Use 0 to 20 walls."
-            If Not value(InfillDensity, 0F, 1F) Then Return "Infill is a share from 0 to 1."
+            If Not inRange(InfillDensity, 0F, 1F) Then Return "Infill is a share from 0 to 1."
             If TopLayers < 0 OrElse TopLayers > 100 OrElse BottomLayers < 0 OrElse BottomLayers > 100 Then Return "Use 0 to 100 solid layers at the top and the bottom."
             ' This comes after the range checks, so each of the four values here is already known
             ' to be in range.
             If Perimeters = 0 AndAlso InfillDensity = 0 AndAlso TopLayers = 0 AndAlso BottomLayers = 0 Then Return "With no walls, infill or solid layers there is nothing to print."
-            If Not value(FirstLayerHeight, 0.02F, 2.0F) OrElse FirstLayerHeight > LineWidth Then Return "The first layer must be between 0.02 mm and the line width high."
+            If Not inRange(FirstLayerHeight, 0.02F, 2.0F) OrElse FirstLayerHeight > LineWidth Then Return "The first layer must be between 0.02 mm and the line width high."
             ' The tie to LayerHeight applies only with AdaptiveLayers on; otherwise just the 0.02
             ' to 2 mm range is checked.
-            If Not value(MinLayerHeight, 0.02F, 2.0F) OrElse (AdaptiveLayers AndAlso MinLayerHeight > LayerHeight) Then Return "The least adaptive layer must be between 0.02 mm and the layer height."
-            If Not value(AdaptiveStep, 0.01F, 5.0F) Then Return "The adaptive step must be between 0.01 and 5 mm."
+            If Not inRange(MinLayerHeight, 0.02F, 2.0F) OrElse (AdaptiveLayers AndAlso MinLayerHeight > LayerHeight) Then Return "The least adaptive layer must be between 0.02 mm and the layer height."
+            If Not inRange(AdaptiveStep, 0.01F, 5.0F) Then Return "The adaptive step must be between 0.01 and 5 mm."
             ' IsDefined rejects an integer cast into either enum that matches no named member.
             If Not [Enum].IsDefined(GetType(InfillPattern), InfillPattern) OrElse Not [Enum].IsDefined(GetType(SeamPlacement), Seam) Then Return "Unknown infill pattern or seam placement."
             ' Both ends are included, so -360 and 360 pass.
-            If Not value(InfillAngle, -360.0F, 360.0F) Then Return "The infill angle must be within 360 degrees."
-            If SkirtLoops < 0 OrElse SkirtLoops > 20 OrElse Not value(SkirtDistance, 0.0F, 50.0F) Then Return "Use 0 to 20 skirt loops, up to 50 mm from the model."
-            If Not value(BrimWidth, 0.0F, 50.0F) Then Return "A brim can be up to 50 mm wide."
-            If Not value(SupportAngle, 5.0F, 85.0F) Then Return "The support angle must be between 5 and 85 degrees."
-            If Not value(SupportSpacing, 0.5F, 20.0F) Then Return "Support lines must be between 0.5 and 20 mm apart."
-            If Not value(BridgeSpeed, 1.0F, 1000.0F) OrElse Not value(BridgeFlow, 0.3F, 2.0F) Then Return "Bridges need a speed from 1 to 1000 mm/s and a flow from 0.3 to 2."
-            If Not value(FilamentDiameter, 0.5F, 5.0F) Then Return "Filament diameter must be between 0.5 and 5 mm."
-            If Not value(Flow, 0.5F, 2.0F) Then Return "Flow must be between 0.5 and 2."
+            If Not inRange(InfillAngle, -360.0F, 360.0F) Then Return "The infill angle must be within 360 degrees."
+            If SkirtLoops < 0 OrElse SkirtLoops > 20 OrElse Not inRange(SkirtDistance, 0.0F, 50.0F) Then Return "Use 0 to 20 skirt loops, up to 50 mm from the model."
+            If Not inRange(BrimWidth, 0.0F, 50.0F) Then Return "A brim can be up to 50 mm wide."
+            If Not inRange(SupportAngle, 5.0F, 85.0F) Then Return "The support angle must be between 5 and 85 degrees."
+            If Not inRange(SupportSpacing, 0.5F, 20.0F) Then Return "Support lines must be between 0.5 and 20 mm apart."
+            If Not inRange(BridgeSpeed, 1.0F, 1000.0F) OrElse Not inRange(BridgeFlow, 0.3F, 2.0F) Then Return "Bridges need a speed from 1 to 1000 mm/s and a flow from 0.3 to 2."
+            If Not inRange(FilamentDiameter, 0.5F, 5.0F) Then Return "Filament diameter must be between 0.5 and 5 mm."
+            If Not inRange(Flow, 0.5F, 2.0F) Then Return "Flow must be between 0.5 and 2."
             ' Temperatures are whole degrees, and 0 passes for both.
             If NozzleTemperature < 0 OrElse NozzleTemperature > 500 OrElse BedTemperature < 0 OrElse BedTemperature > 200 Then Return "Temperatures are out of range."
-            If Not value(FanSpeed, 0F, 1F) Then Return "Fan speed is a share from 0 to 1."
+            If Not inRange(FanSpeed, 0F, 1F) Then Return "Fan speed is a share from 0 to 1."
             ' Travel may go up to 2000 mm/s, the other speeds only up to 1000.
-            If Not value(PrintSpeed, 1.0F, 1000.0F) OrElse Not value(OuterWallSpeed, 1.0F, 1000.0F) OrElse Not value(FirstLayerSpeed, 1.0F, 1000.0F) OrElse Not value(TravelSpeed, 1.0F, 2000.0F) Then Return "Speeds must be between 1 and 1000 mm/s (travel 2000)."
-            If Not value(Retraction, 0.0F, 20.0F) OrElse Not value(ZHop, 0.0F, 10.0F) Then Return "Retraction must be between 0 and 20 mm, and its lift up to 10 mm."
-            If Not value(BedWidth, 10.0F, 5000.0F) OrElse Not value(BedDepth, 10.0F, 5000.0F) Then Return "The bed must be between 10 and 5000 mm each way."
-            If Not value(OffsetX, -5000.0F, 5000.0F) OrElse Not value(OffsetY, -5000.0F, 5000.0F) Then Return "The model's place on the bed is out of range."
+            If Not inRange(PrintSpeed, 1.0F, 1000.0F) OrElse Not inRange(OuterWallSpeed, 1.0F, 1000.0F) OrElse Not inRange(FirstLayerSpeed, 1.0F, 1000.0F) OrElse Not inRange(TravelSpeed, 1.0F, 2000.0F) Then Return "Speeds must be between 1 and 1000 mm/s (travel 2000)."
+            If Not inRange(Retraction, 0.0F, 20.0F) OrElse Not inRange(ZHop, 0.0F, 10.0F) Then Return "Retraction must be between 0 and 20 mm, and its lift up to 10 mm."
+            If Not inRange(BedWidth, 10.0F, 5000.0F) OrElse Not inRange(BedDepth, 10.0F, 5000.0F) Then Return "The bed must be between 10 and 5000 mm each way."
+            If Not inRange(OffsetX, -5000.0F, 5000.0F) OrElse Not inRange(OffsetY, -5000.0F, 5000.0F) Then Return "The model's place on the bed is out of range."
             ' Nothing counts as empty here, so G-code left as Nothing passes the length check.
             If (If(StartGcode, "")).Length > 20000 OrElse (If(EndGcode, "")).Length > 20000 Then Return "Start and end G-code can be up to 20000 characters each."
 

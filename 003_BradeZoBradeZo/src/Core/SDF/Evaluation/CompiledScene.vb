@@ -95,13 +95,13 @@ Namespace Core.SDF.Evaluation
                             taperReach, twistReach)
                         group.TaperReach = taperReach
                         group.TwistReach = twistReach
-                        Dim halfExtent As BoundingBox =
+                        Dim worldBox As BoundingBox =
                             BoundingBox.TransformAABB(interiorStretch, group.World)
                         If group.Skin IsNot Nothing Then
-                            halfExtent = group.Skin.Bounds(halfExtent)
+                            worldBox = group.Skin.Bounds(worldBox)
                         End If
-                        If Not halfExtent.IsFinite Then complete = False
-                        geometry = BoundingBox.Union(outer.Item1, halfExtent)
+                        If Not worldBox.IsFinite Then complete = False
+                        geometry = BoundingBox.Union(outer.Item1, worldBox)
                         complete = complete AndAlso outer.Item3
                     Else
                         ' An incomplete group drops its contents and leaves the whole result
@@ -437,12 +437,12 @@ Namespace Core.SDF.Evaluation
                         stack(depth - 1) = New SurfaceSample(result, sample.PrimitiveId, left.IsCut OrElse result > trustLimit)
                     Else
                         If instruction.Operation = SceneNode.BooleanMode.SymmetricDifference Then
-                            Dim frontRight As SurfaceSample = If(left.Distance <= right.Distance, left, right),
-                                backRight As SurfaceSample = If(left.Distance >= right.Distance, left, right)
+                            Dim nearer As SurfaceSample = If(left.Distance <= right.Distance, left, right),
+                                farther As SurfaceSample = If(left.Distance >= right.Distance, left, right)
                             ' The nearer sample is taken when min ≥ −max. Taking the farther one
                             ' flips the cut flag.
                             combined = MathF.Min(left.Distance, right.Distance) >= -MathF.Max(left.Distance, right.Distance)
-                            sample = If(combined, frontRight, backRight)
+                            sample = If(combined, nearer, farther)
                             carriesCut = sample.IsCut Xor Not combined
                         Else
                             Dim subtrahend As Single = If(instruction.Operation = SceneNode.BooleanMode.Subtract, -right.Distance, right.Distance)

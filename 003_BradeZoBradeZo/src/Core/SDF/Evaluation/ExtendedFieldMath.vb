@@ -250,9 +250,8 @@ Public Module ExtendedFieldMath
                 ' radial plane.
                 Dim a2 = (ra * ra - rb * rb + dd * dd) / (2.0F * dd)
                 Dim b2 = MathF.Sqrt(MathF.Max(ra * ra - a2 * a2, 0.0F))
-                Dim p2x = p.X
                 Dim d = New Vector2(p.Y, p.Z)
-                Dim q = New Vector2(p2x, d.Length())
+                Dim q = New Vector2(p.X, d.Length())
                 If q.X * b2 - q.Y * a2 > dd * MathF.Max(b2 - q.Y, 0.0F) Then
                     Return (q - New Vector2(a2, b2)).Length()
                 Else

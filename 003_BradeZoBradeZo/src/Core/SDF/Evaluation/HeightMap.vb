@@ -193,14 +193,14 @@ Public NotInheritable Class HeightMap
         Dim transformedNormal = Numerics.Vector3.TransformNormal(plainGradient, projection)
         transformedNormal = If(transformedNormal.LengthSquared() > 0.0!, Numerics.Vector3.Normalize(transformedNormal), Numerics.Vector3.UnitY)
         #Disable Warning IDE0046
-        Dim warp =
+        Dim heightAt =
             Function(at As Numerics.Vector3) SampleMapped(Numerics.Vector3.Transform(at, projection), transformedNormal,
                 material.Mapping, material.Tiling, material.Place)
         #Enable Warning IDE0046
-        Dim height = warp(point)
-        Dim heightDelta = New Numerics.Vector3(warp(point + New Numerics.Vector3(epsilon, 0.0!, 0.0!)),
-            warp(point + New Numerics.Vector3(0.0!, epsilon, 0.0!)),
-            warp(point + New Numerics.Vector3(0.0!, 0.0!, epsilon))) - New Numerics.Vector3(height)
+        Dim height = heightAt(point)
+        Dim heightDelta = New Numerics.Vector3(heightAt(point + New Numerics.Vector3(epsilon, 0.0!, 0.0!)),
+            heightAt(point + New Numerics.Vector3(0.0!, epsilon, 0.0!)),
+            heightAt(point + New Numerics.Vector3(0.0!, 0.0!, epsilon))) - New Numerics.Vector3(height)
         ' Takes the larger of the local slope estimate and the tile-wide StepFactor, so the step
         ' is never cut below StepFactor. It multiplies into factor, so reductions the caller
         ' already applied stack with it. The far branch and the zero-amount branch leave factor as
@@ -297,18 +297,18 @@ Module ProfileMath
             Case SceneNode.PrimitiveType.ExtrudedPie
                 point.X = MathF.Abs(point.X)
                 Dim pw = New Vector2(MathF.Sin(p(0)), MathF.Cos(p(0)))
-                Dim hexA = point.Length() - p(1)
-                Dim hexB = point - pw * Math.Clamp(Vector2.Dot(point, pw), 0.0!, p(1))
-                Dim hexC = hexB.Length() * MathF.Sign(pw.Y * point.X - pw.X * point.Y)
-                Return MathF.Max(hexA, hexC)
+                Dim arcDistance = point.Length() - p(1)
+                Dim fromEdge = point - pw * Math.Clamp(Vector2.Dot(point, pw), 0.0!, p(1))
+                Dim edgeDistance = fromEdge.Length() * MathF.Sign(pw.Y * point.X - pw.X * point.Y)
+                Return MathF.Max(arcDistance, edgeDistance)
             Case SceneNode.PrimitiveType.ExtrudedCutDisk
                 ' Needs |p(1)| <= p(0); otherwise the square root is NaN.
-                Dim ph = p(0), pr1 = p(1), pw = MathF.Sqrt(ph * ph - pr1 * pr1)
+                Dim radius = p(0), cutHeight = p(1), halfChord = MathF.Sqrt(radius * radius - cutHeight * cutHeight)
                 point.X = MathF.Abs(point.X)
-                Dim k = MathF.Max((pr1 - ph) * point.X * point.X + pw * pw * (pr1 + ph - 2.0! * point.Y), pr1 * point.X - pw * point.Y)
-                If k < 0.0! Then Return point.Length() - ph
-                If point.X < pw Then Return pr1 - point.Y
-                Return (point - New Vector2(pw, pr1)).Length()
+                Dim k = MathF.Max((cutHeight - radius) * point.X * point.X + halfChord * halfChord * (cutHeight + radius - 2.0! * point.Y), cutHeight * point.X - halfChord * point.Y)
+                If k < 0.0! Then Return point.Length() - radius
+                If point.X < halfChord Then Return cutHeight - point.Y
+                Return (point - New Vector2(halfChord, cutHeight)).Length()
             Case SceneNode.PrimitiveType.ExtrudedArc
                 point.X = MathF.Abs(point.X)
                 Dim c = New Vector2(MathF.Sin(p(0)), MathF.Cos(p(0)))

@@ -84,11 +84,11 @@ Public Class SdfKitPrimitiveFactory
         If Single.IsFinite(minorRadius) = False OrElse minorRadius <= 0.0F Then Throw New ArgumentOutOfRangeException(NameOf(minorRadius), "Minor radius must be > 0")
 
         ' The ring lies in the XZ plane around the Y axis. For example, major 2, minor 0.5 and
-        ' point (3, 0, 0) give q length 3, columnT (1, 0) and distance 0.5.
+        ' point (3, 0, 0) give q length 3, fromRing (1, 0) and distance 0.5.
         Dim torusFunc As SdfFunc = Function(p As Vector3) As Vector4
                                        Dim q As Vector2 = New Vector2(p.X, p.Z)
-                                       Dim columnT As Vector2 = New Vector2(q.Length() - majorRadius, p.Y)
-                                       Dim torusDistance As Single = columnT.Length() - minorRadius
+                                       Dim fromRing As Vector2 = New Vector2(q.Length() - majorRadius, p.Y)
+                                       Dim torusDistance As Single = fromRing.Length() - minorRadius
                                        Return New Vector4(Vector3.One, torusDistance)
                                    End Function
 
