@@ -4,7 +4,6 @@ Imports System.Windows
 Imports System.Windows.Input
 Imports BradeZo.BradeZo.Utils.Helpers
 Imports BradeZo.BradeZo.Utils.IO
-Imports SdfModelingApp = BradeZo.BradeZo.Core.Scene.SceneGraph
 Imports BradeZo.BradeZo.Core.Scene.SceneGraph
 Imports BradeZo.BradeZo.Core.SDF
 Imports BradeZo.BradeZo.Core.SDF.Evaluation
@@ -421,14 +420,14 @@ Namespace ViewModels
             ' that is not a primitive and has at least one child.
             Dim target = If(_scene.SelectedNode, _scene.RootNodes.FirstOrDefault())
             Return target IsNot Nothing AndAlso
-                target.Kind <> SdfModelingApp.SceneNode.SceneNodeKind.Primitive AndAlso
+                target.Kind <> SceneNode.SceneNodeKind.Primitive AndAlso
                 target.Children.Count > 0
         End Function
 
         Private Function CanSetBoolean() As Boolean
             ' AndAlso guarantees SelectedNode is set and is not the root before its Kind is read.
             ' Only primitives can take a boolean mode.
-            Return CanEditSelection() AndAlso _scene.SelectedNode.Kind = SdfModelingApp.SceneNode.SceneNodeKind.Primitive
+            Return CanEditSelection() AndAlso _scene.SelectedNode.Kind = SceneNode.SceneNodeKind.Primitive
         End Function
 
         Private Sub OnSceneCommandStateChanged(sender As Object, e As PropertyChangedEventArgs)

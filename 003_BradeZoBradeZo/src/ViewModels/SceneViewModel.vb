@@ -219,9 +219,8 @@ Public Class SceneViewModel
         ' records as saved.
         CommitEdit()
         RootNodes.Clear()
-        Dim sceneRoot As New SceneNode("Scene Root")
         ' Create a root node to hold top-level objects.
-        RootNodes.Add(sceneRoot)
+        RootNodes.Add(New SceneNode("Scene Root"))
         ' Clear selection and reset counters.
         SelectedNode = Nothing
         _sphereCount = 0
@@ -785,8 +784,7 @@ Public Class SceneViewModel
     Public Function GetDefaultParent() As SceneNode
         If RootNodes.Count = 0 Then
             ' Ensure that the scene always has at least one root.
-            Dim root As New SceneNode("Scene Root")
-            RootNodes.Add(root)
+            RootNodes.Add(New SceneNode("Scene Root"))
         End If
         Return RootNodes(0)
     End Function
@@ -1520,8 +1518,8 @@ Public Class SceneViewModel
     ''' The caller must clear _pendingEdit before calling this. The SelectedNode setter below would
     ''' otherwise commit the restored scene as a new edit.
     ''' </summary>
-    Private Sub RestoreFromSnapshot(snapshot As HistoryEntry)
-        Dim roots = snapshot.Snapshot.Restore()
+    Private Sub RestoreFromSnapshot(entry As HistoryEntry)
+        Dim roots = entry.Snapshot.Restore()
         ' While this flag is set the document handlers ignore the Clear and Add calls. Those calls
         ' therefore neither issue a new revision nor mark the scene dirty.
         _restoring = True
@@ -1533,13 +1531,13 @@ Public Class SceneViewModel
             ' Restored roots are new objects, so the handlers must move to them. Otherwise later
             ' edits to the visible scene would go unobserved.
             RefreshSubscriptions()
-            ' Taking the snapshot's revision is what makes undoing back to the last save report
+            ' Taking the entry's revision is what makes undoing back to the last save report
             ' clean again.
-            _currentRevision = snapshot.Revision
+            _currentRevision = entry.Revision
             ' Selection is stored by NodeId because the restored nodes are clones. A selected node
             ' that no longer exists in the restored scene leaves nothing selected.
-            Me.SelectedNode = If(snapshot.SelectionId Is Nothing, Nothing,
-                FindById(RootNodes, snapshot.SelectionId.Value))
+            Me.SelectedNode = If(entry.SelectionId Is Nothing, Nothing,
+                FindById(RootNodes, entry.SelectionId.Value))
             UpdateDirtyState()
         Finally
             _restoring = False

@@ -52,7 +52,7 @@ Namespace Views.Editor
             ' Each path's points are flattened to interleaved X,Y singles, so (1,2),(3,4) becomes
             ' {1,2,3,4}, and the path kind is passed as its integer value. Per-tool filament lengths
             ' are narrowed from Double to Single in tool order.
-            Dim editorResult As New EditorSliceResult(
+            Return New EditorSliceResult(
                 result.Layers.Select(Function(layer As SliceLayer) _
                     layer.Paths.Select(Function(path As ToolPath) _
                                            New EditorSlicePath(
@@ -64,7 +64,6 @@ Namespace Views.Editor
                 result.Layers.Select(Function(layer As SliceLayer) layer.Z).ToArray(),
                 result.Size, CSng(result.FilamentLength), result.PrintSeconds, result.Warnings.ToArray()) With {
                 .FilamentByTool = result.FilamentByTool.Select(Function(length As Double) CSng(length)).ToArray()}
-            Return editorResult
         End Function
 
         ''' <summary>
@@ -107,12 +106,12 @@ Namespace Views.Editor
             ' Checked before queuing so a null callback throws to the caller, not inside the
             ' dispatcher.
             If chosen Is Nothing Then Throw New ArgumentNullException(NameOf(chosen))
-            Dim apply As VoidAction = Sub()
-                                          Dim path As String = pick()
-                                          ' A blank or whitespace path counts as a cancelled pick,
-                                          ' and chosen is not called.
-                                          If Not String.IsNullOrWhiteSpace(path) Then chosen(path)
-                                      End Sub
+            Dim apply As Action = Sub()
+                                      Dim path As String = pick()
+                                      ' A blank or whitespace path counts as a cancelled pick,
+                                      ' and chosen is not called.
+                                      If Not String.IsNullOrWhiteSpace(path) Then chosen(path)
+                                  End Sub
             Dim app As Application = Application.Current
             If app Is Nothing Then
                 apply()

@@ -10,15 +10,6 @@ Imports BradeZo.BradeZo.Utils.IO
 
 Namespace Views.Editor
 
-''' <summary>A value worked out for one node, such as its world matrix.</summary>
-Public Delegate Function NodeFunction(Of T, TResult)(node As T) As TResult
-
-''' <summary>A check of one id, such as whether it names a node of the scene.</summary>
-Public Delegate Function IdLookup(Of T, TResult)(id As T) As TResult
-
-''' <summary>Work run now or later on the dispatcher, taking nothing and giving nothing.</summary>
-Public Delegate Sub VoidAction()
-
 Partial Public NotInheritable Class ImGuiEditorSession
 
     Partial Friend NotInheritable Class ClipLoadContext
@@ -43,12 +34,12 @@ Partial Public NotInheritable Class ImGuiEditorSession
     End Class
 
     Friend NotInheritable Class CharacterCollector
-        Public Characters2 As List(Of EditorCharacter)
+        Public Listed As List(Of EditorCharacter)
         Public VisitChild As Action(Of SceneNode)
 
         Public Sub New(other As CharacterCollector)
             If other IsNot Nothing Then
-                Characters2 = other.Characters2
+                Listed = other.Listed
                 VisitChild = other.VisitChild
             End If
         End Sub
@@ -57,7 +48,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
             ' Only mesh nodes that carry at least one clip are listed as characters. The walk
             ' continues into children either way.
             If item.Kind = SceneNode.SceneNodeKind.Mesh AndAlso item.MeshClips.Length > 0 Then
-                Characters2.Add(New EditorCharacter(item.NodeId, item.Name, ClipsOf(item), StripsOf(item)))
+                Listed.Add(New EditorCharacter(item.NodeId, item.Name, ClipsOf(item), StripsOf(item)))
             End If
             For Each child In item.Children
                 ' Recursion goes through VisitChild, so that delegate must be set before the walk
@@ -158,7 +149,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
             End If
         End Sub
 
-        Friend Function IsValidSkinRoot(id As Guid) As Boolean
+        Friend Function IsValidRigReference(id As Guid) As Boolean
             ' AndAlso binds tighter than OrElse, so this reads: empty, or (not the node itself and
             ' present in the scene).
             Return id = Guid.Empty OrElse id <> Node.NodeId AndAlso Find(Session._viewModel.Scene.RootNodes, id) IsNot Nothing
@@ -274,7 +265,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
         Public Bones As List(Of SceneNode)
         Public VisitNode As Action(Of SceneNode)
         Public ViewModel As SceneViewModel
-        Public WorldMatrixOf As NodeFunction(Of SceneNode, Matrix4x4)
+        Public WorldMatrixOf As Func(Of SceneNode, Matrix4x4)
         Public Parent As SceneNode
         Public RigRoot As SceneNode
         Public Meshes As List(Of SceneNode)
@@ -476,7 +467,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
 
     Friend NotInheritable Class AnimationImportState
         Public Target As SceneNode
-        Public ClipName2 As String
+        Public ClipLabel As String
         Public ClipSource As String
         Public StartTime As Single
         Public Retargeted As RetargetedClip
@@ -488,15 +479,15 @@ Partial Public NotInheritable Class ImGuiEditorSession
         Friend Sub AppendClip()
             ' The clip must be appended before the strip, because the strip refers to it by the
             ' new last index.
-            Target.MeshClips = Target.MeshClips.Append(New AnimationClip(ClipName2, ClipSource)).ToArray()
+            Target.MeshClips = Target.MeshClips.Append(New AnimationClip(ClipLabel, ClipSource)).ToArray()
 
             ' A zero or negative clip duration still gives a strip 0.01 long.
             Target.MeshStrips = Target.MeshStrips.Append(New ClipStrip(Target.MeshClips.Length - 1, StartTime, MathF.Max(Retargeted.Duration, 0.01F), 0.0F, 1.0F, False, False)).ToArray()
 
-            Dim time = Session.TimelineNode()
+            Dim timeline = Session.TimelineNode()
             ' The timeline only grows, never shrinks, and is capped at 3600.
-            If time IsNot Nothing AndAlso StartTime + Retargeted.Duration > time.TimelineLength Then
-                time.TimelineLength = MathF.Min(StartTime + Retargeted.Duration, 3600.0F)
+            If timeline IsNot Nothing AndAlso StartTime + Retargeted.Duration > timeline.TimelineLength Then
+                timeline.TimelineLength = MathF.Min(StartTime + Retargeted.Duration, 3600.0F)
             End If
         End Sub
     End Class
@@ -592,16 +583,16 @@ Partial Public NotInheritable Class ImGuiEditorSession
         Public Owner As ImGuiEditorSession
         Public SceneView As SceneViewModel
         ' The parent the node goes under; Nothing means the default parent.
-        Public Node As SceneNode
+        Public Destination As SceneNode
         ' The node inserted.
-        Public Parent As SceneNode
+        Public Placed As SceneNode
         ' The mesh whose strips the timeline is fitted to.
         Public Target As SceneNode
 
         Friend Sub InsertAndFit()
             ' As InsertAndFitNode, but under a chosen parent: the node is inserted before the
             ' timeline is fitted, so the fit sees it.
-            SceneView.InsertNode(Parent, Node)
+            SceneView.InsertNode(Placed, Destination)
             Owner.FitTimeline(Target)
         End Sub
     End Class

@@ -100,19 +100,19 @@ Namespace Views.Editor
 
                             Dim grandparent As SceneNode = Nothing
                             pose.Parents.TryGetValue(parent, grandparent)
-                            Dim grandparentsWorld As Matrix4x4
+                            Dim inverseGrandparentWorld As Matrix4x4
 
                             ' Multiplying by the grandparent's inverse world turns the swung world
                             ' matrix into the parent's local one; if it can't be inverted, nothing
                             ' is keyed.
-                            If Matrix4x4.Invert(If(grandparent Is Nothing, Matrix4x4.Identity, pose.World(grandparent)), grandparentsWorld) Then
+                            If Matrix4x4.Invert(If(grandparent Is Nothing, Matrix4x4.Identity, pose.World(grandparent)), inverseGrandparentWorld) Then
 
                                 ' The pivot is copied so the matrix is split around the parent's
                                 ' own pivot.
                                 Dim turned As New TransformComponent With {.Pivot = parent.Transform.Pivot}
                                 Dim problem As String = Nothing
 
-                                If turned.TrySetMatrix(world * grandparentsWorld, problem, False) Then
+                                If turned.TrySetMatrix(world * inverseGrandparentWorld, problem, False) Then
                                     ' The key goes on the scene's node, not the pose's copy, and
                                     ' is converted when a clip drives that bone.
                                     Dim clipTurn = If(DrivenByClip(sceneParent), ClipKeyTurn(sceneParent, turned.RotationEulerDegrees), turned.RotationEulerDegrees)
@@ -151,7 +151,7 @@ Namespace Views.Editor
         ' the cast list the picker shows - a mesh in the scene with clips, in tree order
         Private Function Characters() As EditorCharacter()
 
-            Dim found As New CharacterCollector(Nothing) With {.Characters2 = New List(Of EditorCharacter)()}
+            Dim found As New CharacterCollector(Nothing) With {.Listed = New List(Of EditorCharacter)()}
             ' Meshes under meshes are listed too, each before its children.
             found.VisitChild = AddressOf found.CollectCharacters
 
@@ -159,7 +159,7 @@ Namespace Views.Editor
                 found.VisitChild(root)
             Next
 
-            Return found.Characters2.ToArray()
+            Return found.Listed.ToArray()
 
         End Function
 
@@ -312,7 +312,7 @@ Namespace Views.Editor
 
                 ' The chain counts the bone carrying the target as 1: IkChain 2 covers it and its
                 ' parent bone; a non-bone parent ends the climb early.
-                For climbed = 1 To Math.Clamp(node.IkChain, 1, 16)
+                For climbed = 1 To Math.Clamp(node.IkChain, 1, AnimationPose.MaxIkChain)
 
                     If rung Is bone Then Return True
                     Dim above As SceneNode = Nothing
@@ -388,16 +388,16 @@ Namespace Views.Editor
             If rotation.HasValue Then
 
                 Dim animated = Turn(If(node.Kind = SceneNode.SceneNodeKind.Bone, animation.EvaluateTurn(time, node.Transform.RotationEulerDegrees), animation.Evaluate(AnimationChannel.Rotation, time, node.Transform.RotationEulerDegrees)))
-                Dim carried As Matrix4x4
+                Dim inverseAnimated As Matrix4x4
 
                 ' With no rotation keys, or an animated turn that can't be inverted, the rest turn
                 ' is set outright.
-                If animation.HasKeys(AnimationChannel.Rotation) AndAlso Matrix4x4.Invert(animated, carried) Then
+                If animation.HasKeys(AnimationChannel.Rotation) AndAlso Matrix4x4.Invert(animated, inverseAnimated) Then
 
                     ' onto is the playhead turn undone then the wanted turn; post-multiplying
                     ' every key and the rest by it makes the playhead show the wanted turn and
                     ' keeps the keys' differences.
-                    Dim onto = carried * Turn(rotation.Value)
+                    Dim onto = inverseAnimated * Turn(rotation.Value)
 
                     For Each key In animation.Keys(AnimationChannel.Rotation)
                         animation = animation.WithKey(AnimationChannel.Rotation, key.Time, Degrees(Turn(key.Value) * onto, key.Value), key.Ease)
@@ -448,11 +448,11 @@ Namespace Views.Editor
             ' Children are gathered before BoneLength changes, as the tip test uses the old
             ' length.
             Dim children = parent.Children.Where(Function(bone) bone.Kind = SceneNode.SceneNodeKind.Bone AndAlso Vector3.Distance(bone.Transform.Position, tip) <= 0.001F * MathF.Max(1, parent.BoneLength)).ToList()
-            Dim carrier As Matrix4x4
+            Dim inverseLie As Matrix4x4
 
             ' Children are multiplied by the inverse of lie so their world turn stays as it was
             ' after the parent turns.
-            If Not Matrix4x4.Invert(lie, carrier) Then Return False
+            If Not Matrix4x4.Invert(lie, inverseLie) Then Return False
             parent.Transform.ToMatrix()
             Dim goal = lie * Turn(parent.Transform.RotationEulerDegrees)
 
@@ -462,7 +462,7 @@ Namespace Views.Editor
             For Each child In children
 
                 child.Transform.Position = New Vector3(0, length, 0)
-                Dim childTurn = Turn(child.Transform.RotationEulerDegrees) * carrier
+                Dim childTurn = Turn(child.Transform.RotationEulerDegrees) * inverseLie
                 MoveRest(child, Nothing, Degrees(childTurn, child.Transform.RotationEulerDegrees))
 
             Next

@@ -67,7 +67,7 @@ Namespace Views.Editor
                length > 1000000.0F Then _
                 Throw New ArgumentOutOfRangeException(NameOf(length), "A bone's length must be positive.")
 
-            If ikChain < 1 OrElse ikChain > 16 Then _
+            If ikChain < 1 OrElse ikChain > AnimationPose.MaxIkChain Then _
                 Throw New ArgumentOutOfRangeException(NameOf(ikChain), "An IK chain has 1 to 16 bones.")
 
             Dim node = CurrentNode()
@@ -109,7 +109,7 @@ Namespace Views.Editor
             context.Node = CurrentNode()
 
             ' The pole and every constraint target pass through this same check.
-            Dim referencedOk As New IdLookup(Of Guid, Boolean)(AddressOf context.IsValidSkinRoot)
+            Dim referencedOk As New Func(Of Guid, Boolean)(AddressOf context.IsValidRigReference)
 
             If Not referencedOk.Invoke(rig.IkPole) Then _
                 Throw New InvalidOperationException("Choose another node of the scene as the pole target.")
@@ -149,11 +149,11 @@ Namespace Views.Editor
                     ' If the target's parent world cannot be inverted, the target keeps its
                     ' rotation, but the new rig is still stored below.
                     If Matrix4x4.Invert(_viewModel.Scene.GetParentWorldMatrix(target), worldToTarget) Then
-                        Dim parentRotation = original
-                        parentRotation.Translation = Vector3.Zero
+                        Dim boneRotation = original
+                        boneRotation.Translation = Vector3.Zero
                         ' Translations are zeroed on both sides, so only orientation passes from
                         ' bone to target.
-                        Dim value = parentRotation * worldToTarget
+                        Dim value = boneRotation * worldToTarget
                         value.Translation = Vector3.Zero
                         ' The target's current angles go in with the new orientation.
                         target.Transform.RotationEulerDegrees = Degrees(value, target.Transform.RotationEulerDegrees)
@@ -175,8 +175,8 @@ Namespace Views.Editor
         End Sub
 
         Public Sub SetSkin(ByVal rootBone As Guid, ByVal sharpness As Single) Implements IEditorSession.SetSkin
-            If Not Single.IsFinite(sharpness) OrElse sharpness < 1.0F OrElse
-               sharpness > 8.0F Then _
+            If Not Single.IsFinite(sharpness) OrElse sharpness < SkinBinding.MinSharpness OrElse
+               sharpness > SkinBinding.MaxSharpness Then _
                 Throw New ArgumentOutOfRangeException(NameOf(sharpness), "A skin's sharpness is between 1 and 8.")
 
             Dim node = CurrentNode()
@@ -315,7 +315,7 @@ Namespace Views.Editor
                 context.VisitNode.Invoke(bone)
             Next
 
-            context.WorldMatrixOf = New NodeFunction(Of SceneNode, Matrix4x4)(AddressOf context.ComputeWorldMatrix)
+            context.WorldMatrixOf = New Func(Of SceneNode, Matrix4x4)(AddressOf context.ComputeWorldMatrix)
             context.Meshes = SkeletonTemplates.BuildBody(
                 context.Bones.Select(New Func(Of SceneNode, (String, Matrix4x4, Single))(AddressOf context.DescribeBone)).ToList())
             ' For a bone selection this is the parent of the topmost bone, which is Nothing when

@@ -67,11 +67,11 @@ Partial Public NotInheritable Class ImGuiEditorSession
                 ' A bone points at the average of its children. When that average lands on the
                 ' joint itself, as with two children placed symmetrically, it points at the first
                 ' child instead.
-                Dim sum = childPositions.Aggregate(Function(a As Vector3, b As Vector3) a + b) / childPositions.Count
-                If Vector3.Distance(sum, jointPosition) < 0.001F * scale Then
+                Dim average = childPositions.Aggregate(Function(a As Vector3, b As Vector3) a + b) / childPositions.Count
+                If Vector3.Distance(average, jointPosition) < 0.001F * scale Then
                     target = childPositions(0) ' collapsed to same place, point to first child
                 Else
-                    target = sum
+                    target = average
                 End If
             End If
 
@@ -140,13 +140,13 @@ Partial Public NotInheritable Class ImGuiEditorSession
             visitChild(root)
         Next
 
-        Dim joint = _viewModel.Scene.SelectedNode
-        If joint IsNot Nothing Then
-            If joint.Kind = SceneNode.SceneNodeKind.Mesh AndAlso joint.MeshJoints.Length > 0 Then
-                Return joint
+        Dim selected = _viewModel.Scene.SelectedNode
+        If selected IsNot Nothing Then
+            If selected.Kind = SceneNode.SceneNodeKind.Mesh AndAlso selected.MeshJoints.Length > 0 Then
+                Return selected
             End If
-            If joint.Kind = SceneNode.SceneNodeKind.Bone Then
-                Dim owner = skinned.FirstOrDefault(Function(character) character.MeshJoints.Contains(joint.NodeId))
+            If selected.Kind = SceneNode.SceneNodeKind.Bone Then
+                Dim owner = skinned.FirstOrDefault(Function(character) character.MeshJoints.Contains(selected.NodeId))
                 If owner IsNot Nothing Then
                     Return owner
                 End If
@@ -160,7 +160,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
                                      collectMatches(child)
                                  Next
                              End Sub
-            collectMatches(joint)
+            collectMatches(selected)
             If matches.Count > 0 Then
                 Return matches(0)
             End If
@@ -198,7 +198,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
         Dim startTime = If(target.MeshStrips.Length <> 0, target.MeshStrips.Max(Function(strip) strip.[End]), 0.0F)
         ' Loading and retargeting happen before the edit, so a clip that fails to load leaves the
         ' timeline unchanged.
-        Dim appending As New AnimationImportState With {.Target = target, .ClipName2 = clipLabel, .ClipSource = clipSource, .StartTime = startTime, .Retargeted = retargeted, .Session = Me}
+        Dim appending As New AnimationImportState With {.Target = target, .ClipLabel = clipLabel, .ClipSource = clipSource, .StartTime = startTime, .Retargeted = retargeted, .Session = Me}
         _viewModel.Scene.ApplyEdit(AddressOf appending.AppendClip)
         _viewModel.StatusText = String.Format("Added the animation '{0}' ({1:0.##} s) to '{2}', on the timeline at {3:0.##} s: ",
                                               clipLabel, retargeted.Duration, target.Name, startTime) &
@@ -234,7 +234,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
                     objects.Add(New EditorSceneObject(
                                 node.NodeId,
                                 If(String.IsNullOrWhiteSpace(node.Name), "Unnamed", node.Name),
-                                If(isLight, CInt(values(0)), 3),
+                                If(isLight, CInt(values(SceneObjects.LightKindAt)), 3),
                                 world.Translation,
                                 Vector3.Normalize(forward),
                                 Vector3.Normalize(up),

@@ -268,7 +268,7 @@ Namespace Views.Editor
             If parentId <> Guid.Empty Then parent = Find(scene.RootNodes, parentId)
             If parentId <> Guid.Empty AndAlso parent Is Nothing Then Throw New InvalidOperationException("That object is no longer in the scene.")
             ' A character file is recognised by its exact file name, ignoring case.
-            If String.Equals(Path.GetFileName(prefabPath), "character.pmcharacter", StringComparison.OrdinalIgnoreCase) Then
+            If String.Equals(Path.GetFileName(prefabPath), CharacterLibrary.FileName, StringComparison.OrdinalIgnoreCase) Then
                 PlaceCharacter(prefabPath, parent, worldPoint)
                 Return
             End If
@@ -305,9 +305,9 @@ Namespace Views.Editor
 
         Public Sub RenameAsset(prefabPath As String, name As String) Implements IEditorSession.RenameAsset
             If String.IsNullOrWhiteSpace(name) Then Throw New InvalidOperationException("A prefab needs a name.")
-            Dim folder = PrefabLibrary.Rename(prefabPath, name)
+            Dim renamedFile = PrefabLibrary.Rename(prefabPath, name)
             ' A character keeps its name in its file and its folder keeps the old one.
-            _viewModel.StatusText = $"Renamed prefab to '{If(Path.GetFileName(folder) = CharacterLibrary.FileName, CharacterLibrary.ReadName(folder), Path.GetFileName(Path.GetDirectoryName(folder)))}'."
+            _viewModel.StatusText = $"Renamed prefab to '{If(Path.GetFileName(renamedFile) = CharacterLibrary.FileName, CharacterLibrary.ReadName(renamedFile), Path.GetFileName(Path.GetDirectoryName(renamedFile)))}'."
         End Sub
 
         Public Sub DeleteAsset(prefabPath As String) Implements IEditorSession.DeleteAsset

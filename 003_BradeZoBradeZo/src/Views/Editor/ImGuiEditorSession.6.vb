@@ -219,31 +219,31 @@ Namespace Views.Editor
         Private Sub PlaceCharacter(characterFile As String, parent As SceneNode, worldPoint As Vector3?)
             Dim insertion As New NodeInsertion()
             insertion.Owner = Me
-            insertion.Node = parent
+            insertion.Destination = parent
             Dim character = CharacterLibrary.Load(characterFile)
             Dim asset = MeshAsset.Load(character.Model)
             insertion.Target = Nothing
             ' The first clip plays if there is one; -1 means none. Target receives the mesh node
             ' through the ByRef argument.
-            insertion.Parent = Dressed(character, asset, insertion.Target, If(character.Clips.Length > 0, 0, -1))
+            insertion.Placed = Dressed(character, asset, insertion.Target, If(character.Clips.Length > 0, 0, -1))
             insertion.SceneView = _viewModel.Scene
             If worldPoint.HasValue Then
                 Dim inverse As Matrix4x4
                 ' The world point is converted into the parent's local space, using the scene's
                 ' default parent when none is given. If that matrix cannot be inverted, the
                 ' character keeps its own position.
-                If Matrix4x4.Invert(insertion.SceneView.GetWorldMatrix(If(insertion.Node, insertion.SceneView.GetDefaultParent())), inverse) Then
+                If Matrix4x4.Invert(insertion.SceneView.GetWorldMatrix(If(insertion.Destination, insertion.SceneView.GetDefaultParent())), inverse) Then
                     Dim localPoint = Vector3.Transform(worldPoint.Value, inverse)
-                    Dim bounds = PrefabThumbnail.Bounds(SceneCompiler.Compile(New SceneNode() {insertion.Parent}, CancellationToken.None))
+                    Dim bounds = PrefabThumbnail.Bounds(SceneCompiler.Compile(New SceneNode() {insertion.Placed}, CancellationToken.None))
                     ' The footing is the bottom centre of the character's bounds (mid X, lowest Y,
                     ' mid Z), so its feet land on the picked point. For example, min (-1, 0, -2)
                     ' and max (1, 2, 2) give footing (0, 0, 0).
                     Dim footing = If(bounds.IsValid() AndAlso bounds.IsFinite, New Vector3((bounds.Min.X + bounds.Max.X) * 0.5F, bounds.Min.Y, (bounds.Min.Z + bounds.Max.Z) * 0.5F), Vector3.Zero)
-                    insertion.Parent.Transform.Position += localPoint - footing
+                    insertion.Placed.Transform.Position += localPoint - footing
                 End If
             End If
             insertion.SceneView.ApplyEdit(AddressOf insertion.InsertAndFit)
-            _viewModel.StatusText = String.Format("Placed character '{0}'", insertion.Parent.Name) & If(character.Clips.Length = 0, ".", String.Format(" playing '{0}'; its other animations are in its inspector, to place on the timeline.", character.Clips(0).Name))
+            _viewModel.StatusText = String.Format("Placed character '{0}'", insertion.Placed.Name) & If(character.Clips.Length = 0, ".", String.Format(" playing '{0}'; its other animations are in its inspector, to place on the timeline.", character.Clips(0).Name))
         End Sub
 
         Public Function ReadLicense() As EditorLicense Implements IEditorSession.ReadLicense

@@ -298,7 +298,7 @@ Namespace Views.Editor
             ' Kinds numbered 8 and up are checked by the catalog, which may allow signed values.
             ' Lower kinds need every dimension to be positive. The whole array is checked, not
             ' only the edited entry.
-            If CInt(node.Primitive) >= 8 Then
+            If node.Primitive >= SceneNode.PrimitiveType.RoundBox Then
                 Dim validationError = PrimitiveCatalog.ValidationError(node.Primitive, parameters)
                 If validationError IsNot Nothing Then Throw New ArgumentOutOfRangeException(NameOf(value), validationError)
             ElseIf parameters.Any(Function(dimension) Not Single.IsFinite(dimension) OrElse dimension <= 0.0F OrElse dimension > 1000000.0F) Then
@@ -388,7 +388,7 @@ Namespace Views.Editor
         End Function
 
         Private Shared Function BlendSteps(value As Integer) As Integer
-            If value < 1 OrElse value > 16 Then Throw New ArgumentOutOfRangeException(NameOf(value), "Blend steps must be between 1 and 16.")
+            If value < 1 OrElse value > SceneNode.MaxBlendSteps Then Throw New ArgumentOutOfRangeException(NameOf(value), "Blend steps must be between 1 and 16.")
             Return value
         End Function
 

@@ -12,15 +12,15 @@ Partial Public NotInheritable Class ImGuiEditorSession
     Implements IEditorSession
 
     Public Sub BrowseMaterialTexture(slot As Integer) Implements IEditorSession.BrowseMaterialTexture
-        If slot < 0 OrElse slot >= 7 Then Throw New ArgumentOutOfRangeException(NameOf(slot))
+        If slot < 0 OrElse slot >= SurfaceMaterial.SlotCount Then Throw New ArgumentOutOfRangeException(NameOf(slot))
         FinishOwnedEditAndRequireIdle()
         Dim node = _viewModel.Scene.SelectedNode
         If node Is Nothing OrElse node.Kind <> SceneNode.SceneNodeKind.Primitive Then Throw New InvalidOperationException("Select a primitive to give its material a texture.")
         ' The chosen image goes on the slot of this node's material; a cancelled pick changes nothing.
-        Dim browse As VoidAction = Sub()
-                                       Dim path = _viewModel.PickTexturePath()
-                                       If Not String.IsNullOrWhiteSpace(path) Then _viewModel.Scene.ApplyEdit(Sub() node.Material = node.Material.WithMap(CType(slot, TextureSlot), path))
-                                   End Sub
+        Dim browse As Action = Sub()
+                                   Dim path = _viewModel.PickTexturePath()
+                                   If Not String.IsNullOrWhiteSpace(path) Then _viewModel.Scene.ApplyEdit(Sub() node.Material = node.Material.WithMap(CType(slot, TextureSlot), path))
+                               End Sub
         Dim app = Application.Current
         ' Without a WPF application there is no dispatcher, so the browse runs at once.
         If app Is Nothing Then
@@ -35,7 +35,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
     End Sub
 
     Public Sub SetExtruder(value As Integer) Implements IEditorSession.SetExtruder
-        If value < 0 OrElse value > 7 Then Throw New ArgumentOutOfRangeException(NameOf(value), "The extruder must be between 0 and 7.")
+        If value < 0 OrElse value > SceneNode.MaxExtruder Then Throw New ArgumentOutOfRangeException(NameOf(value), "The extruder must be between 0 and 7.")
         Dim node = CurrentNode()
         If node.Kind <> SceneNode.SceneNodeKind.Primitive Then Throw New InvalidOperationException("An extruder is chosen for a primitive.")
         node.Extruder = value

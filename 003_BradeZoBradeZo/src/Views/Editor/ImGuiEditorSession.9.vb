@@ -15,7 +15,7 @@ Namespace Views.Editor
 Partial Public NotInheritable Class ImGuiEditorSession
     Implements IEditorSession, IDisposable
 
-#Region "3. Manipulating"
+#Region "Manipulating"
     ''' <summary>During a gizmo drag: pose the node so its world transform becomes
     ''' <paramref name="value"/> (an absolute matrix from the start of the drag),
     ''' keeping its children unless Parent-only is on. Returns false -- without
@@ -26,8 +26,8 @@ Partial Public NotInheritable Class ImGuiEditorSession
         ' While a pose is moving, the parent comes from the pose instead of the scene, so the
         ' comparison matches what is shown.
         Dim parentWorld = If(CurrentPose().Moving, PosedParentWorld(node), _scene.GetParentWorldMatrix(node))
-        Dim offset As Numerics.Matrix4x4 = Nothing
-        If Not SceneCompiler.MatrixFinite(value) OrElse Not Numerics.Matrix4x4.Invert(parentWorld, offset) OrElse Not SceneCompiler.MatrixFinite(offset) Then
+        Dim inverseParentWorld As Numerics.Matrix4x4 = Nothing
+        If Not SceneCompiler.MatrixFinite(value) OrElse Not Numerics.Matrix4x4.Invert(parentWorld, inverseParentWorld) OrElse Not SceneCompiler.MatrixFinite(inverseParentWorld) Then
             _viewModel.StatusText = "Cannot manipulate a nonfinite or singular transform"
             Return False
         End If
@@ -38,9 +38,9 @@ Partial Public NotInheritable Class ImGuiEditorSession
         If Close(value, ShownLocal(If(shown, node)) * parentWorld) Then Return True
         Dim rejection = CType(Nothing, String)
         Dim placed As Boolean
-        ' value * offset removes the parent. With row vectors, world = local * parentWorld, so
+        ' value * inverseParentWorld removes the parent. With row vectors, world = local * parentWorld, so
         ' local = world * inverse(parentWorld). The scene's own node takes it, keyed as placed.
-        KeepChildren(node, Sub() placed = PlaceShown(node, shown, value * offset, rejection))
+        KeepChildren(node, Sub() placed = PlaceShown(node, shown, value * inverseParentWorld, rejection))
         If Not placed Then _viewModel.StatusText = rejection
         Return placed
     End Function
@@ -65,7 +65,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
 
 #End Region
 
-#Region "1. Scene Tree"
+#Region "Scene Tree"
     ''' <summary>
     ''' ParentOnly keeps children in place and stops skins from being carried, but only for non-bone
     ''' nodes.
@@ -89,15 +89,15 @@ Partial Public NotInheritable Class ImGuiEditorSession
             cumulative *= after
             For Each item In carried
                 Dim parentWorld = _viewModel.Scene.GetParentWorldMatrix(item)
-                Dim invertible As Numerics.Matrix4x4 = Nothing
-                If Numerics.Matrix4x4.Invert(parentWorld, invertible) Then
+                Dim inverseParentWorld As Numerics.Matrix4x4 = Nothing
+                If Numerics.Matrix4x4.Invert(parentWorld, inverseParentWorld) Then
                     Dim keeping = New TransformComponent() With {.Pivot = item.Transform.Pivot}
                     Dim rejection = CType(Nothing, String)
                     ' The item moves by the node's world change: new local = local * parentWorld *
                     ' cumulative * inverse(parentWorld). Its world becomes oldWorld * cumulative
                     ' while its parent stays put. An item with a singular parent or a rejected
                     ' matrix is left where it is, with no status.
-                    If keeping.TrySetMatrix(item.Transform.ToMatrix() * parentWorld * cumulative * invertible, rejection, True) Then
+                    If keeping.TrySetMatrix(item.Transform.ToMatrix() * parentWorld * cumulative * inverseParentWorld, rejection, True) Then
                         item.Transform = keeping
                         AutoKey(item)
                     End If
@@ -171,14 +171,14 @@ Partial Public NotInheritable Class ImGuiEditorSession
         change.Invoke()
         Dim after = ShownLocal(node)
         If before = after Then Return
-        Dim invertible As Numerics.Matrix4x4 = Nothing
+        Dim inverseAfter As Numerics.Matrix4x4 = Nothing
         ' If the new local can't be inverted, the children just move with the parent and no status
         ' is shown.
-        If Not Numerics.Matrix4x4.Invert(after, invertible) Then Return
+        If Not Numerics.Matrix4x4.Invert(after, inverseAfter) Then Return
         ' The new child local is local * before * inverse(after). Once the parent's new local
         ' follows it, the child's world is local * before * parentWorld again. For example, if a
         ' parent with no rotation or scale moves +2 on X, each child's local gets -2 on X.
-        Dim cumulative = before * invertible
+        Dim cumulative = before * inverseAfter
         Dim remaining = 0
         For Each child In node.Children
             Dim keeping = New TransformComponent() With {.Pivot = child.Transform.Pivot}
@@ -198,7 +198,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
 
 #End Region
 
-#Region "2. Properties Panel"
+#Region "Properties Panel"
     ''' <summary>A node's local transform as it's being shown, not as it is: the
     ''' dolly plays where it stands.</summary>
     Private Function ShownLocal(node As SceneNode) As Numerics.Matrix4x4
@@ -237,7 +237,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
         Return Nothing
     End Function
 
-#Region "4. Menu Items"
+#Region "Menu Items"
     Public Sub Command(name As String) Implements IEditorSession.Command
         Dim app = System.Windows.Application.Current
         ' File and exit commands are queued on the dispatcher when a WPF application exists.

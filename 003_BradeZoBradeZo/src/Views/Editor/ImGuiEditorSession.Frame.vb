@@ -33,9 +33,9 @@ Partial Public NotInheritable Class ImGuiEditorSession
         ' from Collect separately, so they can be larger than the list shown.
         Dim nodes = New List(Of EditorNode)(), total = 0, matched = 0
         For Each child In scene.RootNodes
-            Dim ids = 0,
-                items = Collect(child, Nothing, 0, 0, True, filter.Length = 0, filter, Math.Max(0, 1000 - nodes.Count), total, ids)
-            matched += ids
+            Dim rootMatches = 0,
+                items = Collect(child, Nothing, 0, 0, True, filter.Length = 0, filter, Math.Max(0, 1000 - nodes.Count), total, rootMatches)
+            matched += rootMatches
             nodes.AddRange(items.Take(Math.Max(0, 1000 - nodes.Count)))
         Next
         ' AndAlso binds tighter than OrElse. So an empty selection or any node that is not a
@@ -92,8 +92,8 @@ Partial Public NotInheritable Class ImGuiEditorSession
             .Time = time,
             .Playing = _playing,
             .PoseMode = _poseMode,
-            .TimelineLength = If(timeline Is Nothing, 5.0F, timeline.TimelineLength),
-            .TimelineFps = If(timeline Is Nothing, 24, timeline.TimelineFps),
+            .TimelineLength = If(timeline Is Nothing, SceneNode.DefaultTimelineLength, timeline.TimelineLength),
+            .TimelineFps = If(timeline Is Nothing, SceneNode.DefaultTimelineFps, timeline.TimelineFps),
             .TimelineLoop = timeline Is Nothing OrElse timeline.TimelineLoop,
             .KeyTimes = If(selected Is Nothing, Array.Empty(Of Single)(), selected.Animation.KeyTimes()),
             .ClipDriven = (selected IsNot Nothing AndAlso DrivenByClip(selected)),
@@ -107,7 +107,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
             .IsBone = (selected IsNot Nothing AndAlso selected.Kind = SceneNode.SceneNodeKind.Bone),
             .SkinRoot = If(selected Is Nothing, Guid.Empty, selected.SkinRoot),
             .SkinDepth = If(selected Is Nothing, 0, selected.SkinDepth),
-            .SkinSharpness = If(selected Is Nothing, 4.0F, selected.SkinSharpness),
+            .SkinSharpness = If(selected Is Nothing, SkinBinding.DefaultSharpness, selected.SkinSharpness),
             .BoneLength = If(selected Is Nothing, 1.0F, selected.BoneLength),
             .IkTarget = If(selected Is Nothing, Guid.Empty, selected.IkTarget),
             .IkChain = If(selected Is Nothing, 2, selected.IkChain),
@@ -138,9 +138,9 @@ Partial Public NotInheritable Class ImGuiEditorSession
             .OperandOperation = CInt(If(selected Is Nothing, SceneNode.BooleanMode.Union, selected.CsgOperation)),
             .OperandBlendRadius = If(selected Is Nothing, 0.0F, selected.CsgBlendRadius),
             .ParentBlendShape = CInt(If(selected Is Nothing, SceneNode.BlendShape.Smooth, selected.SmoothingShape)),
-            .ParentBlendSteps = If(selected Is Nothing, 4, selected.SmoothingSteps),
+            .ParentBlendSteps = If(selected Is Nothing, SceneNode.DefaultBlendSteps, selected.SmoothingSteps),
             .OperandBlendShape = CInt(If(selected Is Nothing, SceneNode.BlendShape.Smooth, selected.CsgBlendShape)),
-            .OperandBlendSteps = If(selected Is Nothing, 4, selected.CsgBlendSteps),
+            .OperandBlendSteps = If(selected Is Nothing, SceneNode.DefaultBlendSteps, selected.CsgBlendSteps),
             .ParentEdgeSoftness = If(selected Is Nothing, 0.0F, selected.EdgeSoftness), .OperandEdgeSoftness = If(selected Is Nothing, 0.0F, selected.CsgEdgeSoftness),
             .ParentMaterialBlend = CInt(If(selected Is Nothing, SceneNode.MaterialBlend.Smooth, selected.SmoothingMaterialBlend)),
             .ParentMaterialWidth = If(selected Is Nothing, 0.0F, selected.SmoothingMaterialWidth),

@@ -73,7 +73,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
     Private Function TimelineLength() As Single
         Dim timeline = TimelineNode()
         ' With no root node the timeline is taken as 5 seconds long.
-        Return If(timeline IsNot Nothing, timeline.TimelineLength, 5.0F)
+        Return If(timeline IsNot Nothing, timeline.TimelineLength, SceneNode.DefaultTimelineLength)
     End Function
 
     ''' <summary>The moment the viewport shows, in seconds.</summary>
@@ -228,7 +228,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
         Dim node = KeyableSelection()
         Dim time = AnimationTime
         ' This uses the same 0.0005 s tolerance as Keyed, and it throws before any edit is opened.
-        If Not node.Animation.KeyTimes().Any(Function(keyTime) Math.Abs(keyTime - time) <= 0.0005F) Then
+        If Not node.Animation.KeyTimes().Any(Function(keyTime) Math.Abs(keyTime - time) <= NodeAnimation.SameTime) Then
             Throw New InvalidOperationException("There is no key at this time.")
         End If
         _viewModel.Scene.ApplyEdit(Sub() _viewModel.Scene.DeleteKey(node, time))
@@ -428,7 +428,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
         ' A lead-in is laid only when no rotation key sits exactly at this moment and the lead-in
         ' falls more than 0.0005 s earlier.
         If Not animation.Keys(AnimationChannel.Rotation).Any(Function(key) key.Time = [end]) AndAlso
-           start < [end] - 0.0005F Then
+           start < [end] - NodeAnimation.SameTime Then
             ' The lead-in holds the turn as it was a moment before.
             Dim before = If(animation.HasKeys(AnimationChannel.Rotation),
              animation.Evaluate(AnimationChannel.Rotation, start, node.Transform.RotationEulerDegrees),
