@@ -137,8 +137,7 @@ Partial Public Class MainWindow
 
             DataContext = viewModel
         Catch ex As Exception
-            Dim fallbackViewModel = New MainViewModelMinimal()
-            DataContext = fallbackViewModel
+            DataContext = New MainViewModelMinimal()
         End Try
     End Sub
 
@@ -440,7 +439,7 @@ Partial Public Class MainWindow
         ' gives up and returns False.
         If tree.ItemContainerGenerator.Status <> System.Windows.Controls.Primitives.GeneratorStatus.ContainersGenerated Then
             ' If not generated, try to generate containers
-            TryCast(tree, UIElement)?.UpdateLayout()
+            tree.UpdateLayout()
             If tree.ItemContainerGenerator.Status <> System.Windows.Controls.Primitives.GeneratorStatus.ContainersGenerated Then
                 ' If still not generated, cannot select right now
                 Return False
@@ -454,17 +453,17 @@ Partial Public Class MainWindow
             For retry As Integer = 0 To 2
                 tvi = TryCast(tree.ItemContainerGenerator.ContainerFromIndex(i), TreeViewItem)
                 If tvi IsNot Nothing Then Exit For
-                TryCast(tree, UIElement)?.UpdateLayout()
+                tree.UpdateLayout()
                 Thread.Sleep(1)
             Next
             If tvi IsNot Nothing Then
                 If ReferenceEquals(node, nodeToSelect) Then
                     tvi.IsSelected = True
-                    TryCast(tvi, UIElement)?.Focus()
+                    tvi.Focus()
                     tvi.BringIntoView()
-                    Dim tv As TreeView = TryCast(FindTreeViewParent(tvi), TreeView)
+                    Dim tv As TreeView = FindTreeViewParent(tvi)
                     If tv IsNot Nothing Then
-                        TryCast(tv, UIElement)?.Focus()
+                        tv.Focus()
                     End If
                     Return True
                 Else
@@ -472,7 +471,7 @@ Partial Public Class MainWindow
                     ' can be searched.
                     If tvi.Items.Count > 0 AndAlso Not tvi.IsExpanded Then
                         tvi.IsExpanded = True
-                        TryCast(tvi, UIElement)?.UpdateLayout()
+                        tvi.UpdateLayout()
                     End If
                     If SelectTreeViewItem(tvi, nodeToSelect) Then
                         Return True
@@ -484,7 +483,7 @@ Partial Public Class MainWindow
     End Function
 
     Private Function FindTreeViewParent(item As TreeViewItem) As TreeView
-        Dim parent As DependencyObject = VisualTreeHelper.GetParent(TryCast(item, DependencyObject))
+        Dim parent As DependencyObject = VisualTreeHelper.GetParent(item)
         While parent IsNot Nothing
             Dim tv = TryCast(parent, TreeView)
             If tv IsNot Nothing Then
@@ -902,10 +901,9 @@ Partial Public Class MainWindow
             ' Framing also moves the camera target to the bounds center as a side effect, and it
             ' does this without animation.
             _viewport.SetCameraTarget(b.Center, False)
-            Dim size = b.Size
             ' Each axis is clamped to at least 1, so flat or tiny scenes still frame. For example,
             ' a size of (0.2, 3, 0) becomes (1, 3, 1).
-            Return Vector3.Max(size, Vector3.One) ' Ensure minimum size
+            Return Vector3.Max(b.Size, Vector3.One) ' Ensure minimum size
         Catch ex As Exception
             Dim vm = TryCast(DataContext, MainViewModelMinimal)
             If vm IsNot Nothing Then vm.StatusText = $"Cannot frame scene: {ex.Message}"

@@ -105,12 +105,12 @@ Namespace Utils.IO
                 ' folders. Outside files copied afterwards find those folders taken and move to
                 ' numbered ones. In the other order an outside model could claim "model" and clash
                 ' with an in-library file stored there.
-                For Each element In {True, False}
-                    If IsInLibrary(character.Model) = element Then
+                For Each inLibraryPass In {True, False}
+                    If IsInLibrary(character.Model) = inLibraryPass Then
                         CopyModel(character.Model, stagingFolder, "model", CopiedPaths, True, LibraryFolder)
                     End If
                     For Each clip In character.Clips
-                        If IsInLibrary(clip.Source) = element Then
+                        If IsInLibrary(clip.Source) = inLibraryPass Then
                             CopyModel(clip.Source, stagingFolder,
                                       Path.Combine("animations", PrefabLibrary.SafeName(clip.Name)),
                                       CopiedPaths, False, LibraryFolder)
@@ -145,8 +145,8 @@ Namespace Utils.IO
                 If replacing Then
                     ' The thumbnail is not produced here, so a replaced character carries its old
                     ' one across.
-                    Dim thumbnailSource = Path.Combine(finalFolder, "thumbnail.png")
-                    If File.Exists(thumbnailSource) Then File.Copy(thumbnailSource, Path.Combine(stagingFolder, "thumbnail.png"))
+                    Dim thumbnailSource = Path.Combine(finalFolder, PrefabLibrary.ThumbnailName)
+                    If File.Exists(thumbnailSource) Then File.Copy(thumbnailSource, Path.Combine(stagingFolder, PrefabLibrary.ThumbnailName))
                     Dim oldfolder = Path.Combine(folder, "." & Guid.NewGuid().ToString("N") & ".old")
                     Directory.Move(finalFolder, oldfolder)
                     Directory.Move(stagingFolder, finalFolder)
@@ -254,8 +254,8 @@ Namespace Utils.IO
         ''' and returns the copy's path relative to the staging folder.
         ''' </summary>
         Private Function CopyModel(source As String, staging As String, subfolder As String,
-                                   copied As Dictionary(Of String, String), withPictures As Boolean,
-                                   keep As String) As String
+                                   copied As Dictionary(Of String, String), withTextures As Boolean,
+                                   libraryFolder As String) As String
             Dim sourcePath = Path.GetFullPath(source)
             Dim existing As String = Nothing
             ' A source that was already copied returns its earlier path.
@@ -265,11 +265,11 @@ Namespace Utils.IO
             ' A file already in the library keeps its place relative to the character's
             ' folder; anything outside the library goes to a folder of its own.
             Dim destination As String
-            ' A source at ...\Hero\animations\Run\run.fbx with keep = ...\Hero is copied into
+            ' A source at ...\Hero\animations\Run\run.fbx with libraryFolder = ...\Hero is copied into
             ' staging\animations\Run. Outside files use the subfolder, then "subfolder 2",
             ' "subfolder 3" and so on if it is taken.
-            If keep IsNot Nothing AndAlso sourcePath.StartsWith(keep & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
-                destination = Path.Combine(staging, Path.GetDirectoryName(Path.GetRelativePath(keep, sourcePath)))
+            If libraryFolder IsNot Nothing AndAlso sourcePath.StartsWith(libraryFolder & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
+                destination = Path.Combine(staging, Path.GetDirectoryName(Path.GetRelativePath(libraryFolder, sourcePath)))
             Else
                 destination = Path.Combine(staging, subfolder)
                 Dim copy = 2
@@ -307,7 +307,7 @@ Namespace Utils.IO
             End If
 
             ' Only a model brings its textures; those in the import texture folder stay there.
-            If withPictures Then
+            If withTextures Then
                 Dim imported = MeshAsset.Load(sourcePath)
                 Dim importedFolder = MeshAsset.TextureFolder
                 For Each texture In imported.Imported.Textures

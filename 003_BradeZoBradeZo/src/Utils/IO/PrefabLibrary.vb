@@ -102,7 +102,7 @@ Namespace Utils.IO
                     file = System.IO.Path.Combine([sub], MaterialFileName)
                     isMaterial = System.IO.File.Exists(file)
                     If Not isMaterial Then
-                        file = System.IO.Path.Combine([sub], "character.pmcharacter")
+                        file = System.IO.Path.Combine([sub], CharacterLibrary.FileName)
                         isCharacter = System.IO.File.Exists(file)
                     End If
                     If Not isMaterial AndAlso Not isCharacter Then Continue For
@@ -189,25 +189,25 @@ Namespace Utils.IO
             If Not result.Succeeded Then Throw New System.IO.InvalidDataException(result.Message)
             If result.Nodes.Count = 0 Then Throw New System.IO.InvalidDataException("The prefab holds nothing.")
 
-            Dim roots As SceneNode = result.Nodes(0)
+            Dim root As SceneNode = result.Nodes(0)
             ' Several roots are grouped under a new node named after the item folder.
             If result.Nodes.Count > 1 Then
-                roots = New SceneNode(System.IO.Path.GetFileName(System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(prefabFile))))
+                root = New SceneNode(System.IO.Path.GetFileName(System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(prefabFile))))
                 For Each child As SceneNode In result.Nodes
-                    roots.Children.Add(child)
+                    root.Children.Add(child)
                 Next
             End If
 
             ' Stored texture paths are relative to the item folder and are made absolute here.
-            ResolveTextures(roots, System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(prefabFile)))
-            Return roots.DeepClone(False)
+            ResolveTextures(root, System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(prefabFile)))
+            Return root.DeepClone(False)
         End Function
 
         ''' <summary>Renames a saved item. Objects and materials rename their folder, while characters rename their entry.</summary>
         Public Function Rename(prefabFile As String, name As String) As String
             Dim folder As String = PrefabFolder(prefabFile)
             ' A character renames only the name stored in its file. Its folder keeps its name.
-            If String.Equals(System.IO.Path.GetFileName(prefabFile), "character.pmcharacter", StringComparison.OrdinalIgnoreCase) Then
+            If String.Equals(System.IO.Path.GetFileName(prefabFile), CharacterLibrary.FileName, StringComparison.OrdinalIgnoreCase) Then
                 CharacterLibrary.SetName(prefabFile, name)
                 Return prefabFile
             End If
@@ -250,7 +250,7 @@ Namespace Utils.IO
             Dim file As String = System.IO.Path.GetFullPath(prefabFile)
             ' Only a path ending in one of the three item file names, and still on disk, is
             ' accepted. Rename, Delete and thumbnail writes therefore act only on item folders.
-            If Not {FileName, MaterialFileName, "character.pmcharacter"}.Any(Function(kind) String.Equals(System.IO.Path.GetFileName(file), kind, StringComparison.OrdinalIgnoreCase)) OrElse Not System.IO.File.Exists(file) Then
+            If Not {FileName, MaterialFileName, CharacterLibrary.FileName}.Any(Function(kind) String.Equals(System.IO.Path.GetFileName(file), kind, StringComparison.OrdinalIgnoreCase)) OrElse Not System.IO.File.Exists(file) Then
                 Throw New System.IO.FileNotFoundException("That asset is no longer in the library.", prefabFile)
             End If
             Return System.IO.Path.GetDirectoryName(file)

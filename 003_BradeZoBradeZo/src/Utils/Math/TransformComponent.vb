@@ -120,8 +120,8 @@ Namespace Utils.Math
             ' The rotation is m = Rz(roll)·Rx(pitch)·Ry(yaw), and the transpose of a rotation is
             ' its inverse. Stripping pitch and yaw therefore leaves Rz(roll), whose first row
             ' gives roll.
-            Dim rotXY = m * Matrix4x4.Transpose(Matrix4x4.CreateRotationX(pitch) * Matrix4x4.CreateRotationY(yaw))
-            Dim roll = MathF.Atan2(rotXY.M12, rotXY.M11)
+            Dim rollMatrix = m * Matrix4x4.Transpose(Matrix4x4.CreateRotationX(pitch) * Matrix4x4.CreateRotationY(yaw))
+            Dim roll = MathF.Atan2(rollMatrix.M12, rollMatrix.M11)
 
             ' The fields are written directly and the event is always raised. A set rotation may
             ' read back as different angles that describe the same orientation.

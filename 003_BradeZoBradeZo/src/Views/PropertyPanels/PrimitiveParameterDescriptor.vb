@@ -146,8 +146,7 @@ Friend Class PrimitiveParameterDescriptor
             If Not current.SequenceEqual(_node.PrimitiveParameters) Then
                 _beforeEdit?.Invoke()
 
-                Dim cloned = CType(current.Clone(), Single())
-                _node.PrimitiveParameters = cloned
+                _node.PrimitiveParameters = CType(current.Clone(), Single())
                 OnValueChanged(_node, EventArgs.Empty)
             End If
         End If

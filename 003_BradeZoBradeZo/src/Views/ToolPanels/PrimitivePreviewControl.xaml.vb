@@ -174,19 +174,19 @@ Namespace Views.ToolPanels
             Dim cylHeight = 2.0
             ' Fit the larger of the diameter (2) and the height (2), so both dimensions fit the
             ' same scale. With w = 200, 200 / (2 * 2.5) gives 40 pixels per unit.
-            Dim syn = Math.Max(cylRadius * 2.0, cylHeight)
+            Dim fitExtent = Math.Max(cylRadius * 2.0, cylHeight)
 
-            Dim scale = Math.Max(10.0, Math.Min(w / Math.Max(0.001, syn * 2.5), 80.0))
+            Dim scale = Math.Max(10.0, Math.Min(w / Math.Max(0.001, fitExtent * 2.5), 80.0))
 
-            ' visWidth is the radius in pixels; the rectangle below doubles it to span the full
+            ' visRadius is the radius in pixels; the rectangle below doubles it to span the full
             ' diameter.
-            Dim visWidth = Math.Max(1.0, cylRadius * scale)
+            Dim visRadius = Math.Max(1.0, cylRadius * scale)
             Dim visHeight = Math.Max(1.5, cylHeight * scale)
             Dim cx = w / 2
             Dim cy = h / 2
 
             ' Draw simple side-profile rectangle of the cylinder (width/height) using scaled pixels
-            Dim rect As New Rectangle With {.Width = visWidth * 2, .Height = visHeight}
+            Dim rect As New Rectangle With {.Width = visRadius * 2, .Height = visHeight}
             rect.Stroke = Brushes.MediumSeaGreen
             rect.StrokeThickness = 2
             ' Uses rect.Width, the doubled width, so the profile is centred horizontally.

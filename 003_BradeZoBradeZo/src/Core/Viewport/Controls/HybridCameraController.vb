@@ -29,9 +29,9 @@ Public Class HybridCameraController
 
     ' Smoothing
     Private _smoothing As Double = 0.85
-    Private _targetPosition As Vector3
-    Private _targetTarget As Vector3
-    Private _targetDistance As Single
+    Private _goalPosition As Vector3
+    Private _goalTarget As Vector3
+    Private _goalDistance As Single
 
     ' Animation timer for smooth transitions
     Private ReadOnly _animationTimer As DispatcherTimer
@@ -58,9 +58,9 @@ Public Class HybridCameraController
         _parentControl = parentControl
         ' Seed the goals with the live state so the first tick sees no gap and does not move the
         ' camera.
-        _targetPosition = _position
-        _targetTarget = _target
-        _targetDistance = _distance
+        _goalPosition = _position
+        _goalTarget = _target
+        _goalDistance = _distance
 
         ' Setup animation timer
         _animationTimer = New DispatcherTimer(DispatcherPriority.Render) With {
@@ -172,20 +172,20 @@ Public Class HybridCameraController
     ''' </summary>
     Public Sub SetCamera(position As Vector3, target As Vector3, up As Vector3, Optional animate As Boolean = True)
         If animate Then
-            _targetPosition = position
-            _targetTarget = target
+            _goalPosition = position
+            _goalTarget = target
             ' The animated path ignores the up argument. Every tick rebuilds the up vector from
             ' world Y, so any up passed in lasts only until the next tick.
-            _targetDistance = Vector3.Distance(position, target)
+            _goalDistance = Vector3.Distance(position, target)
         Else
             _position = position
             _target = target
             ' A zero-length up vector would normalize to NaN.
             _up = Vector3.Normalize(up)
             _distance = Vector3.Distance(position, target)
-            _targetPosition = position
-            _targetTarget = target
-            _targetDistance = _distance
+            _goalPosition = position
+            _goalTarget = target
+            _goalDistance = _distance
             RaiseCameraChanged()
         End If
     End Sub
@@ -197,10 +197,10 @@ Public Class HybridCameraController
         If animate Then
             ' Only the target eases. The position goal is unchanged, so the camera turns in place
             ' instead of keeping its distance.
-            _targetTarget = target
+            _goalTarget = target
         Else
             _target = target
-            _targetTarget = target
+            _goalTarget = target
             ' Keeps the current distance by sliding the camera along its old direction from the
             ' new target.
             UpdateCameraPosition()
@@ -295,9 +295,9 @@ Public Class HybridCameraController
         ' Only the sign of Delta is used, so each wheel event is one step. With sensitivity 0.1
         ' and distance 5, wheel up gives 5.5 (farther) and wheel down gives 4.5.
         Dim zoomFactor As Double = If(e.Delta > 0, 1.0 + _zoomSensitivity, 1.0 - _zoomSensitivity)
-        _targetDistance *= CSng(zoomFactor)
+        _goalDistance *= CSng(zoomFactor)
         ' The clamp keeps the distance positive so the direction in the tick stays defined.
-        _targetDistance = Math.Max(0.1F, Math.Min(1000.0F, _targetDistance))
+        _goalDistance = Math.Max(0.1F, Math.Min(1000.0F, _goalDistance))
     End Sub
 
     ''' <summary>
@@ -319,10 +319,10 @@ Public Class HybridCameraController
         Dim angleX As Double = -delta.Y * _orbitSensitivity
 
         ' Current direction from target to camera
-        Dim direction As Vector3 = Vector3.Normalize(_targetPosition - _targetTarget)
+        Dim direction As Vector3 = Vector3.Normalize(_goalPosition - _goalTarget)
         ' Works on the goals rather than the live values, so fast drags accumulate before the
         ' easing catches up.
-        Dim currentDistance As Single = Vector3.Distance(_targetPosition, _targetTarget)
+        Dim currentDistance As Single = Vector3.Distance(_goalPosition, _goalTarget)
 
         ' Calculate spherical coordinates
         Dim theta As Double = Math.Atan2(direction.X, direction.Z)
@@ -343,12 +343,12 @@ Public Class HybridCameraController
         )
 
         ' Update position
-        _targetPosition = _targetTarget + direction * currentDistance
+        _goalPosition = _goalTarget + direction * currentDistance
     End Sub
 
     Private Sub PanCamera(delta As System.Windows.Vector)
         ' Calculate pan direction relative to camera orientation
-        Dim forward As Vector3 = Vector3.Normalize(_targetTarget - _targetPosition)
+        Dim forward As Vector3 = Vector3.Normalize(_goalTarget - _goalPosition)
         Dim right As Vector3 = Vector3.Normalize(Vector3.Cross(forward, _up))
         Dim up As Vector3 = Vector3.Cross(right, forward)
 
@@ -359,8 +359,8 @@ Public Class HybridCameraController
         Dim panOffset As Vector3 = right * CSng(delta.X * panFactor) + up * CSng(-delta.Y * panFactor)
 
         ' Move both camera position and target
-        _targetPosition += panOffset
-        _targetTarget += panOffset
+        _goalPosition += panOffset
+        _goalTarget += panOffset
     End Sub
 
     Private Sub UpdateCameraPosition()
@@ -374,27 +374,27 @@ Public Class HybridCameraController
         Dim changed As Boolean = False
 
         ' Smooth position
-        If Vector3.DistanceSquared(_position, _targetPosition) > 0.001F Then
+        If Vector3.DistanceSquared(_position, _goalPosition) > 0.001F Then
             ' Each tick closes 15% of the remaining gap, so about 28 ticks (roughly 0.45 s) leave
             ' 1%. Easing stops within about 0.032 units, since the threshold is on squared
             ' distance, without snapping.
-            _position = Vector3.Lerp(_position, _targetPosition, CSng(1.0 - _smoothing))
+            _position = Vector3.Lerp(_position, _goalPosition, CSng(1.0 - _smoothing))
             changed = True
         End If
 
         ' Smooth target
-        If Vector3.DistanceSquared(_target, _targetTarget) > 0.001F Then
-            _target = Vector3.Lerp(_target, _targetTarget, CSng(1.0 - _smoothing))
+        If Vector3.DistanceSquared(_target, _goalTarget) > 0.001F Then
+            _target = Vector3.Lerp(_target, _goalTarget, CSng(1.0 - _smoothing))
             changed = True
         End If
 
         ' Smooth distance
-        If Math.Abs(_distance - _targetDistance) > 0.001F Then
+        If Math.Abs(_distance - _goalDistance) > 0.001F Then
             ' The eased distance drives pan speed. The visible zoom comes from re-placing the
             ' position goal at the goal distance, which the position easing then follows.
-            _distance = MathHelper.Lerp(_distance, _targetDistance, CSng(1.0 - _smoothing))
-            Dim direction As Vector3 = Vector3.Normalize(_targetPosition - _targetTarget)
-            _targetPosition = _targetTarget + direction * _targetDistance
+            _distance = MathHelper.Lerp(_distance, _goalDistance, CSng(1.0 - _smoothing))
+            Dim direction As Vector3 = Vector3.Normalize(_goalPosition - _goalTarget)
+            _goalPosition = _goalTarget + direction * _goalDistance
             changed = True
         End If
 

@@ -301,7 +301,7 @@ Namespace Core.Viewport.Controls
                 If _selectedNode IsNot Nothing Then
                     ' Current node world position
                     Dim worldPos = GetWorldGizmoPosition()
-                    Dim activeAxis As Integer = If(_activeGizmoAxis >= 0, CInt(_activeGizmoAxis), -1)
+                    Dim activeAxis As Integer = If(_activeGizmoAxis >= 0, _activeGizmoAxis, -1)
                     Dim modeVal As Integer = 0
                     If _transformController IsNot Nothing Then
                         modeVal = CInt(_transformController.GizmoMode)
@@ -514,9 +514,8 @@ Namespace Core.Viewport.Controls
             _lastHoverPickMs = nowMs
 
             ' Update the hovered gizmo axis
-            Dim gizmoAxis = _d3dHost.PickGizmoAxisAt(CInt(pos.X), CInt(pos.Y))
             ' Set to -1 when the cursor is over no axis, which clears the highlight.
-            _activeGizmoAxis = gizmoAxis
+            _activeGizmoAxis = _d3dHost.PickGizmoAxisAt(CInt(pos.X), CInt(pos.Y))
         End Sub
 
         Private Sub OnViewportMouseUp(sender As Object, e As MouseButtonEventArgs)
@@ -601,7 +600,7 @@ Namespace Core.Viewport.Controls
                 If _selectedNode IsNot Nothing Then
                     Dim worldPos = GetWorldGizmoPosition()
                     ' _activeGizmoAxis was reset just above, so this always passes -1.
-                    Dim activeAxis As Integer = If(_activeGizmoAxis >= 0, CInt(_activeGizmoAxis), -1)
+                    Dim activeAxis As Integer = If(_activeGizmoAxis >= 0, _activeGizmoAxis, -1)
                     Dim modeVal As Integer = 0
                     If _transformController IsNot Nothing Then
                         modeVal = CInt(_transformController.GizmoMode)

@@ -46,8 +46,8 @@ Namespace Core.Viewport.Controls
         ' Transform specific
         Private _worldPivot As Vector3
         Private _worldStart As Matrix4x4
-        Private _hasLastAxisVec As Boolean
-        Private _lastAxisVec As Vector3
+        Private _hasLastTangent As Boolean
+        Private _lastTangent As Vector3
 
         ' Translation constraints
         Private _axisDirStart As Vector3
@@ -113,15 +113,15 @@ Namespace Core.Viewport.Controls
 
                 ' CreateFromYawPitchRoll takes yaw (about Y), pitch (about X) and roll (about Z),
                 ' so the Y Euler degrees feed the first argument.
-                Dim rx = TransformUtils.DegreesToRadians(_dragStartRot.Y)
-                Dim ry = TransformUtils.DegreesToRadians(_dragStartRot.X)
-                Dim rz = TransformUtils.DegreesToRadians(_dragStartRot.Z)
-                _dragStartQuat = Quaternion.CreateFromYawPitchRoll(rx, ry, rz)
+                Dim yaw = TransformUtils.DegreesToRadians(_dragStartRot.Y)
+                Dim pitch = TransformUtils.DegreesToRadians(_dragStartRot.X)
+                Dim roll = TransformUtils.DegreesToRadians(_dragStartRot.Z)
+                _dragStartQuat = Quaternion.CreateFromYawPitchRoll(yaw, pitch, roll)
                 _dragAccumQuat = _dragStartQuat
                 ' Cleared before InitializeAxisArcball, which sets it again only when the start
                 ' ray meets the rotation plane. Otherwise the first valid hit in UpdateDrag seeds
                 ' the tangent and gives a zero delta on that frame.
-                _hasLastAxisVec = False
+                _hasLastTangent = False
 
                 ' Initialize constraint math based on mode
                 InitializeAxisArcball(startMouse)
@@ -166,9 +166,9 @@ Namespace Core.Viewport.Controls
             ' update return False without changes.
             If _targetNode Is Nothing OrElse _activeAxis < 0 OrElse _activeAxis > 5 Then Return False
 
-            ' mouse keeps the previous point for the rotation fallback. From here on, _lastMouse
+            ' previousMouse keeps the previous point for the rotation fallback. From here on, _lastMouse
             ' holds currentMouse.
-            Dim mouse = _lastMouse
+            Dim previousMouse = _lastMouse
             _lastMouse = currentMouse
 
             Select Case _gizmoMode
@@ -184,8 +184,7 @@ Namespace Core.Viewport.Controls
                         Dim deltaWorldP = hit - _planeHitStart
                         ' TransformNormal drops translation and maps only the direction and length
                         ' of the world offset into parent space.
-                        Dim localP = _dragStartPos + Vector3.TransformNormal(deltaWorldP, _parentInverse)
-                        _targetNode.Transform.Position = localP
+                        _targetNode.Transform.Position = _dragStartPos + Vector3.TransformNormal(deltaWorldP, _parentInverse)
                         Return True
                     Else
                         Dim paramCurrent As Single
@@ -195,8 +194,7 @@ Namespace Core.Viewport.Controls
                         ' gives a world offset of (3, 0, 0) before mapping into parent space.
                         Dim pDelta = paramCurrent - _axisParamStart
                         Dim deltaWorld = _axisDirStart * pDelta
-                        Dim newP = _dragStartPos + Vector3.TransformNormal(deltaWorld, _parentInverse)
-                        _targetNode.Transform.Position = newP
+                        _targetNode.Transform.Position = _dragStartPos + Vector3.TransformNormal(deltaWorld, _parentInverse)
                         Return True
                     End If
 
@@ -224,21 +222,21 @@ Namespace Core.Viewport.Controls
                         If tangentCurrent.LengthSquared() > 0.0F Then
                             tangentCurrent = Vector3.Normalize(tangentCurrent)
 
-                            If Not _hasLastAxisVec Then
+                            If Not _hasLastTangent Then
                                 ' First frame; initialize base on the first valid angular intersection.
-                                _lastAxisVec = tangentCurrent
-                                _hasLastAxisVec = True
+                                _lastTangent = tangentCurrent
+                                _hasLastTangent = True
                             End If
 
                             ' Calculate the signed angle between the cached tangent and the current tangent 
                             ' relative to the rotation plane's normal.
-                            Dim cross = Vector3.Cross(_lastAxisVec, tangentCurrent)
+                            Dim cross = Vector3.Cross(_lastTangent, tangentCurrent)
                             ' The dot with the axis gives the signed sine of the turn and the
                             ' plain dot gives the cosine, so Atan2 returns a signed angle in (-π,
                             ' π]. Example: tangents (1,0,0) then (0,1,0) about +Z give π/2.
-                            Dim thetaValue = Vector3.Dot(axisVec, cross)
-                            Dim thetaDot = Vector3.Dot(_lastAxisVec, tangentCurrent)
-                            Dim delta = CSng(Math.Atan2(thetaValue, thetaDot))
+                            Dim sinTheta = Vector3.Dot(axisVec, cross)
+                            Dim cosTheta = Vector3.Dot(_lastTangent, tangentCurrent)
+                            Dim delta = CSng(Math.Atan2(sinTheta, cosTheta))
 
                             ' Turns under 1e-6 radians are not applied, but the tangent below
                             ' still advances.
@@ -247,7 +245,7 @@ Namespace Core.Viewport.Controls
                             End If
                             ' This advances even when nothing was applied, so each frame measures
                             ' only its own turn.
-                            _lastAxisVec = tangentCurrent
+                            _lastTangent = tangentCurrent
                         End If
                     End If
 
@@ -256,7 +254,7 @@ Namespace Core.Viewport.Controls
                         ' Runs only when the plane path applied nothing and no matrix was
                         ' rejected, so a refused rotation is not retried here. At 0.01 rad per
                         ' pixel, 50 px of horizontal motion turns 0.5 rad.
-                        Dim dx = CSng(currentMouse.X - mouse.X)
+                        Dim dx = CSng(currentMouse.X - previousMouse.X)
                         Dim sensitivity = 0.01F
                         Dim delta = dx * sensitivity
                         If Math.Abs(delta) > 0.000001F Then
@@ -273,11 +271,11 @@ Namespace Core.Viewport.Controls
                     ' whether anything had changed.
                     If dx = 0.0F Then
                         ' Restore start transform (Position, Scale, Rotation) if unchanged
-                        Dim changedScale = _targetNode.Transform.Position <> _dragStartPos OrElse _targetNode.Transform.Scale <> _dragStartScale OrElse _targetNode.Transform.RotationEulerDegrees <> _dragStartRot
+                        Dim changed = _targetNode.Transform.Position <> _dragStartPos OrElse _targetNode.Transform.Scale <> _dragStartScale OrElse _targetNode.Transform.RotationEulerDegrees <> _dragStartRot
                         _targetNode.Transform.Position = _dragStartPos
                         _targetNode.Transform.Scale = _dragStartScale
                         _targetNode.Transform.RotationEulerDegrees = _dragStartRot
-                        Return changedScale
+                        Return changed
                     End If
 
                     Dim sensitivity = 0.005F
@@ -309,7 +307,7 @@ Namespace Core.Viewport.Controls
             ' Clearing the axis makes IsDragging False and UpdateDrag a no-op until ActiveAxis is
             ' set again.
             _activeAxis = -1
-            _hasLastAxisVec = False
+            _hasLastTangent = False
         End Sub
 
         ''' <summary>
@@ -319,8 +317,8 @@ Namespace Core.Viewport.Controls
             Dim rotMat = Matrix4x4.CreateFromAxisAngle(axis, angle)
             ' Uses the node's current matrix, so rotation accumulates frame by frame, unlike
             ' scale, which restarts from _worldStart.
-            Dim startMat = _targetNode.Transform.ToMatrix() * _parentWorld
-            Return TryApplyWorldMatrix(startMat * Matrix4x4.CreateTranslation(-_worldPivot) * rotMat * Matrix4x4.CreateTranslation(_worldPivot))
+            Dim currentWorld = _targetNode.Transform.ToMatrix() * _parentWorld
+            Return TryApplyWorldMatrix(currentWorld * Matrix4x4.CreateTranslation(-_worldPivot) * rotMat * Matrix4x4.CreateTranslation(_worldPivot))
         End Function
 
         Private Function TryApplyWorldMatrix(world As Matrix4x4) As Boolean
@@ -461,8 +459,7 @@ Namespace Core.Viewport.Controls
             Dim tanHalfFov = CSng(Math.Tan(_cam.GetFovDegrees() * Math.PI / 360.0))
             ' Pinhole model from the camera basis: the center pixel maps to f itself, and a corner
             ' to f ± r·tan·aspect ± u·tan.
-            Dim dirWorld = Vector3.Normalize(f + r * (ndcX * tanHalfFov * aspect) + u * (ndcY * tanHalfFov))
-            direction = dirWorld
+            direction = Vector3.Normalize(f + r * (ndcX * tanHalfFov * aspect) + u * (ndcY * tanHalfFov))
             Return True
         End Function
 
@@ -493,10 +490,10 @@ Namespace Core.Viewport.Controls
                 Dim pPivot = _worldPivot
                 Dim hit As Vector3
                 If IntersectRayWithPlane(rayOrigin, rayDir, pPivot, axisVec, hit) Then
-                    Dim v1Vec = hit - pPivot
-                    If v1Vec.LengthSquared() > 0.0F Then
-                        _lastAxisVec = Vector3.Normalize(v1Vec)
-                        _hasLastAxisVec = True
+                    Dim startTangent = hit - pPivot
+                    If startTangent.LengthSquared() > 0.0F Then
+                        _lastTangent = Vector3.Normalize(startTangent)
+                        _hasLastTangent = True
                     End If
                 End If
             End If

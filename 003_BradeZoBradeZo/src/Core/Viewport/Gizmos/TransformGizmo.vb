@@ -485,8 +485,7 @@ Public Class TransformGizmo
         Const MaxSize = 3.0
         ' Distance / 10 is clamped to 0.5–3. At 5 units this gives 0.5, at 20 it gives 2, and at
         ' 50 or more it gives 3.
-        Dim adaptiveSize = Math.Max(MinSize, Math.Min(MaxSize, cameraDistance / 10.0))
-        Return adaptiveSize
+        Return Math.Max(MinSize, Math.Min(MaxSize, cameraDistance / 10.0))
     End Function
 
     Private _disposed As Boolean = False
