@@ -269,7 +269,7 @@ Namespace Core.Scene.SceneGraph
             If last.IkChain < 2 OrElse last.IkChain > 3 Then Return Nothing
             ' The points are collected tip first: the last bone's tail and head, then one head per
             ' ancestor. They are reversed below to run root to tip, giving IkChain + 1 points.
-            Dim points As New List(Of Vector3)(From point In {last.Tail, last.Head})
+            Dim points As New List(Of Vector3)({last.Tail, last.Head})
             Dim cur = last
             For i As Integer = 2 To last.IkChain
                 ' A chain longer than the bone's ancestry gets no pole.
