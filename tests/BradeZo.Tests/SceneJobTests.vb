@@ -454,6 +454,16 @@ Public Class SceneLicenceTests
             lines = File.ReadAllLines(gcode)
             Assert.Equal({"; start G-code", "M117 210/60", "G90"}, lines.Skip(3).Take(3))
             Assert.Equal({"; end G-code", "M300", "M84"}, lines.Skip(lines.Length - 3))
+            ' Two tools taking turns: tool 0 comes back pulled back and is primed before it prints.
+            Dim turns As New SliceResult With {.FilamentByTool = {1.0, 1.0}}
+            Dim turn As New SliceLayer With {.Z = 0.2F, .Height = 0.2F}
+            For Each tool In {0, 1, 0}
+                turn.Paths.Add(New ToolPath({New Vector2(0, 0), New Vector2(10, 0)}, ToolPathKind.Infill, False, tool))
+            Next
+            turns.Layers.Add(turn)
+            SdfSlicer.WriteGcode(turns, New SliceSettings(), gcode)
+            lines = File.ReadAllLines(gcode)
+            Assert.Equal("G1 E0.8 F2100", lines.Skip(Array.LastIndexOf(lines, "T0")).First(Function(l) l.StartsWith("G1 E")))
         End Using
     End Sub
 End Class

@@ -183,6 +183,8 @@ Namespace Core.Export.Slicing
                 Dim lastPoint? As Vector2 = Nothing
                 Dim retracted = False
                 Dim currentTool = -1
+                ' Tools that were pulled back when they were last put down.
+                Dim parked As New HashSet(Of Integer)()
                 Dim multiTool = result.FilamentByTool.Length > 1
                 Dim fanValue = 0
                 ' FanSpeed is a fraction of the PWM range. For example, 0.6 gives S153.
@@ -211,13 +213,21 @@ Namespace Core.Export.Slicing
                                 ' already pulled back.
                                 writer.WriteLine($"G1 E{num(filament - settings.Retraction)} F2100")
                             End If
+                            If currentTool >= 0 AndAlso settings.Retraction > 0 Then parked.Add(currentTool)
                             currentTool = toolPath.Tool
                             writer.WriteLine($"T{currentTool}")
                             ' With absolute extrusion, each tool's E count restarts at zero
-                            ' together with the filament total.
+                            ' together with the filament total, plus any retraction still to
+                            ' be made up.
                             writer.WriteLine("G92 E0")
                             filament = 0
                             retracted = False
+                            ' A tool pulled back when it was last put down starts retracted,
+                            ' so the move to its first path primes it again.
+                            If parked.Remove(currentTool) Then
+                                filament = settings.Retraction
+                                retracted = True
+                            End If
                         End If
 
                         ' A long move is made with the filament pulled back, so the nozzle does
