@@ -59,6 +59,7 @@ Namespace Core.Rendering.D3D
                 .Inverse = inverse,
                 .DistanceScale = AffineDistance.ScaleFromInverse(inverse),
                 .SelfOffset = adapter.SelfSmoothRadius,
+                .Sweep = sweep,
                 .PrimitiveId = 0
                 }
                 ' A single empty node id makes PrimitiveNodeIds.Count 1, so material row 0 exists
