@@ -264,9 +264,9 @@ Public Module ExtendedFieldMath
                 ' m is the position along the edge from (la, 0) to (0, lb), clamped to that edge.
                 Dim m = Math.Clamp((a(0) * p.X - a(1) * p.Z + a(1) * a(1)) / (a(0) * a(0) + a(1) * a(1)), 0.0F, 1.0F)
                 Dim d = New Vector2(p.X - a(0) * m, p.Z - a(1) * (1.0F - m))
-                ' The sign of d.X marks inside the rhombus. The rounding grows outward and h is
-                ' the half-height.
-                Dim q = New Vector2(d.Length() * MathF.Sign(d.X) - a(3), p.Y - a(2))
+                ' The sign of the edge line test marks inside the rhombus. The rounding grows
+                ' outward and h is the half-height.
+                Dim q = New Vector2(d.Length() * MathF.Sign(p.X * a(1) + p.Z * a(0) - a(0) * a(1)) - a(3), p.Y - a(2))
                 Return MathF.Min(MathF.Max(q.X, q.Y), 0.0F) + Vector2.Max(q, Vector2.Zero).Length()
 
             Case Else

@@ -330,7 +330,9 @@ Module ProfileMath
                 Dim rh = New Vector2(p(0), -p(1))
                 Dim rhT = Math.Clamp((Vector2.Dot(rh, point) + rh.Y * rh.Y) / Vector2.Dot(rh, rh), 0.0!, 1.0!)
                 point -= New Vector2(rh.X * rhT, rh.Y * (rhT - 1.0!))
-                Return point.Length() * MathF.Sign(point.X)
+                ' The offset from the edge's nearest point, taken along the edge's outward normal,
+                ' marks inside the rhombus.
+                Return point.Length() * MathF.Sign(point.X * p(1) + point.Y * p(0))
             Case SceneNode.PrimitiveType.ExtrudedHexagram
                 point = Vector2.Abs(point)
                 Dim k1 = New Vector2(-0.5!, 0.8660254!)
