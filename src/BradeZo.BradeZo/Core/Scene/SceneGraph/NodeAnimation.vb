@@ -152,15 +152,15 @@ Namespace Core.Scene.SceneGraph
             If time <= channelKeys(0).Time Then Return channelKeys(0).Value
             If time >= channelKeys.Last().Time Then Return channelKeys.Last().Value
 
-            ' Time lies strictly between the first and last key here, so a key at or after it
-            ' exists and the loop stops in range; i ends at the first key not earlier than time.
+            ' Time lies strictly between the first and last key here, so a key after it
+            ' exists and the loop stops in range; i ends at the first key later than time.
             Dim i = 1
-            While channelKeys(i).Time < time
+            While channelKeys(i).Time <= time
                 i += 1
             End While
             Dim previousKey = channelKeys(i - 1)
             Dim nextKey = channelKeys(i)
-            ' t runs over (0, 1]; the floor on the gap avoids a division by zero when two keys
+            ' t runs over [0, 1); the floor on the gap avoids a division by zero when two keys
             ' share a time.
             Dim t = (time - previousKey.Time) / MathF.Max(nextKey.Time - previousKey.Time, 0.000001F)
             Select Case previousKey.Ease
@@ -185,7 +185,7 @@ Namespace Core.Scene.SceneGraph
             If time >= channelKeys.Last().Time Then Return channelKeys.Last().Value
 
             Dim i = 1
-            While channelKeys(i).Time < time
+            While channelKeys(i).Time <= time
                 i += 1
             End While
             Dim previousKey = channelKeys(i - 1)
