@@ -423,6 +423,7 @@ Public NotInheritable Class PrimitiveCatalog
             Case SceneNode.PrimitiveType.RevolvedBox
                 If p(2) <= p(0) Then Return "Axis offset must exceed the profile half width."
             Case SceneNode.PrimitiveType.RevolvedRoundBox
+                If p(2) > Math.Min(p(0), p(1)) Then Return "Corner radius exceeds the profile half extent."
                 If p(3) <= p(0) Then Return "Axis offset must exceed the profile half width."
             Case SceneNode.PrimitiveType.RevolvedTrapezoid
                 If p(3) <= Math.Max(p(0), p(1)) Then
