@@ -204,6 +204,7 @@ Public Class HybridCameraController
             ' Keeps the current distance by sliding the camera along its old direction from the
             ' new target.
             UpdateCameraPosition()
+            _goalPosition = _position
             RaiseCameraChanged()
         End If
     End Sub
