@@ -146,7 +146,7 @@ Namespace Core.Viewport.Controls
                     If _axisDirStart.LengthSquared() > 0.0F Then _axisDirStart = Vector3.Normalize(_axisDirStart)
 
                     Dim paramStart As Single
-                    If TryGetAxisParamFromMouse(startMouse, _axisLinePoint, _axisDirStart, paramStart) Then
+                    If TryGetAxisParamFromMouse(startMouse, _axisLinePoint, GetAxisVector(_activeAxis), paramStart) Then
                         _axisParamStart = paramStart
                     Else
                         ' With no start parameter, later deltas are measured from the pivot
@@ -188,7 +188,7 @@ Namespace Core.Viewport.Controls
                         Return True
                     Else
                         Dim paramCurrent As Single
-                        If Not TryGetAxisParamFromMouse(currentMouse, _axisLinePoint, _axisDirStart, paramCurrent) Then Return False
+                        If Not TryGetAxisParamFromMouse(currentMouse, _axisLinePoint, GetAxisVector(_activeAxis), paramCurrent) Then Return False
 
                         ' Example: a unit X axis with start parameter 2 and current parameter 5
                         ' gives a world offset of (3, 0, 0) before mapping into parent space.
@@ -217,7 +217,9 @@ Namespace Core.Viewport.Controls
                     Dim planeOrigin = _worldPivot
                     Dim rayHit As Vector3 = Vector3.Zero
                     Dim appliedCurrent As Boolean = False
+                    Dim planeHit As Boolean = False
                     If IntersectRayWithPlane(rayOrigin, rayDir, planeOrigin, axisVec, rayHit) Then
+                        planeHit = True
                         Dim tangentCurrent = rayHit - planeOrigin
                         If tangentCurrent.LengthSquared() > 0.0F Then
                             tangentCurrent = Vector3.Normalize(tangentCurrent)
@@ -250,8 +252,8 @@ Namespace Core.Viewport.Controls
                     End If
 
                     ' Fallback for orthographic cameras / parallel rays (where raycasting fails).
-                    If Not appliedCurrent AndAlso LastDiagnostic Is Nothing Then
-                        ' Runs only when the plane path applied nothing and no matrix was
+                    If Not planeHit AndAlso Not appliedCurrent AndAlso LastDiagnostic Is Nothing Then
+                        ' Runs only when the ray missed the rotation plane and no matrix was
                         ' rejected, so a refused rotation is not retried here. At 0.01 rad per
                         ' pixel, 50 px of horizontal motion turns 0.5 rad.
                         Dim dx = CSng(currentMouse.X - previousMouse.X)
