@@ -193,7 +193,7 @@ Public Class TransformGizmo
 
         ' Calculate adaptive sizing based on camera distance
         Dim cameraDistance = GetCameraDistance()
-        Dim gizmoSize = CalculateAdaptiveSize(cameraDistance)
+        Dim gizmoSize = CalculateAdaptiveSize(cameraDistance) * _scale
 
         Select Case _mode
             Case GizmoMode.Translate
@@ -217,8 +217,8 @@ Public Class TransformGizmo
 
         ' Scale with distance but keep reasonable
         Dim axisLength = baseAxisLength * size
-        ' At size 1 the arrows are 60 px long with a 4 px stroke. Size runs from 0.5 to 3, so
-        ' lengths run from 30 to 180 px.
+        ' At size 1 the arrows are 60 px long with a 4 px stroke. Size runs from 0.5 to 3 times
+        ' Scale, so lengths run from 30 to 180 px times Scale.
         Dim arrowWidth = baseArrowWidth * size
         Dim centerSize = centerHandleSize * size
 
@@ -319,8 +319,8 @@ Public Class TransformGizmo
 
         ' Calculate arrowhead points
         Dim direction = New System.Windows.Vector(endPoint.X - startPoint.X, endPoint.Y - startPoint.Y)
-        ' Normalize would give NaN for a zero-length axis. Translate axes are at least 30 px
-        ' because size is at least 0.5.
+        ' Normalize would give NaN for a zero-length axis. Translate axes are at least 3 px
+        ' because size is at least 0.05.
         direction.Normalize()
         ' Rotated 90° from the axis, this gives the sideways offset for the two base corners.
         Dim perpendicular As New System.Windows.Vector(-direction.Y, direction.X)
