@@ -187,8 +187,8 @@ Public Class TransformGizmo
 
         ' Project 3D position to screen space
         Dim screenPos = ProjectToScreen(_position)
-        ' A point with W near zero, or more than 100 px outside the viewport, hides the gizmo for
-        ' this frame.
+        ' A point on or behind the camera plane, or more than 100 px outside the viewport, hides
+        ' the gizmo for this frame.
         If Not IsValidScreenPoint(screenPos) Then Return
 
         ' Calculate adaptive sizing based on camera distance
@@ -445,7 +445,7 @@ Public Class TransformGizmo
         Dim clipPoint = Vector4.Transform(New Vector4(viewPoint, 1.0F), _projectionMatrix)
 
         ' Perspective divide
-        If Math.Abs(clipPoint.W) < 0.0001F Then Return New Point(Double.NaN, Double.NaN)
+        If clipPoint.W < 0.0001F Then Return New Point(Double.NaN, Double.NaN)
 
         Dim ndcX = clipPoint.X / clipPoint.W
         Dim ndcY = clipPoint.Y / clipPoint.W

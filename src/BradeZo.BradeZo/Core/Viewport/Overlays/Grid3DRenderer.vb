@@ -132,8 +132,9 @@ Public Class Grid3DRenderer
 
         ' For horizontal ground grid (normal = Y)
         If Math.Abs(normal.Y - 1.0F) < 0.001F Then
+            Dim gridStart = CSng(Math.Ceiling(-halfSize / spacing)) * spacing
             ' Render lines parallel to X-axis (running along Z)
-            For z = -halfSize To halfSize Step spacing
+            For z = gridStart To halfSize Step spacing
                 ' The counter is a Single stepped by spacing, so the 0.001 tolerances absorb
                 ' rounding when testing for the origin and for multiples of MajorSpacing.
                 Dim worldStart = New Vector3(-halfSize, offset, z)
@@ -147,7 +148,7 @@ Public Class Grid3DRenderer
             Next
 
             ' Render lines parallel to Z-axis (running along X)
-            For x = -halfSize To halfSize Step spacing
+            For x = gridStart To halfSize Step spacing
                 Dim worldStart = New Vector3(x, offset, -halfSize)
                 Dim worldEnd = New Vector3(x, offset, halfSize)
 
@@ -168,7 +169,7 @@ Public Class Grid3DRenderer
         Dim screenEnd = ProjectToScreen(worldEnd)
 
         ' Lines are not clipped. A line is skipped whole if either end lands outside the 100 px
-        ' margin or on the camera plane.
+        ' margin or on or behind the camera plane.
         If IsValidScreenPoint(screenStart) AndAlso IsValidScreenPoint(screenEnd) Then
             Dim line As New Line() With {
                 .X1 = screenStart.X,
@@ -194,7 +195,7 @@ Public Class Grid3DRenderer
         Dim clipPoint = Vector4.Transform(New Vector4(viewPoint, 1.0F), _projectionMatrix)
 
         ' Perspective divide
-        If Math.Abs(clipPoint.W) < 0.0001F Then Return New Point(Double.NaN, Double.NaN)
+        If clipPoint.W < 0.0001F Then Return New Point(Double.NaN, Double.NaN)
 
         Dim ndcX = clipPoint.X / clipPoint.W
         Dim ndcY = clipPoint.Y / clipPoint.W
