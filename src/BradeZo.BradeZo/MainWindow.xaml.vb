@@ -496,7 +496,7 @@ Partial Public Class MainWindow
 
     Private Sub SceneTreeView_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
         _dragStartPoint = e.GetPosition(SceneTreeView)
-        _draggedNode = TryCast(SceneTreeView.SelectedItem, SceneNode)
+        _draggedNode = FindTreeViewItemData(TryCast(e.OriginalSource, DependencyObject))
     End Sub
     Private Sub SceneTreeView_MouseMove(sender As Object, e As MouseEventArgs)
         If e.LeftButton <> MouseButtonState.Pressed Then
@@ -749,7 +749,9 @@ Partial Public Class MainWindow
 
             Dim vm = TryCast(DataContext, MainViewModelMinimal)
             If vm IsNot Nothing Then vm.StatusText = $"Quality: steps={steps}, eps={eps}"
-        Catch
+        Catch ex As Exception
+            Dim vm = TryCast(DataContext, MainViewModelMinimal)
+            If vm IsNot Nothing Then vm.StatusText = "Applying quality failed: " & ex.Message
         End Try
     End Sub
 
