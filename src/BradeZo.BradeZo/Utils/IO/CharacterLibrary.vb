@@ -149,7 +149,12 @@ Namespace Utils.IO
                     If File.Exists(thumbnailSource) Then File.Copy(thumbnailSource, Path.Combine(stagingFolder, PrefabLibrary.ThumbnailName))
                     Dim oldfolder = Path.Combine(folder, "." & Guid.NewGuid().ToString("N") & ".old")
                     Directory.Move(finalFolder, oldfolder)
-                    Directory.Move(stagingFolder, finalFolder)
+                    Try
+                        Directory.Move(stagingFolder, finalFolder)
+                    Catch
+                        Directory.Move(oldfolder, finalFolder)
+                        Throw
+                    End Try
                     Directory.Delete(oldfolder, True)
                 Else
                     Directory.Move(stagingFolder, finalFolder)
