@@ -219,7 +219,12 @@ Namespace Utils.IO
                 If String.Equals(destination, folder, StringComparison.Ordinal) Then Return prefabFile
                 Dim stage As String = System.IO.Path.Combine(parent, "." & Guid.NewGuid().ToString("N"))
                 System.IO.Directory.Move(folder, stage)
-                System.IO.Directory.Move(stage, destination)
+                Try
+                    System.IO.Directory.Move(stage, destination)
+                Catch
+                    System.IO.Directory.Move(stage, folder)
+                    Throw
+                End Try
             Else
                 ' If the name is taken, a number is added, as in "Crate 2".
                 destination = UniqueFolder(parent, name)
@@ -362,7 +367,12 @@ Namespace Utils.IO
                     ' The old folder is moved aside before the new one takes its name, and it is
                     ' deleted only after that move succeeds.
                     System.IO.Directory.Move(destination, old)
-                    System.IO.Directory.Move(staging, destination)
+                    Try
+                        System.IO.Directory.Move(staging, destination)
+                    Catch
+                        System.IO.Directory.Move(old, destination)
+                        Throw
+                    End Try
                     System.IO.Directory.Delete(old, True)
                 Else
                     System.IO.Directory.Move(staging, destination)
