@@ -1026,6 +1026,7 @@ Public Class SceneViewModel
                                node.BooleanOperation = SceneNode.BooleanMode.Union
                                node.SmoothingRadius = 0.0F
                                node.EdgeSoftness = 0.0F
+                               node.SmoothingMaterialWidth = 0.0F
                                parent.Children.RemoveAt(index)
                                group.Children.Add(node)
                                parent.Children.Insert(index, group)
