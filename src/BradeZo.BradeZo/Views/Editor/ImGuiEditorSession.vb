@@ -321,6 +321,7 @@ Partial Public NotInheritable Class ImGuiEditorSession
         Sub()
             For Each node In bones
                 ' The scale is handed to Lengthen before it is reset to one.
+                _editBoneLength = node.BoneLength
                 Lengthen(node, node.Transform.Scale)
                 node.Transform.Scale = New Vector3(1, 1, 1)
             Next
