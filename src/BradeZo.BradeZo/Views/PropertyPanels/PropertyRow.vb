@@ -287,7 +287,7 @@ Public Class PropertyRow
                             ' Fallback: attempt Convert.ChangeType; if that throws, ignore input.
                             Try
                                 ' UInteger and nullable numeric types end up here.
-                                parsedNum = Convert.ChangeType(cleaned, targetType, CultureInfo.InvariantCulture)
+                                parsedNum = Convert.ChangeType(cleaned, If(Nullable.GetUnderlyingType(targetType), targetType), CultureInfo.InvariantCulture)
                             Catch
                                 Return
                             End Try
