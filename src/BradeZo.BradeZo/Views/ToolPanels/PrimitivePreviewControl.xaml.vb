@@ -34,8 +34,8 @@ Namespace Views.ToolPanels
 
             Content = _root
 
-            ' The fixed height of 120 does not grow with the three sections.
-            Height = 120
+            ' Only a minimum height is set, so the control grows to fit the three sections.
+            MinHeight = 120
 
             AddHandler SizeChanged, AddressOf OnSizeChanged
             AddHandler DataContextChanged, AddressOf OnDataContextChanged
@@ -111,9 +111,10 @@ Namespace Views.ToolPanels
 
             ' Scale preview units so a 1 unit radius occupies a reasonable portion of the preview.
             Dim previewUnitsPerCanon = 1.0
-            ' Scale is clamped to the range 10 to 80 pixels per unit. At ActualWidth 100, w = 80
-            ' and 80 / 2.5 = 32. At ActualWidth 300, 280 / 2.5 = 112, which is capped at 80.
-            Dim scale = Math.Max(10.0, Math.Min(w / Math.Max(0.001, previewUnitsPerCanon * 2.5), 80.0))
+            ' Scale is clamped to the range 10 to 80 pixels per unit, and is also limited so the
+            ' diameter fits the drawing height. At ActualWidth 100, w = 80 and 80 / 2.5 = 32,
+            ' which the height limit reduces to 28 / 2 = 14.
+            Dim scale = Math.Max(10.0, Math.Min(Math.Min(w / Math.Max(0.001, previewUnitsPerCanon * 2.5), h / (previewUnitsPerCanon * 2)), 80.0))
 
             Dim visualRadius = previewUnitsPerCanon * scale
             Dim cx = w / 2
@@ -144,8 +145,8 @@ Namespace Views.ToolPanels
             ' Canonical box size is 1x1x1
             Dim canonExtent = previewUnitsPerCanon
 
-            ' Determine pixel scale
-            Dim scale = Math.Max(10.0, Math.Min(w / Math.Max(0.001, canonExtent * 2.5), 80.0))
+            ' Determine pixel scale, limited so the box fits the drawing height
+            Dim scale = Math.Max(10.0, Math.Min(Math.Min(w / Math.Max(0.001, canonExtent * 2.5), h / canonExtent), 80.0))
 
             Dim visWidth = Math.Max(1.5, previewUnitsPerCanon * scale)
             Dim visHeight = Math.Max(1.5, previewUnitsPerCanon * scale)
@@ -173,10 +174,11 @@ Namespace Views.ToolPanels
             Dim cylRadius = 1.0
             Dim cylHeight = 2.0
             ' Fit the larger of the diameter (2) and the height (2), so both dimensions fit the
-            ' same scale. With w = 200, 200 / (2 * 2.5) gives 40 pixels per unit.
+            ' same scale. With w = 200, 200 / (2 * 2.5) gives 40, which the height limit reduces
+            ' to 28 / 2 = 14 pixels per unit.
             Dim fitExtent = Math.Max(cylRadius * 2.0, cylHeight)
 
-            Dim scale = Math.Max(10.0, Math.Min(w / Math.Max(0.001, fitExtent * 2.5), 80.0))
+            Dim scale = Math.Max(10.0, Math.Min(Math.Min(w / Math.Max(0.001, fitExtent * 2.5), h / fitExtent), 80.0))
 
             ' visRadius is the radius in pixels; the rectangle below doubles it to span the full
             ' diameter.
