@@ -148,13 +148,7 @@ Namespace Utils.IO
                     Dim thumbnailSource = Path.Combine(finalFolder, PrefabLibrary.ThumbnailName)
                     If File.Exists(thumbnailSource) Then File.Copy(thumbnailSource, Path.Combine(stagingFolder, PrefabLibrary.ThumbnailName))
                     Dim oldfolder = Path.Combine(folder, "." & Guid.NewGuid().ToString("N") & ".old")
-                    Directory.Move(finalFolder, oldfolder)
-                    Try
-                        Directory.Move(stagingFolder, finalFolder)
-                    Catch
-                        Directory.Move(oldfolder, finalFolder)
-                        Throw
-                    End Try
+                    PrefabLibrary.MoveBothOrNeither(finalFolder, oldfolder, stagingFolder, finalFolder)
                     Directory.Delete(oldfolder, True)
                 Else
                     Directory.Move(stagingFolder, finalFolder)

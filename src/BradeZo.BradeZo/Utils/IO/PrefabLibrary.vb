@@ -218,13 +218,7 @@ Namespace Utils.IO
             If String.Equals(destination, folder, StringComparison.OrdinalIgnoreCase) Then
                 If String.Equals(destination, folder, StringComparison.Ordinal) Then Return prefabFile
                 Dim stage As String = System.IO.Path.Combine(parent, "." & Guid.NewGuid().ToString("N"))
-                System.IO.Directory.Move(folder, stage)
-                Try
-                    System.IO.Directory.Move(stage, destination)
-                Catch
-                    System.IO.Directory.Move(stage, folder)
-                    Throw
-                End Try
+                MoveBothOrNeither(folder, stage, stage, destination)
             Else
                 ' If the name is taken, a number is added, as in "Crate 2".
                 destination = UniqueFolder(parent, name)
@@ -273,6 +267,20 @@ Namespace Utils.IO
             End While
             Return path
         End Function
+
+        ''' <summary>
+        ''' Makes two folder moves in turn. If the second fails, the first is undone before the
+        ''' error goes on, so no item is left under a temporary name.
+        ''' </summary>
+        Friend Sub MoveBothOrNeither(first As String, firstTarget As String, second As String, secondTarget As String)
+            System.IO.Directory.Move(first, firstTarget)
+            Try
+                System.IO.Directory.Move(second, secondTarget)
+            Catch
+                System.IO.Directory.Move(firstTarget, first)
+                Throw
+            End Try
+        End Sub
 
         Private Sub CopyTextures(node As SceneNode, folder As String, copied As Dictionary(Of String, String))
             If node.Material.HasMaps Then node.Material = CopyMaterialTextures(node.Material, folder, copied)
@@ -366,13 +374,7 @@ Namespace Utils.IO
                     Dim old As String = System.IO.Path.Combine(folder, "." & Guid.NewGuid().ToString("N") & ".old")
                     ' The old folder is moved aside before the new one takes its name, and it is
                     ' deleted only after that move succeeds.
-                    System.IO.Directory.Move(destination, old)
-                    Try
-                        System.IO.Directory.Move(staging, destination)
-                    Catch
-                        System.IO.Directory.Move(old, destination)
-                        Throw
-                    End Try
+                    MoveBothOrNeither(destination, old, staging, destination)
                     System.IO.Directory.Delete(old, True)
                 Else
                     System.IO.Directory.Move(staging, destination)
