@@ -217,9 +217,7 @@ Namespace Core.Viewport.Controls
                     Dim planeOrigin = _worldPivot
                     Dim rayHit As Vector3 = Vector3.Zero
                     Dim appliedCurrent As Boolean = False
-                    Dim planeHit As Boolean = False
                     If IntersectRayWithPlane(rayOrigin, rayDir, planeOrigin, axisVec, rayHit) Then
-                        planeHit = True
                         Dim tangentCurrent = rayHit - planeOrigin
                         If tangentCurrent.LengthSquared() > 0.0F Then
                             tangentCurrent = Vector3.Normalize(tangentCurrent)
@@ -249,12 +247,10 @@ Namespace Core.Viewport.Controls
                             ' only its own turn.
                             _lastTangent = tangentCurrent
                         End If
-                    End If
-
-                    ' Fallback for orthographic cameras / parallel rays (where raycasting fails).
-                    If Not planeHit AndAlso Not appliedCurrent AndAlso LastDiagnostic Is Nothing Then
-                        ' Runs only when the ray missed the rotation plane and no matrix was
-                        ' rejected, so a refused rotation is not retried here. At 0.01 rad per
+                    Else
+                        ' Fallback for orthographic cameras / parallel rays (where raycasting
+                        ' fails). Runs only when the ray missed the rotation plane, so a turn the
+                        ' plane gives, or refuses, is not turned again here. At 0.01 rad per
                         ' pixel, 50 px of horizontal motion turns 0.5 rad.
                         Dim dx = CSng(currentMouse.X - previousMouse.X)
                         Dim sensitivity = 0.01F
