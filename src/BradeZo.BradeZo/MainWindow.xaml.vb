@@ -726,6 +726,7 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub ApplyQuality_Click(sender As Object, e As RoutedEventArgs)
+        Dim vm = TryCast(DataContext, MainViewModelMinimal)
         Try
             Dim maxStepsBox = TryCast(FindName("MaxStepsBox"), TextBox)
             Dim epsilonBox = TryCast(FindName("EpsilonBox"), TextBox)
@@ -747,10 +748,8 @@ Partial Public Class MainWindow
 
             _viewport.SetRaymarchQuality(steps, eps)
 
-            Dim vm = TryCast(DataContext, MainViewModelMinimal)
             If vm IsNot Nothing Then vm.StatusText = $"Quality: steps={steps}, eps={eps}"
         Catch ex As Exception
-            Dim vm = TryCast(DataContext, MainViewModelMinimal)
             If vm IsNot Nothing Then vm.StatusText = "Applying quality failed: " & ex.Message
         End Try
     End Sub
